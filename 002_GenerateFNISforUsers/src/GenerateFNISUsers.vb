@@ -1,0 +1,400 @@
+Imports System.ServiceProcess
+Imports System.IO
+Imports Microsoft.Win32
+Imports System.Security.Permissions
+Imports System.Security.AccessControl
+Imports System.Runtime.InteropServices
+Imports FNIScommon1
+Imports FNISGUI
+
+Partial Public Class GenerateFNISUsers
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents Patch_ListBox As System.Windows.Forms.CheckedListBox
+
+    Dim optionChanged As Boolean
+    Public Shared FirstPatchLine As String
+    Public Shared PatchDefFile As String
+
+    Sub Initialize_PatchBox()
+
+        Dim Patches() As String = ReadAFile(PatchDefFile)
+        Dim MyPatches() As String = Nothing
+        Dim Patch As String
+        Dim PatchLine As String
+        Dim cc As String()
+        Dim docreate As Boolean = False
+        Dim charoneword As String
+
+        If My.Computer.FileSystem.FileExists("MyPatches.txt") Then
+            MyPatches = ReadAFile("MyPatches.txt")
+            docreate = True
+            If UBound(MyPatches) > 0 Then
+                cc = Split(MyPatches(0), ":")
+                If cc(0) = "Language" Then lastLanguage = LCase(RTrim(cc(1)))
+            End If
+        End If
+        ' Counters and flags are reset so a reload starts from empty tables.
+        optionChanged = False
+        PatchCount = 0
+        SkeletonCount = 0
+        isPCEA = False
+        isGENDER = False
+        isSKELETON = False
+        Patch_ListBox.BeginUpdate()
+        Dim firstline As Boolean = True
+        For Each Patch In Patches
+            If firstline Then
+                FirstPatchLine = Patch
+                firstline = False
+                ' The template header is skipped only on the first line. FirstPatchLine keeps it
+                ' either way.
+                If Strings.Left(Patch, 18) = "<!-- FNIS template" Then Continue For
+            End If
+            charoneword = Strings.Left(Patch, 1)
+            ' At most 20 entries are stored, matching the 0..19 range of Get_Patch_ID. Lines
+            ' starting with an apostrophe or a space are skipped as comments.
+            If (PatchCount < 20) And Len(Patch) > 0 And charoneword <> "'" And charoneword <> " " Then
+                ' Fields: id#hidden#bones#size or required-behavior mask (hex)#text#check file#CTD
+                ' value. Lines without '#' are ignored.
+                cc = Split(Patch, "#")
+                If UBound(cc) > 0 Then
+                    PatchHidden(PatchCount) = CInt(cc(1))
+                    ' Empty bone and size fields count as 0.
+                    If cc(2) = "" Then cc(2) = "0"
+                    If cc(3) = "" Then cc(3) = "0"
+                    ' A positive bone count makes this a skeleton entry. Field 3 is then its file
+                    ' size, not a mask.
+                    If CInt(cc(2)) > 0 Then
+                        SkeletonID(SkeletonCount) = cc(0)
+                        nBonesSkeleton(SkeletonCount) = CInt(cc(2))
+                        PatchSkeletonSize(SkeletonCount) = CInt(cc(3))
+                        SkeletonCount = SkeletonCount + 1
+                    Else
+                        If PatchHidden(PatchCount) > 0 Then
+                            PatchID(PatchCount) = cc(0)
+                            isPatch(PatchCount) = False
+                            PatchReqBehaviors(PatchCount) = CUInt(Convert.ToInt32(cc(3), 16))
+                            ' Tabs and line feeds are replaced so the text stays on one list line.
+                            PatchText(PatchCount) = Replace(Replace(cc(4), vbTab, " "), vbLf, " ")
+                            PatchCount = PatchCount + 1
+                        Else
+                            PatchID(PatchCount) = cc(0)
+                            PatchReqBehaviors(PatchCount) = CUInt(Convert.ToInt32(cc(3), 16))
+                            PatchText(PatchCount) = Replace(Replace(cc(4), vbTab, " "), vbLf, " ")
+                            PatchCheckFile(PatchCount) = ""
+                            If UBound(cc) >= 5 Then
+                                PatchCheckFile(PatchCount) = cc(5)
+                                If UBound(cc) >= 6 Then
+                                    If cc(6) <> "" Then PatchCTDcontribution(PatchCount) = CInt(cc(6))
+                                End If
+                            End If
+                            isPatch(PatchCount) = False
+                            Patch_ListBox.Enabled = True
+                            Patch_ListBox.Items.Add(PatchText(PatchCount))
+                            If docreate = True Then
+                                For Each PatchLine In MyPatches
+                                    If PatchLine = PatchID(PatchCount) Then
+                                        ' The list index is taken as PatchCount, which matches the
+                                        ' list only while no hidden entry comes before a visible
+                                        ' one.
+                                        Patch_ListBox.SetItemChecked(PatchCount, True)
+                                    End If
+                                Next
+                            End If
+                            Patch_ListBox.SetSelected(PatchCount, True)
+                            PatchCount = PatchCount + 1
+                        End If
+                    End If
+                End If
+            End If
+        Next
+        Patch_ListBox.EndUpdate()
+        Patch_ListBox.TopIndex = 0
+
+    End Sub
+
+    Function Get_Patch_ID(ByVal Patchname As String) As Integer
+
+        For i As Integer = 0 To 19
+            If PatchID(i) = Patchname Then Return i
+        Next
+        Return -1
+
+    End Function
+
+    Sub Store_Patches()
+
+        Dim j As Integer
+        Dim MyPatches(10) As String
+        Dim ptr As Integer
+        ' The file is deleted first, so when nothing is written, earlier choices are dropped.
+        If My.Computer.FileSystem.FileExists("MyPatches.txt") Then My.Computer.FileSystem.DeleteFile("MyPatches.txt")
+        ' English or an empty language is the default and is not stored.
+        If (lastLanguage = "english") Or (lastLanguage = "") Then
+            ptr = 0
+        Else
+            MyPatches(0) = "Language:" & lastLanguage
+            ptr = 1
+        End If
+        For j = 0 To PatchCount - 1
+            ' Only visible checked patches are saved. HKX_COMPAT and FILE_REDIR are never saved.
+            If isPatch(j) And PatchHidden(j) = 0 And PatchID(j) <> "HKX_COMPAT" And PatchID(j) <> "FILE_REDIR" Then
+                MyPatches(ptr) = PatchID(j)
+                ptr = ptr + 1
+            End If
+        Next
+        If ptr > 0 Then    ' the language line alone is also written
+            WriteAFile("MyPatches.txt", MyPatches, ptr)
+        End If
+
+    End Sub
+
+    Sub Read_FNISini()
+
+        Const exeDir As String = "..\..\FNIS.ini"
+        Dim bDir As String() = {}
+
+        INI.isLoadCTDCalculation = False
+        If My.Computer.FileSystem.FileExists(exeDir.ToUpperInvariant) Then bDir = ReadAFile(exeDir.ToUpperInvariant)
+
+        For Each Line As String In bDir
+            ' Tabs are removed and text after an apostrophe is dropped. Lines without '=' are
+            ' ignored.
+            Line = Trim(Replace(Line, vbTab, ""))
+            Dim k As Integer = InStr(Line, "'")
+            If k > 0 Then Line = Strings.Left(Line, k - 1)
+            If InStr(Line, "=") > 0 Then GetStartParameter(Line, True)
+        Next
+
+    End Sub
+
+    Sub GetStartParameter(StartParameter As String, ByVal isIniParam As Boolean)
+
+        Dim arr As String() = Split(StartParameter, "=")
+        Dim i As Integer
+
+        ' Only a single '=' is accepted. Keys are case-insensitive, while values must be exactly
+        ' "1".
+        If UBound(arr) = 1 Then
+            If LCase(arr(0)) = "pscd" Then
+                INI.isIniPSCD = True
+                INI.isPSCD = (arr(1) = "1")
+                ' This applies only to patches already loaded, so it has effect only after
+                ' Initialize_PatchBox.
+                For i = 0 To PatchCount - 1
+                    If PatchID(i) = "PSCD" Then isPatch(i) = INI.isPSCD
+                Next
+            ElseIf LCase(arr(0)) = "redirectfiles" Then
+                ' FILE_REDIR is switched on only from the command line. The ini file only supplies
+                ' the folder.
+                If Not isIniParam Then
+                    isFILE_REDIR = True
+                End If
+                ' Surrounding quotes are removed before the folder check.
+                If Strings.Left(arr(1), 1) = """" And Strings.Right(arr(1), 1) = """" Then arr(1) = Mid(arr(1), 2, Len(arr(1)) - 2)
+                If My.Computer.FileSystem.DirectoryExists(arr(1)) Then
+                    INI.isIniRedirectFolder = True
+                    INI.FILE_REDIR_Root = arr(1)
+                Else
+                    INI.FILE_REDIR_Root = ">" & arr(1)   ' too much trouble at the moment to handle cancels in both GUI and com line 
+                End If
+            ElseIf LCase(arr(0)) = "instantexecute" Then
+                INI.isIniInstantExecute = True
+                INI.isInstantExecute = (arr(1) = "1")
+            ElseIf LCase(arr(0)) = "loadctdcalculation" Then
+                INI.isLoadCTDCalculation = ("r" = "l") And (arr(1) = "1")
+            End If
+        End If
+
+    End Sub
+
+    Sub hkxcmd_Process(ByVal PathIn As String, ByVal FileIn As String, ByVal PathOut As String, ByVal FileOut As String, Optional ByVal isSkeleton As Boolean = False)
+
+        ' Blocks until the converter exits, so the output file exists before any caller reads it.
+        ' Skeleton conversion always uses the fixed XML option instead of hkxcmd_Params.
+        If isSkeleton Then
+            hkxcmdProcess.StartInfo.Arguments = "convert -v:xml " & PathIn & FileIn & " " & PathOut & FileOut
+        Else
+            hkxcmdProcess.StartInfo.Arguments = "Convert " & hkxcmd_Params & " " & PathIn & FileIn & " " & PathOut & FileOut
+        End If
+        hkxcmdProcess.Start()
+        hkxcmdProcess.WaitForExit()
+
+    End Sub
+
+    Sub Generate_REA_PCEA_Default(ByVal PCEAdir As String, ByVal isMale As Boolean)
+
+        Dim CharDirectory As String
+        Dim MyCharDirectory As String
+        Dim FirstJoinLine() As String = New String(2000) {}
+        Dim LastSecondLine() As String = New String(4000) {}
+        Dim Xfile As String
+        Dim MyDefFile As String
+        Dim DefaultArray(10000) As String
+        If isMale Then
+            CharDirectory = "..\..\meshes\actors\character\animations\" & PCEAdir & "\male\"
+            MyCharDirectory = PCEAdir & "\male"
+            Xfile = "temporary_logs\defaultmale.xml"
+            MyDefFile = "temporary_logs\" & PCEAdir & "defaultmale.xml"
+        Else
+            CharDirectory = "..\..\meshes\actors\character\animations\" & PCEAdir & "\female\"
+            MyCharDirectory = PCEAdir & "\female"
+            Xfile = "temporary_logs\defaultfemale.xml"
+            MyDefFile = "temporary_logs\" & PCEAdir & "defaultfemale.xml"
+        End If
+        Dim i As Integer
+        With My.Computer.FileSystem
+            ' A missing output folder is created here. The gender variant logs the missing folder
+            ' instead and skips.
+            If Not .DirectoryExists(CharDirectory) Then .CreateDirectory(CharDirectory)
+            If .FileExists(MyDefFile) Then .DeleteFile(MyDefFile)
+        End With
+        ' Table index by case: female 6, male 7; FNIS_REA1 adds 2 (8/9), FNIS_REA2 adds 4 (10/11).
+        ' Generate_GENDER_Default uses 4 and 5.
+        i = 6
+        If isMale Then i = i + 1
+        If PCEAdir = "FNIS_REA1" Then i = i + 2
+        If PCEAdir = "FNIS_REA2" Then i = i + 4
+
+        If isMale Then
+            Read_AnimsInDefault(i, ArrDefaultM, iArrDefaultM, CharDirectory, MyCharDirectory, MyDefFile)
+        Else
+            Read_AnimsInDefault(i, ArrDefaultF, iArrDefaultF, CharDirectory, MyCharDirectory, MyDefFile)
+        End If
+
+    End Sub
+
+    Sub Generate_GENDER_Default(ByVal isMale As Boolean)
+
+        Dim CharDirectory As String
+        Dim MyCharDirectory As String
+
+        Dim FirstJoinLine() As String = New String(2000) {}
+        Dim LastSecondLine() As String = New String(4000) {}
+        Dim DefaultArray(10000) As String
+        If isMale Then
+            CharDirectory = "..\..\meshes\actors\character\animations\male\"
+            MyCharDirectory = "male"
+        Else
+            CharDirectory = "..\..\meshes\actors\character\animations\female\"
+            MyCharDirectory = "female"
+        End If
+        If Not My.Computer.FileSystem.DirectoryExists(CharDirectory) Then
+            LogOutput(tMsgu(15) & " " & MyCharDirectory, True, True)
+        Else
+            If isMale Then
+                Read_AnimsInDefault(5, ArrDefaultM, iArrDefaultM, CharDirectory, MyCharDirectory, "temporary_logs\defaultmale.xml")
+            Else
+                Read_AnimsInDefault(4, ArrDefaultF, iArrDefaultF, CharDirectory, MyCharDirectory, "temporary_logs\defaultfemale.xml")
+            End If
+        End If
+
+    End Sub
+
+    ''' <summary>
+    ''' Compares three dot-separated parts, most significant first. A missing or non-numeric part of
+    ''' SkyrimVers counts as 0. "??" as the first part always passes. Example: "1.9.32" against
+    ''' "1.8.151" is true, because 9 &gt; 8 decides before the third part is read. MinVers must have
+    ''' three numeric parts.
+    ''' </summary>
+    Function SkyrimMinVersOK(ByVal SkyrimVers As String, ByVal MinVers As String) As Boolean
+
+        Dim PartShouldBe As String() = Split(SkyrimVers, ".")
+        If PartShouldBe(0) = "??" Then Return True
+
+        Dim WasVers As String() = Split(MinVers, ".")
+        Dim i As Integer
+        Dim j As Integer
+        For i = 0 To 2
+            j = 0
+            If UBound(PartShouldBe) >= i Then
+                If IsNumeric(PartShouldBe(i)) Then j = CInt(PartShouldBe(i))
+            End If
+            If j < CInt(WasVers(i)) Then Return False
+            If j > CInt(WasVers(i)) Then Return True
+        Next
+        Return True
+
+    End Function
+
+    ''' <summary>
+    ''' Results: nBones 99 and "Default" when the file is missing. Otherwise "Unknown" unless a size
+    ''' or bone count matches a skeleton entry.
+    ''' </summary>
+    Sub GetSkeletonBones(ByVal Skel As String, ByRef nBones As Integer, ByRef SkelName As String)
+
+        Dim xDump As String()
+        nBones = 99
+        SkelName = "Default"
+        Dim i As Integer
+        With My.Computer.FileSystem
+            If Not .FileExists(Skel) Then
+                ' unlikely
+                Exit Sub
+            End If
+            SkelName = "Unknown"
+            ' CopyFile does not overwrite, so a copy left by an earlier run would make the copy
+            ' fail.
+            If .FileExists("temporary_logs\skeleton.hkx") Then .DeleteFile("temporary_logs\skeleton.hkx")
+            nBones = 0
+            ' Matching by file size only happens for SkyrimEdition > 1. If several entries share a
+            ' size, the last one wins.
+            If SkyrimEdition > 1 Then
+                Dim skelsize As Integer = Get_FileLength(Skel)
+                For i = 0 To SkeletonCount - 1
+                    If skelsize = PatchSkeletonSize(i) Then
+                        nBones = nBonesSkeleton(i)
+                        SkelName = SkeletonID(i)
+                    End If
+                Next
+            End If
+            If SkelName = "Unknown" Then
+                Dim XDir As String = "temporary_logs\Skeleton.xml"
+                If SkyrimEdition = 1 Then
+                    ' Removes the old XML so a failed conversion cannot leave a previous
+                    ' skeleton's count to be read.
+                    If .FileExists(XDir) Then .DeleteFile(XDir)
+                    .CopyFile(Skel, "temporary_logs\skeleton.hkx")
+                    hkxcmd_Process("temporary_logs\", "skeleton.hkx", "temporary_logs\", "skeleton.xml", True)
+                Else
+                    ' For other editions the XML is expected next to the skeleton, with ".hkx"
+                    ' swapped for ".xml".
+                    XDir = Strings.Left(Skel, Skel.Length - 4) & ".xml"
+                End If
+                If .FileExists(XDir) Then
+                    Dim xDump2 As String()
+                    xDump = ReadAFile(XDir)
+                    i = 0
+                    nBones = 0
+                    While i <= UBound(xDump)
+                        If InStr(xDump(i), "parentIndices") > 0 Then
+                            ' Splitting on quotes makes piece 3 the second attribute's value. In
+                            ' name="parentIndices" numelements="99", that piece is "99".
+                            xDump2 = Split(xDump(i), Chr(34))
+                            If UBound(xDump2) > 3 Then
+                                nBones = CInt(xDump2(3))
+                                ' Jumps to the end so the loop stops at the first match.
+                                i = UBound(xDump)
+                            End If
+                        End If
+                        i = i + 1
+                    End While
+                End If
+                Dim maxSkeletonBones As Integer = 0
+                For i = 0 To SkeletonCount - 1
+                    ' A count of 99 or 0 never names a skeleton. Only nBones is set then.
+                    If (Not nBones = 99) And nBones <> 0 And nBones = nBonesSkeleton(i) Then
+                        SkelName = SkeletonID(i)
+                    End If
+                    If maxSkeletonBones < nBonesSkeleton(i) Then maxSkeletonBones = nBonesSkeleton(i)
+                Next
+                ' If no count was found, the largest known skeleton count is assumed.
+                If nBones = 0 Then nBones = maxSkeletonBones
+            End If
+
+        End With
+
+    End Sub
+
+End Class
