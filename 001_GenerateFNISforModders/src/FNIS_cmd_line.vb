@@ -1,7 +1,6 @@
 Partial Module FNIScommon1
 Partial Public Class FNIScommon
     ' common constants
-    Public Const MAXANIM As Integer = 2000      'max number of animations per FNIS run
     ' used for FNIS generation
 
     ' animation attributes

@@ -790,7 +790,7 @@ getout:
             If My.Computer.FileSystem.DirectoryExists(PathToLanguages) Then
                 FileArray = IO.Directory.GetFiles(PathToLanguages)
                 For n = 0 To UBound(FileArray)
-                    Dim base() As String = Split(FileArray(n), "\")
+                    Dim base() As String = Split(Replace(FileArray(n), "/", "\"), "\")
                     xx = LCase(base(UBound(base)))
                     ' Only .txt files count. Names are listed lowercase without the extension.
                     If Right(xx, 4) = ".txt" Then                   ' language.txt
@@ -819,6 +819,222 @@ getout:
                 Err.Raise(2021)
             End If
             '
+        End Sub
+
+
+        ' ############################
+        ' ### Read_LanguagFile     ###
+        ' ############################
+        Public Shared Sub Read_LanguagFile(ByVal Languagebox As ComboBox)
+            ' Lines of a language file are "<category><index>=<text>", for example
+            ' "UIm1=Generate Mod Behavior"; lines starting with ' are comments.
+            lastLanguage = Languagebox.SelectedItem
+            For Each line As String In ReadAFile(PathToLanguages & lastLanguage & ".txt")
+                Dim eq As Integer = InStr(line, "=")
+                If Left(line, 1) = "'" Or eq < 2 Then Continue For
+                Dim key As String = LCase(Left(line, eq - 1))
+                Dim category As String = key.TrimEnd("0123456789".ToCharArray())
+                Dim idx As Integer = Val(Mid(key, Len(category) + 1))
+                If idx < 1 Or idx > TEXTPERCATEGORY Then Continue For
+                Dim text As String = Mid(line, eq + 1)
+                Select Case category
+                    Case "uiu" : tUIu(idx) = text
+                    Case "uim" : tUIm(idx) = text
+                    Case "msgu" : tMsgu(idx) = text
+                    Case "msgm" : tMsgm(idx) = text
+                    Case "warn" : tWarn(idx) = text
+                    Case "err" : tErr(idx) = text
+                    Case "patch" : tPatch(idx) = text
+                End Select
+            Next
+        End Sub
+
+#End Region
+
+#Region "Records, file helpers, debug and templates"
+
+        ' One animation event of a read list, for the duplicate event check.
+        Public Class AEcc
+            Public actor As Integer
+            Public modname As String
+            Public AE As String
+            Public comp As String
+        End Class
+
+        ' One animation file of a read list, for the duplicate and missing file checks.
+        Public Class AnimFilecc
+            Public actor As Integer
+            Public modname As String
+            Public animfile As String
+            Public animfile_crc As UInteger
+            Public animfile_ID As Integer
+            Public animpath As String
+            Public isbsa As Boolean
+            Public comp As String
+        End Class
+
+        ' One motion (MD) or rotation (RD) data line, as Check_MRD stores it.
+        Public Class MRD_Data
+            Public isMD As Boolean
+            Public currAnim As Integer
+            Public anim_crc32 As UInteger
+            Public modId As Integer
+            Public BOId As Integer
+            Public clipGenName As String
+            Public firstOfBlock As Boolean
+            Public params() As String
+        End Class
+
+        ' Selects the MRD records of one behaviored object for the $MRD<bo>.<mode>$ modifier.
+        Public Class MRD_Filter
+            Public BO_index As Integer
+
+            Public Sub New(ByVal other As MRD_Filter)
+                If other IsNot Nothing Then BO_index = other.BO_index
+            End Sub
+
+            ' The first record of each animation: one record per animation of the object.
+            Public Function match(ByVal d As MRD_Data) As Boolean
+                Return d.BOId = BO_index AndAlso d.firstOfBlock
+            End Function
+
+            ' Every record of the object.
+            Public Function matchND(ByVal d As MRD_Data) As Boolean
+                Return d.BOId = BO_index
+            End Function
+        End Class
+
+        ' One line of FNIS_Templates.txt: "<type>;<template file>;<output folder>;<output file>".
+        Public Structure AllTemplatesEntry
+            Public TemplateType As Integer
+            Public TemplateFile As String
+            Public OutputFolder As String
+            Public OutputFile As String
+        End Structure
+
+        ' Settings from FNIS.ini and the command line (GetStartParameter).
+        Public Structure INI_Data
+            Public isLoadCTDCalculation As Boolean
+            Public isIniPSCD As Boolean
+            Public isPSCD As Boolean
+            Public isIniRedirectFolder As Boolean
+            Public FILE_REDIR_Root As String
+            Public isIniInstantExecute As Boolean
+            Public isInstantExecute As Boolean
+        End Structure
+
+
+        ' ############################
+        ' ### Read_Directory       ###
+        ' ############################
+        Public Shared Function Read_Directory(ByVal dirName As String, ByVal ext As String) As List(Of String)
+            ' Bare names, sorted: files ending with ext (any letter case), or the subfolders when ext
+            ' is "". A missing folder gives an empty list.
+            Dim names As New List(Of String)
+            If Not Directory.Exists(dirName) Then Return names
+            Dim found() As String
+            If ext = "" Then found = Directory.GetDirectories(dirName) Else found = Directory.GetFiles(dirName)
+            For Each entry As String In found
+                Dim name As String = Path.GetFileName(entry)
+                If ext = "" OrElse LCase(Right(name, Len(ext))) = LCase(ext) Then names.Add(name)
+            Next
+            names.Sort(StringComparer.OrdinalIgnoreCase)
+            Return names
+        End Function
+
+
+        ' ############################
+        ' ### Get_FileLength       ###
+        ' ############################
+        Public Shared Function Get_FileLength(ByVal fileName As String) As Long
+            ' 0 for a missing file, so callers can check existence afterwards.
+            Dim fi As New FileInfo(fileName)
+            If Not fi.Exists Then Return 0
+            Return fi.Length
+        End Function
+
+
+        ' ############################
+        ' ### Check_Template_Entry ###
+        ' ############################
+        Public Shared Function Check_Template_Entry(ByVal templateFileName As String, ByVal firstLine As String, ByVal templateLength As Long) As Integer
+            ' A first line "<!-- FNIS template ..." marks a registered template: it is not written,
+            ' CurrentTemplateType is set from the template's entry in FNIS_Templates.txt, and the
+            ' entry's index is returned (-1 for a template missing there). Any other first line
+            ' gives -2 and is processed as usual.
+            If Left(firstLine, 18) <> "<!-- FNIS template" Then Return -2
+            If nAllTemplates = 0 Then
+                For Each line As String In ReadAFile(AllTemplatesFile)
+                    Dim ff() As String = Split(line, ";")
+                    If Left(line, 1) = "'" Or UBound(ff) < 3 Or nAllTemplates > UBound(AllTemplates) Then Continue For
+                    With AllTemplates(nAllTemplates)
+                        .TemplateType = CInt(ff(0))
+                        .TemplateFile = ff(1)
+                        .OutputFolder = ff(2)
+                        .OutputFile = ff(3)
+                    End With
+                    nAllTemplates += 1
+                Next
+            End If
+            For i As Integer = 0 To nAllTemplates - 1
+                If LCase(AllTemplates(i).TemplateFile) = LCase(templateFileName) Then
+                    CurrentTemplateType = AllTemplates(i).TemplateType
+                    LogOutput("Template " & templateFileName & " type" & Str(CurrentTemplateType) & " length" & Str(templateLength), False)
+                    Return i
+                End If
+            Next
+            WriteWarning(templateFileName & " not in " & AllTemplatesFile)
+            Return -1
+        End Function
+
+
+        ' ############################
+        ' ### WriteDebug           ###
+        ' ############################
+        Public Shared Function WriteDebug(ByVal name As String, ByVal mode As Integer, ByVal text As String, ByVal Optional text2 As String = "") As Boolean
+            ' The debug settings are read once from DebugData.txt, lines "<name>=<number>". Mode 1
+            ' logs entering "name" and indents, mode 0 leaves it, any other mode logs the text.
+            ' Returns True (a breakpoint is wanted) at the input or output line set there.
+            If Not DebugDataRead Then
+                DebugDataRead = True
+                If File.Exists(DebugDataFile) Then
+                    For Each line As String In ReadAFile(DebugDataFile)
+                        Dim ff() As String = Split(Replace(line, " ", ""), "=")
+                        If UBound(ff) <> 1 Then Continue For
+                        Select Case LCase(ff(0))
+                            Case "debugoutput" : DebugOutput = Val(ff(1))
+                            Case "inputline" : InputLineDeb = Val(ff(1))
+                            Case "outputline" : OutputLineDeb = Val(ff(1))
+                            Case "fromtemplate" : FromTemplate = Val(ff(1))
+                            Case "totemplate" : ToTemplate = Val(ff(1))
+                            Case "precache" : PreCache = Val(ff(1))
+                            Case "testgeneration" : TestGeneration = Val(ff(1))
+                        End Select
+                    Next
+                End If
+            End If
+            If DebugOutput = 0 Then Return False
+            If mode = 0 And DebugIndent > 0 Then DebugIndent -= 1
+            If LogOpen And mode <> 0 Then LogOutput(Space(2 * DebugIndent) & If(mode = 1, name & ": ", "") & text & text2, False)
+            If mode = 1 Then DebugIndent += 1
+            Return (InputLineDeb > 0 And InputLine = InputLineDeb) Or (OutputLineDeb > 0 And OutputLine = OutputLineDeb)
+        End Function
+
+
+        ' ############################
+        ' ### DumpAnimList_Result  ###
+        ' ############################
+        Public Shared Sub DumpAnimList_Result()
+            ' Logs what ReadAnimationFile read: the counts, then one line per animation.
+            LogOutput("Animations:" & Str(AnzAnim) & "  b:" & Str(Anz_b) & "  s:" & Str(Anz_s) & "  sG:" & Str(Anz_sG) & "  fu:" & Str(Anz_fu) & "  fuG:" & Str(Anz_fuG) &
+                      "  ofa:" & Str(Anz_ofa) & "  pa:" & Str(Anz_pa) & "  km:" & Str(Anz_km) & "  ch:" & Str(Anz_ch) & "  chG:" & Str(Anz_chG), False)
+            For i As Integer = 0 To AnzAnim - 1
+                Dim s As String = Str(i) & ": " & AnimType(i) & " " & AnimEvent(i) & " " & AnimFile(i) & " options " & AnimOption(i).ToString("X4")
+                For k As Integer = 0 To nAO(i) - 1
+                    s &= " " & AnimObject(AnimBehavior(i), AOList(firstAO(i) + k))
+                Next
+                LogOutput(s, False)
+            Next
         End Sub
 
 #End Region

@@ -9,10 +9,6 @@ Partial Module FNIScommon1
 
 
 
-        ''' <summary>
-        ''' Number of values per generated bone line.
-        ''' </summary>
-        Public Const nTEMPLATE As Integer = 16
 
         '                                    ' false: animations are not activated (UnPatch option)
 

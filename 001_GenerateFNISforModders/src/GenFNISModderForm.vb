@@ -667,14 +667,14 @@ err_main:
 	End Sub
 
 
-	Private Sub CreateShortCut(ByVal ProgramName As String)
+	Public Shared Sub CreateShortCut(ByVal ProgramName As String)
 		Dim ShortcutLocation As String, oReturn As DialogResult
 		ShortcutLocation = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Desktop), ProgramName & ".lnk")
 		With My.Computer.FileSystem
 			' The prompt is skipped if the shortcut or the marker file in the current directory
 			' exists. Cancel writes the marker; No asks again next time.
 			If Not (.FileExists(ShortcutLocation) Or .FileExists(DontAskFile)) Then
-				oReturn = MessageBox.Show(Me, "Create a program shortcut on your desktop?" & vbNewLine & "(Cancel: No, and don't ask me again!)", ProgramName, MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1)
+				oReturn = MessageBox.Show("Create a program shortcut on your desktop?" & vbNewLine & "(Cancel: No, and don't ask me again!)", ProgramName, MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1)
 				If oReturn = System.Windows.Forms.DialogResult.Yes Then
 					Dim shortcut As IWshShortcut
 					Dim wShell As WshShell
@@ -695,7 +695,7 @@ err_main:
 					End Try
 				ElseIf oReturn = System.Windows.Forms.DialogResult.Cancel Then
 					Dim oFile
-					oFile = oFS.CreateTextFile(DontAskFile, False)
+					oFile = New StreamWriter(DontAskFile, False)
 					oFile.WriteLine(DontAskText)
 					oFile.close()
 				End If

@@ -1,6 +1,6 @@
 Imports System.IO
-Imports FNIScommon1.FNIScommon
-Imports FNISaa1.FNISaa
+Imports GenerateFNISforModders.FNIScommon1.FNIScommon
+Imports GenerateFNISforModders.FNISaa1.FNISaa
 
 Public Class GenerateFNISModders
 
@@ -20,6 +20,7 @@ Public Class GenerateFNISModders
     Private Sub GenFNISModderForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         FNIS_for_Users = False
+        Textbox = TextBox1
         LogOpen = False
         called_from_Projects = False
         SkyrimEdition = 0
@@ -91,7 +92,6 @@ Public Class GenerateFNISModders
 
         Text = Text & " " & FNISVersionText
         Get_LanguageFiles(LanguageBox)
-        Textbox = TextBox1
         TextBox1.Text = Replace(TextBox1.Text, "<v>", FNISVersionText)
 
         ' The Else branch above has already set the 32bit name and converter parameters, so only
@@ -111,7 +111,7 @@ Public Class GenerateFNISModders
     End Sub
 
     Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
-        CreateShortCut(GeneratorName)
+        GenFNISModderForm.CreateShortCut(GeneratorName)
         Close()
     End Sub
 
@@ -181,11 +181,11 @@ Public Class GenerateFNISModders
                 .InitialDirectory = "..\..\meshes\actors\character\animations\"
                 .Title = tMsgm(3)
                 .ShowDialog()
-                AnimListFile = .FileName.ToString()
+                AnimListFile = Replace(.FileName.ToString(), "/", "\")
                 If AnimListFile = "" Then Exit Sub
             End With
         Else
-            AnimListFile = CommandLineFile
+            AnimListFile = Replace(CommandLineFile, "/", "\")
         End If
         ' The file dialog can change the current directory, so the run folder is restored before
         ' any relative path is used.
@@ -339,6 +339,7 @@ MyErrorHandler:
         If My.Computer.FileSystem.FileExists((BehaviorFileName)) Then
             BehaviorFile.Close()
         End If
+        If CommandLineFile <> "" Then Environment.Exit(RetCode)
 
     End Sub
 

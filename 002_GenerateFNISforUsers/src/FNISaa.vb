@@ -176,7 +176,7 @@ Module FNISaa1
             ReDim DefPat(ngroups)                                   ' create definition array
             errLine = "AAgroup " & MyMod(AnzMod) & " " & AAGroup(AASet(iAASet).group) & ":"
             With My.Computer.FileSystem
-                For dir = 0 To ngroups - 1                          ' for all subgroups ("_0", "_1", ...)
+                For dir As Integer = 0 To ngroups - 1                          ' for all subgroups ("_0", "_1", ...)
                     Dim NumFound As Integer = 0                   ' count animations in this subgroup
                     Dim NumNotFound As Integer = 0                ' count number of not found files in this subgroup
                     Dim path_crc As UInteger
@@ -377,7 +377,7 @@ Module FNISaa1
                 For x = 0 To iAASet - 1
                     ' Sets, subgroups and bits are walked in the same order ExecAASet found the
                     ' files.
-                    For dir = 0 To AASet(x).nGroups - 1
+                    For dir As Integer = 0 To AASet(x).nGroups - 1
                         Dim bitmask As ULong = AASet(x).defPattern(dir)   ' sets for dir
                         For y = 0 To AAnAnim(AASet(x).group) - 1
                             If (bitmask And CULng(1) << y) > 0 And nn < Anz_aa Then

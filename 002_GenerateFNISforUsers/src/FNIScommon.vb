@@ -29,7 +29,7 @@ Partial Module FNIScommon1
             Dim nAA As Integer
             Dim nGroup As Integer
             Dim AnimInAni As Integer
-            Dim fdh As FNIScommon.MRDdef_compare
+            Dim fdh As FNIScommon.MRD_Filter
 
             tmp = ""
             If Left(Modifier, 1) = "E" Then
@@ -286,25 +286,25 @@ Partial Module FNIScommon1
                 End If
 
             ElseIf Left(Modifier, 3) = "MRD" Then
-                fdh = New FNIScommon.MRDdef_compare(fdh)
+                fdh = New FNIScommon.MRD_Filter(fdh)
                 tmpA = Split(Mid(Modifier, 4), ".")
-                fdh.iBOnj = CInt(tmpA(0))
+                fdh.BO_index = CInt(tmpA(0))
                 tmp = ""
                 ' The modifier must be exactly "MRD<index>.<mode>"; any other shape leaves tmp ""
                 ' and raises 2008.
                 If UBound(tmpA) <> 1 Then
-                ElseIf MRD_BO_nAnims(fdh.iBOnj) = 0 Then
+                ElseIf MRD_BO_nAnims(fdh.BO_index) = 0 Then
                     ' A single space rather than "" marks a behavior object with no animations, so
                     ' the empty check at the end does not raise.
                     tmp = " "
                 ElseIf tmpA(1) = "1" Then
                     'selectedDefaultOnly
                     Dim MRDSDO As List(Of FNIScommon.MRD_Data)
-                    MRDSDO = MRD_DataListALL.FindAll(AddressOf fdh.matchSDO)
+                    MRDSDO = MRD_DataListALL.FindAll(AddressOf fdh.match)
                     ' A count mismatch only produces a warning, and the entries found are still
                     ' written.
-                    If MRDSDO.Count <> MRD_BO_nAnims(fdh.iBOnj) Then WriteWarning("INCONSISTENT MR Data for " + BO_List(fdh.iBOnj) _
-                                + ": should" + Str(MRD_BO_nAnims(fdh.iBOnj)) + " is" + Str(MRDSDO.Count))
+                    If MRDSDO.Count <> MRD_BO_nAnims(fdh.BO_index) Then WriteWarning("INCONSISTENT MR Data for " + BO_List(fdh.BO_index) _
+                                + ": should" + Str(MRD_BO_nAnims(fdh.BO_index)) + " is" + Str(MRDSDO.Count))
 
                     For Each das As MRD_Data In MRDSDO
                         If tmp <> "" Then tmp = tmp + vbNewLine
@@ -323,7 +323,7 @@ Partial Module FNIScommon1
                     Dim MDL_anz As Integer
                     Dim MDA_anz As Integer
                     tmp = ""
-                    MRDSA = MRD_DataListALL.FindAll(AddressOf fdh.matchAll)
+                    MRDSA = MRD_DataListALL.FindAll(AddressOf fdh.matchND)
                     ' Entries are grouped by currAnim as they come in list order (FindAll keeps
                     ' the order), so entries of one animation must be adjacent. A group is written
                     ' when the next currAnim appears, and the last group is written after the

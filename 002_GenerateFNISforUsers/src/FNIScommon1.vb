@@ -557,6 +557,16 @@ Partial Module FNIScommon1
             Return combinedlist
         End Function
 
+        ' Returns folder (below Data, "..\..\<path>\") or, with redirection on, the same path
+        ' below the redirect folder, created if missing. A leading ">" marks a redirect folder that
+        ' did not exist when it was set.
+        Public Shared Function OriginalOrRedirectFolder(ByVal folder As String) As String
+            If Not isFILE_REDIR Then Return folder
+            Dim target As String = INI.FILE_REDIR_Root.TrimStart(">"c) & "\" & Mid(folder, 7)
+            If Not My.Computer.FileSystem.DirectoryExists(target) Then My.Computer.FileSystem.CreateDirectory(target)
+            Return target
+        End Function
+
     End Class
 
 

@@ -23,6 +23,25 @@ Partial Public Class GenerateFNISUsers
     Public Shared CustomPreCacheSet() As CustomPreCache ' entries 0..iCustomPreCacheSet-1
     Public Shared PCEAgenderFile() As PCEAgenderFileData
 
+    ' One entry of CustomPreCacheFiles.txt (Read_CustomPreCheckFile).
+    Public Structure CustomPreCache
+        Public refpath_crc As UInteger
+        Public reffile_crc As UInteger
+        Public refnumber1 As Integer
+        Public refnumber2 As Integer
+        Public refcount As Integer
+        Public custompath_crc As UInteger
+        Public nCustomAnims As Integer
+        Public indexCustomAnims As Integer
+    End Structure
+
+    ' One gender, PCEA or REA animation file found by Read_AnimsInDefault.
+    Public Structure PCEAgenderFileData
+        Public crc As UInteger
+        Public name As String
+        Public isGender_F, isGender_M, isPCEA_F, isPCEA_M, isREA1_F, isREA1_M, isREA2_F, isREA2_M As Boolean
+    End Structure
+
     Public Sub add_ASDSF_precache(ByVal ASDSF_file As String)
         '
         'Adds pre-cache entries to animationsetdatasinglefile for the two V3 animation blocks after _MTSolo.txt:

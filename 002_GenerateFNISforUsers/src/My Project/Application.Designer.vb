@@ -1,0 +1,12 @@
+Namespace My
+
+    'Starts the program with its form, as the project's application settings name it.
+    Partial Friend Class MyApplication
+
+        <Global.System.Diagnostics.DebuggerStepThroughAttribute()> _
+        Protected Overrides Sub OnCreateMainForm()
+            Me.MainForm = Global.GenerateFNISforUsers.GenerateFNISUsers
+        End Sub
+    End Class
+
+End Namespace

@@ -1,0 +1,20 @@
+#!/usr/bin/env bash
+# Builds both programs and the stand-ins into run/Data, shaped like the game's Data folder.
+# "bash build.sh test" then runs the tests.
+set -euo pipefail
+cd "$(dirname "$0")"
+tools=run/Data/tools
+mkdir -p "$tools/GenerateFNIS_for_Modders/temporary_logs" "$tools/GenerateFNIS_for_Users/temporary_logs" run/Data/meshes/actors/character/animations
+gcc -shared -fPIC -O2 -Wall -o run/winfs.so stubs/winfs/winfs.c -ldl
+dotnet build -nologo -v q -c Release 001_GenerateFNISforModders/src/GenerateFNISforModders.vbproj -o "$tools/GenerateFNIS_for_Modders"
+dotnet build -nologo -v q -c Release 002_GenerateFNISforUsers/src/GenerateFNISforUsers.vbproj -o "$tools/GenerateFNIS_for_Users"
+dotnet build -nologo -v q -c Release stubs/hkxcmd/hkxcmd.vbproj -o run/hkxcmd
+for program in GenerateFNIS_for_Modders GenerateFNIS_for_Users; do
+	cp run/hkxcmd/hkxcmd.exe "$tools/$program/"
+	chmod +x "$tools/$program/hkxcmd.exe"
+done
+cp -r 001_GenerateFNISforModders/data/. "$tools/GenerateFNIS_for_Modders/"
+cp -r 002_GenerateFNISforUsers/data/. "$tools/GenerateFNIS_for_Users/"
+if [ "${1:-}" = test ]; then
+	xvfb-run -a dotnet test tests/GenerateFNIS.Tests.vbproj -nologo
+fi
