@@ -1,0 +1,74 @@
+Imports System.IO
+Imports System.Windows.Forms
+
+' The forms run in the test output folder, which is laid out as Data\tools\GenerateFNIS_for_Users
+' of a Data folder. Reset gives it a fresh copy of the data files that the build laid out in run\Data.
+Module Layout
+
+    Public ReadOnly ProgramFolder As String = AppDomain.CurrentDomain.BaseDirectory
+    Public ReadOnly DataFolder As String = Path.GetFullPath(Path.Combine(ProgramFolder, "..", ".."))
+    ReadOnly BuiltTools As String = Path.GetFullPath(Path.Combine(DataFolder, "..", "..", "..", "run", "Data", "tools"))
+
+    Sub Reset()
+        Directory.SetCurrentDirectory(ProgramFolder)
+        For Each folder In {Path.Combine(DataFolder, "meshes"), Path.Combine(DataFolder, "scripts"), "languages", "templates", "temporary_logs"}
+            If Directory.Exists(folder) Then Directory.Delete(folder, True)
+        Next
+        For Each f In Directory.GetFiles(ProgramFolder, "*.txt")
+            File.Delete(f)
+        Next
+        For Each program In {"GenerateFNIS_for_Users", "GenerateFNIS_for_Modders"}
+            Dim source As String = Path.Combine(BuiltTools, program)
+            For Each f In Directory.GetFiles(source, "*", SearchOption.AllDirectories)
+                Dim name As String = f.Substring(source.Length + 1)
+                If name.EndsWith(".txt") Or name.StartsWith("templates") Or name = "hkxcmd.exe" Then
+                    Directory.CreateDirectory(Path.GetDirectoryName(Path.Combine(ProgramFolder, name)))
+                    File.Copy(f, Path.Combine(ProgramFolder, name), True)
+                End If
+            Next
+        Next
+        Directory.CreateDirectory("temporary_logs")
+    End Sub
+
+    ' Writes a file below the Data folder, e.g. "meshes\actors\character\animations\A\FNIS_A_List.txt".
+    Function WriteData(relative As String, ParamArray lines() As String) As String
+        Dim full As String = Path.Combine(DataFolder, relative.Replace("\", "/"))
+        Directory.CreateDirectory(Path.GetDirectoryName(full))
+        File.WriteAllLines(full, lines)
+        Return full
+    End Function
+
+    Function ReadData(relative As String) As String
+        Return File.ReadAllText(Path.Combine(DataFolder, relative.Replace("\", "/")))
+    End Function
+
+    ' Answers the next modal dialog that opens while action runs: a file dialog gets fileName and
+    ' its open button, a message box the button given.
+    Sub AnswerDialog(action As Action, answer As DialogResult, Optional fileName As String = "")
+        Dim timer As New Timer With {.Interval = 100}
+        AddHandler timer.Tick,
+            Sub()
+                For Each form As Form In Application.OpenForms
+                    If Not form.Modal Then Continue For
+                    timer.Stop()
+                    If fileName = "" Then form.DialogResult = answer : Return
+                    FindControl(form, Function(c) TypeOf c Is ComboBox AndAlso CType(c, ComboBox).DropDownStyle = ComboBoxStyle.DropDown).Text = fileName
+                    CType(FindControl(form, Function(c) TypeOf c Is Button AndAlso c.Text = "Open"), Button).PerformClick()
+                    Return
+                Next
+            End Sub
+        timer.Start()
+        action()
+        timer.Dispose()
+    End Sub
+
+    Private Function FindControl(parent As Control, wanted As Func(Of Control, Boolean)) As Control
+        For Each c As Control In parent.Controls
+            If wanted(c) Then Return c
+            Dim inner As Control = FindControl(c, wanted)
+            If inner IsNot Nothing Then Return inner
+        Next
+        Return Nothing
+    End Function
+
+End Module
