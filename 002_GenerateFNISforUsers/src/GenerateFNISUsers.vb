@@ -16,6 +16,65 @@ Partial Public Class GenerateFNISUsers
     Public Shared FirstPatchLine As String
     Public Shared PatchDefFile As String
 
+    Private Sub GenerateFNISUsers_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        On Error GoTo LoadError
+        AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf MyHandler
+        FNIS_for_Users = True
+        ' All relative paths resolve against the program folder.
+        If LCase(System.Environment.CurrentDirectory) <> LCase(Application.StartupPath) Then ChDir(Application.StartupPath)
+        FNIScommon.Textbox = TextBox1
+
+        ' Each patch list found adds its own value (SE 2, 32bit 1). With both, SkyrimSE.exe three
+        ' folders up decides; with none, 32bit is used.
+        With My.Computer.FileSystem
+            SkyrimEdition = If(.FileExists(PatchFileSE.ToUpperInvariant), 2, 0) + If(.FileExists(PatchFile.ToUpperInvariant), 1, 0)
+            If SkyrimEdition = 3 Then SkyrimEdition = If(.FileExists(("..\..\..\" & "SkyrimSE.exe").ToUpperInvariant), 2, 1)
+        End With
+        If SkyrimEdition = 2 Then
+            hkxcmd_Params = hkxcmd_Params64
+            PatchDefFile = PatchFileSE
+        Else
+            SkyrimEdition = 1
+            hkxcmd_Params = hkxcmd_Params32
+            PatchDefFile = PatchFile
+        End If
+
+        Get_LanguageFiles(LanguageBox)
+        Initialize_PatchBox()
+        Read_FNISini()
+        For Each arg As String In My.Application.CommandLineArgs
+            GetStartParameter(arg, False)
+        Next
+        Exit Sub
+
+LoadError:
+        WriteError()
+    End Sub
+
+    Private Sub LanguageBox_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles LanguageBox.SelectedIndexChanged
+        Read_LanguagFile(LanguageBox)
+        Button1.Text = tUIu(1)
+        Button2.Text = tUIu(2)
+        Button3.Text = tUIu(3)
+        Button4.Text = tUIu(4)
+    End Sub
+
+    ' The list shows the visible patches in PatchID order (hidden ones come last), so the item
+    ' index is the patch index.
+    Private Sub Patch_ListBox_ItemCheck(ByVal sender As Object, ByVal e As System.Windows.Forms.ItemCheckEventArgs) Handles Patch_ListBox.ItemCheck
+        isPatch(e.Index) = (e.NewValue = CheckState.Checked)
+        optionChanged = True
+    End Sub
+
+    Private Sub Button3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button3.Click
+        DeInstall_BOs()
+    End Sub
+
+    Private Sub Button4_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button4.Click
+        Store_Patches()
+        Close()
+    End Sub
+
     Sub Initialize_PatchBox()
 
         Dim Patches() As String = ReadAFile(PatchDefFile)
