@@ -28,6 +28,7 @@ Module Layout
             Next
         Next
         Directory.CreateDirectory("temporary_logs")
+        Directory.CreateDirectory(Path.Combine(DataFolder, "meshes", "actors", "character", "animations"))
     End Sub
 
     ' Writes a file below the Data folder, e.g. "meshes\actors\character\animations\A\FNIS_A_List.txt".
@@ -36,6 +37,21 @@ Module Layout
         Directory.CreateDirectory(Path.GetDirectoryName(full))
         File.WriteAllLines(full, lines)
         Return full
+    End Function
+
+    ' Starts a program of the test folder as a user would, with its command line; returns its exit
+    ' code (on Linux the low 8 bits of the program's return code).
+    Function RunProgram(exe As String, ParamArray args() As String) As Integer
+        Dim info As New ProcessStartInfo("mono", exe & " " & String.Join(" ", args.Select(Function(a) """" & a & """"))) With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        Using p As Process = Process.Start(info)
+            p.StandardOutput.ReadToEnd()
+            If Not p.WaitForExit(60000) Then p.Kill() : Return -1
+            Return p.ExitCode
+        End Using
+    End Function
+
+    Function ReadLog() As String
+        Return File.ReadAllText("temporary_logs/GenerateFNIS_LogFile.txt")
     End Function
 
     Function ReadData(relative As String) As String
