@@ -4,7 +4,7 @@
 set -euo pipefail
 cd "$(dirname "$0")"
 tools=run/Data/tools
-mkdir -p "$tools/GenerateFNIS_for_Modders/temporary_logs" "$tools/GenerateFNIS_for_Users/temporary_logs" run/Data/meshes/actors/character/animations
+mkdir -p "$tools/GenerateFNIS_for_Modders/temporary_logs" "$tools/GenerateFNIS_for_Users/temporary_logs" run/Data/meshes/actors/character/animations run/Data/scripts
 gcc -shared -fPIC -O2 -Wall -o run/winfs.so stubs/winfs/winfs.c -ldl
 dotnet build -nologo -v q -clp:NoSummary -c Release 001_GenerateFNISforModders/src/GenerateFNISforModders.vbproj -o "$tools/GenerateFNIS_for_Modders"
 dotnet build -nologo -v q -clp:NoSummary -c Release 002_GenerateFNISforUsers/src/GenerateFNISforUsers.vbproj -o "$tools/GenerateFNIS_for_Users"
@@ -15,6 +15,7 @@ for program in GenerateFNIS_for_Modders GenerateFNIS_for_Users; do
 done
 cp -r 001_GenerateFNISforModders/data/. "$tools/GenerateFNIS_for_Modders/"
 cp -r 002_GenerateFNISforUsers/data/. "$tools/GenerateFNIS_for_Users/"
+cp -r 002_GenerateFNISforUsers/meshes/. run/Data/meshes/
 if [ "${1:-}" = test ]; then
 	dotnet build -nologo -v q -clp:NoSummary tests/GenerateFNIS.Tests.vbproj
 	t=tests/bin/Data/tools/GenerateFNIS_for_Users

@@ -168,7 +168,7 @@ Module FNISaa1
                 Dim fPath As String() = System.IO.Directory.GetFiles("..\..\meshes\actors\character\animations\" & MyMod(AnzMod), AAPrefix(AASet(iAASet).iPrefix) & Format(m, "") & "_*.hkx")
                 ' Every path is wrapped in "\" delimiters so that InStr below matches a whole file
                 ' name only. The paths are lowercased, so animFile matches only in lowercase.
-                Dim fLine As String = LCase("\" & Join(fPath, "\") & "\")
+                Dim fLine As String = LCase("\" & Join(fPath, "\") & "\").Replace("/", "\")
                 For i = 0 To AAnAnim(AASet(iAASet).group) - 1
                     Dim animFile As String = AAPrefix(AASet(iAASet).iPrefix) & Format(m, "") & "_" & AAAnim(AAAnimIndex(AASet(iAASet).group) + i)
 

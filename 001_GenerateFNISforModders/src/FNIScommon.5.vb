@@ -963,19 +963,7 @@ getout:
             ' entry's index is returned (-1 for a template missing there). Any other first line
             ' gives -2 and is processed as usual.
             If Left(firstLine, 18) <> "<!-- FNIS template" Then Return -2
-            If nAllTemplates = 0 Then
-                For Each line As String In ReadAFile(AllTemplatesFile)
-                    Dim ff() As String = Split(line, ";")
-                    If Left(line, 1) = "'" Or UBound(ff) < 3 Or nAllTemplates > UBound(AllTemplates) Then Continue For
-                    With AllTemplates(nAllTemplates)
-                        .TemplateType = CInt(ff(0))
-                        .TemplateFile = ff(1)
-                        .OutputFolder = ff(2)
-                        .OutputFile = ff(3)
-                    End With
-                    nAllTemplates += 1
-                Next
-            End If
+            Read_AllTemplates()
             For i As Integer = 0 To nAllTemplates - 1
                 If LCase(AllTemplates(i).TemplateFile) = LCase(templateFileName) Then
                     CurrentTemplateType = AllTemplates(i).TemplateType
@@ -986,6 +974,26 @@ getout:
             WriteWarning(templateFileName & " not in " & AllTemplatesFile)
             Return -1
         End Function
+
+
+        ' ############################
+        ' ### Read_AllTemplates    ###
+        ' ############################
+        Public Shared Sub Read_AllTemplates()
+            ' Reads FNIS_Templates.txt once into AllTemplates; lines starting with ' are comments.
+            If nAllTemplates > 0 Then Exit Sub
+            For Each line As String In ReadAFile(AllTemplatesFile)
+                Dim ff() As String = Split(line, ";")
+                If Left(line, 1) = "'" Or UBound(ff) < 3 Or nAllTemplates > UBound(AllTemplates) Then Continue For
+                With AllTemplates(nAllTemplates)
+                    .TemplateType = CInt(ff(0))
+                    .TemplateFile = ff(1)
+                    .OutputFolder = ff(2)
+                    .OutputFile = ff(3)
+                End With
+                nAllTemplates += 1
+            Next
+        End Sub
 
 
         ' ############################

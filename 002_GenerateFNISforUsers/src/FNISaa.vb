@@ -187,7 +187,7 @@ Module FNISaa1
                     ' Wrapping every path in backslashes lets the InStr below match only a whole
                     ' file name. The listing is lowercased but the name searched for is not, so
                     ' names containing capitals are never found.
-                    Dim sfiles = LCase("\" & Join(sb, "\") & "\")
+                    Dim sfiles = LCase("\" & Join(sb, "\") & "\").Replace("/", "\")
 
                     For i = 0 To AAnAnim(AASet(iAASet).group) - 1               ' for all animations in this group
                         Dim filename As String = AAPrefix(AASet(iAASet).iPrefix) & Format(dir, "") & "_" & AAAnim(AAAnimIndex(AASet(iAASet).group) + i)      ' = Axx_0_TurnLeft.hkx

@@ -378,11 +378,11 @@ Partial Public Class GenerateFNISUsers
             ' After compaction, an entry is: mod name, refpath_crc, reffile_crc or
             ' reffile_crc/n1,n2, custompath_crc, count, then count lines of custom CRCs.
             While i < ok
-                ' Mod names are compared case-insensitively against MyMod(0..AnzMod-1).
+                ' Mod names are compared case-insensitively against MyMod(1..AnzMod).
                 Dim modname As String = LCase(CPCFile(i))
                 Dim bFound As Boolean = False
 
-                For k = 0 To AnzMod - 1
+                For k = 1 To AnzMod
                     If LCase(MyMod(k)) = modname Then
                         bFound = True
                         k = AnzMod 'no need to look any further

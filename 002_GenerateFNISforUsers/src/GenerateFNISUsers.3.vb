@@ -185,7 +185,7 @@ Partial Public Class GenerateFNISUsers
             'reads the list of matching animation files and collects them in the List(string) "AnimFiles" (more effective than reading again and again)
             FoundDef = 0
             For Each AnimFile As String In My.Computer.FileSystem.GetFiles(PathToAnims, FileIO.SearchOption.SearchTopLevelOnly, "*.hkx")
-                arr = Split(AnimFile, "\")
+                arr = Split(Replace(AnimFile, "/", "\"), "\")
                 ShortFile = arr(UBound(arr))
                 'need to add each short anim filename only one
                 AnimFiles.Add(ShortFile)   'this is the ADD from _A.hkx 

@@ -45,6 +45,10 @@ Partial Public Class GenerateFNISUsers
         For Each arg As String In My.Application.CommandLineArgs
             GetStartParameter(arg, False)
         Next
+        If INI.isInstantExecute Then
+            Main()
+            Environment.Exit(RetCode)
+        End If
         Exit Sub
 
 LoadError:
@@ -64,6 +68,133 @@ LoadError:
     Private Sub Patch_ListBox_ItemCheck(ByVal sender As Object, ByVal e As System.Windows.Forms.ItemCheckEventArgs) Handles Patch_ListBox.ItemCheck
         isPatch(e.Index) = (e.NewValue = CheckState.Checked)
         optionChanged = True
+    End Sub
+
+    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
+        Main()
+    End Sub
+
+    ' The check works on the lists of the last generation, which runs first if there is none.
+    Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
+        If AEList Is Nothing Then Main()
+        ConsistenceCheck()
+    End Sub
+
+    ' Reads every installed mod's list and regenerates the behavior files, calling the pieces in
+    ' the order that their inputs and outputs need.
+    Public Sub Main()
+        On Error GoTo MyErrorHandler
+        Dim ListFile As String, firstAnim, nBones As Integer, SkelName As String = ""
+
+        TextBox1.Text = ""
+        With My.Computer.FileSystem
+            If .FileExists(FNISUserLog) Then .DeleteFile(FNISUserLog)
+            If Not .DirectoryExists(PathToTempLog) Then Err.Raise(2019)
+            LogFile = New System.IO.StreamWriter(FNISUserLog)
+            LogOpen = True
+            WriteDebug("", 99, "Start Debug")
+            If Not .FileExists(hkxcmdFile) Then Err.Raise(2023)
+
+            AnimListFile = ""
+            Initialize_Globals()
+            FNISaa.AAInitialize()
+            AEList = New List(Of AEcc)
+            AnimFileList = New List(Of AnimFilecc)
+            MRD_DataListALL = New List(Of MRD_Data)
+            Array.Clear(MRD_BO_nAnims, 0, MRD_BO_nAnims.Length)
+            Array.Clear(MRD_BO_nMRD, 0, MRD_BO_nMRD.Length)
+            MRD_LastAnim = -1
+            FNISModlist2L = New List(Of String)
+            ReDim nGenderFiles(11)
+            ReDim PCEAgenderFile(MAXANIM)
+            iPCEAgenderFile = 0
+            ReDim CustomPreCacheSet(MAXMODS)
+            ' Initialize_Globals leaves these counts as they are.
+            Anz_fu = 0 : Anz_ofa = 0 : Anz_pa = 0 : Anz_km = 0
+            TotalAnimations = 0 : TotalWarnings = 0
+            GetSkeletonBones(PathToSkeletonM & "skeleton.hkx", nBones, SkelName)
+            currBones = nBones
+
+            ' the character and its mods: Data\meshes\actors\character\animations\<mod>\FNIS_<mod>_List.txt
+            MyBO = 0
+            BO_List(MyBO) = "character"
+            MyDefaultAE = "IdleForceDefaultState"
+            MyAOUnequip = "AnimObjectUnequip"
+            For Each ModName As String In Read_Directory(PathToAnimation, "")
+                ListFile = PathToAnimation & ModName & "\" & Replace(FNISBehaviorName, "*_Behavior.hkx", ModName & "_List.txt")
+                If Not .FileExists(ListFile) Then Continue For
+                AnzMod += 1
+                MyMod(AnzMod) = ModName
+                firstAnim = AnzAnim
+                LogOutput(tMsgu(2) & " " & ModName, True, False)
+                ReadAnimationFile(ListFile, AnzMod)
+                LogOutput(" " & MyModVers(AnzMod) & " ...", True, True)
+                CALcalc(2, ModName, AnzAnim - firstAnim, CALanimPerType)
+            Next
+            AnzModChar = AnzMod
+            FNISaa.AA_PostProcessing()
+            FNISaa.Patch_FNIS_aa_pex()
+            Read_CustomPreCheckFile()
+
+            ' The templates of FNIS_Templates.txt: first the default files, whose lines the
+            ' gender and PCEA files are made from, then the others, which also list the patch files.
+            Read_AllTemplates()
+            Generate_Templates(True)
+            If iArrDefaultM > 0 Then Read_AnimsInDefault(1, ArrDefaultM, iArrDefaultM, PathToAnimation, Nothing, Nothing)
+            If Get_Patch_ID(GENDERname) >= 0 AndAlso isPatch(Get_Patch_ID(GENDERname)) Then
+                Generate_GENDER_Default(False)
+                Generate_GENDER_Default(True)
+            End If
+            If Get_Patch_ID(PCEAName) >= 0 AndAlso isPatch(Get_Patch_ID(PCEAName)) Then
+                Generate_REA_PCEA_Default(PCEAName, False)
+                Generate_REA_PCEA_Default(PCEAName, True)
+            End If
+            Read_PatchAFNames()
+            Generate_Templates(False)
+            ErrString = ""
+            For t As Integer = 0 To nAllTemplates - 1
+                With AllTemplates(t)
+                    hkxcmd_Process(PathToTempLog, Replace(.OutputFile, ".hkx", ".xml"), PathToTempLog, .OutputFile)
+                    If Not My.Computer.FileSystem.FileExists(PathToTempLog & .OutputFile) Then ErrString &= .OutputFile & " " : Continue For
+                    My.Computer.FileSystem.MoveFile(PathToTempLog & .OutputFile, OriginalOrRedirectFolder(.OutputFolder) & .OutputFile, True)
+                End With
+            Next
+            If ErrString <> "" Then Err.Raise(2012)
+            LogOutput(Replace(Replace(Replace(tMsgu(11), "<1>", Str(AnzAnim + Anz_aa - Anz_sG - Anz_fuG)), "<2>", Str(AnzMod)), "<3>", ""), True)
+            TotalAnimations += AnzAnim
+            TotalWarnings += WarningCount
+            Anz_fu = 0 : Anz_ofa = 0 : Anz_pa = 0 : Anz_km = 0
+
+            Execute_BehavioredObjects()
+            If .FileExists(PathToMeshes & "animationsetdatasinglefile.txt") Then add_ASDSF_precache(PathToMeshes & "animationsetdatasinglefile.txt")
+        End With
+        CALcalc(3, "", 0, CALanimPerTypeTotal)
+        If TotalWarnings > 0 Then LogOutput(Str(TotalWarnings) & " " & tWarn(8) & ".", True)
+        FinishSub()
+        Store_Patches()
+        Exit Sub
+
+MyErrorHandler:
+        WriteError()
+        FinishSub()
+    End Sub
+
+    ' GenerateBehavior for the default templates of FNIS_Templates.txt (into ArrDefaultM and
+    ' ArrDefaultF), or for all others, each into temporary_logs\<output file>.xml.
+    Sub Generate_Templates(ByVal defaults As Boolean)
+        For t As Integer = 0 To nAllTemplates - 1
+            With AllTemplates(t)
+                If (.TemplateType = is_default) <> defaults Then Continue For
+                Dim xml As String = PathToTempLog & Replace(.OutputFile, ".hkx", ".xml")
+                If Not defaults Then
+                    GenerateBehavior(.TemplateFile, xml, .TemplateType, False, Nothing, Nothing)
+                ElseIf LCase(.TemplateFile) = LCase(DefaultMaleTemplateFile) Then
+                    GenerateBehavior(.TemplateFile, xml, .TemplateType, False, ArrDefaultM, iArrDefaultM)
+                Else
+                    GenerateBehavior(.TemplateFile, xml, .TemplateType, False, ArrDefaultF, iArrDefaultF)
+                End If
+            End With
+        Next
     End Sub
 
     Private Sub Button3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button3.Click
