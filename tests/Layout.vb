@@ -2,13 +2,14 @@ Imports System.IO
 Imports System.Windows.Forms
 
 ' The forms run in the test output folder, which is laid out as Data\tools\GenerateFNIS_for_Users
-' of a Data folder. Reset gives it a fresh copy of the data files that the build laid out in run\Data.
+' of a Data folder, so that their relative paths reach the files that Reset lays out around it.
 Module Layout
 
     Public ReadOnly ProgramFolder As String = AppDomain.CurrentDomain.BaseDirectory
     Public ReadOnly DataFolder As String = Path.GetFullPath(Path.Combine(ProgramFolder, "..", ".."))
-    ReadOnly BuiltTools As String = Path.GetFullPath(Path.Combine(DataFolder, "..", "..", "..", "run", "Data", "tools"))
+    ReadOnly Repository As String = Path.GetFullPath(Path.Combine(DataFolder, "..", "..", ".."))
 
+    ' A fresh Data folder: the data files that ship in the repository and the built hkxcmd.exe.
     Sub Reset()
         Directory.SetCurrentDirectory(ProgramFolder)
         For Each folder In {Path.Combine(DataFolder, "meshes"), Path.Combine(DataFolder, "scripts"), "languages", "templates", "temporary_logs"}
@@ -17,18 +18,21 @@ Module Layout
         For Each f In Directory.GetFiles(ProgramFolder, "*.txt")
             File.Delete(f)
         Next
-        For Each program In {"GenerateFNIS_for_Users", "GenerateFNIS_for_Modders"}
-            Dim source As String = Path.Combine(BuiltTools, program)
-            For Each f In Directory.GetFiles(source, "*", SearchOption.AllDirectories)
-                Dim name As String = f.Substring(source.Length + 1)
-                If name.EndsWith(".txt") Or name.StartsWith("templates") Or name = "hkxcmd.exe" Then
-                    Directory.CreateDirectory(Path.GetDirectoryName(Path.Combine(ProgramFolder, name)))
-                    File.Copy(f, Path.Combine(ProgramFolder, name), True)
-                End If
-            Next
-        Next
+        CopyFolder(Path.Combine(Repository, "001_GenerateFNISforModders", "data"), ProgramFolder)
+        CopyFolder(Path.Combine(Repository, "002_GenerateFNISforUsers", "data"), ProgramFolder)
+        CopyFolder(Path.Combine(Repository, "002_GenerateFNISforUsers", "meshes"), Path.Combine(DataFolder, "meshes"))
+        File.Copy(Path.Combine(Repository, "run", "Data", "tools", "GenerateFNIS_for_Users", "hkxcmd.exe"), "hkxcmd.exe", True)
         Directory.CreateDirectory("temporary_logs")
         Directory.CreateDirectory(Path.Combine(DataFolder, "meshes", "actors", "character", "animations"))
+        Directory.CreateDirectory(Path.Combine(DataFolder, "scripts"))
+    End Sub
+
+    Private Sub CopyFolder(source As String, target As String)
+        For Each f In Directory.GetFiles(source, "*", SearchOption.AllDirectories)
+            Dim copy As String = Path.Combine(target, f.Substring(source.Length + 1))
+            Directory.CreateDirectory(Path.GetDirectoryName(copy))
+            File.Copy(f, copy, True)
+        Next
     End Sub
 
     ' Writes a file below the Data folder, e.g. "meshes\actors\character\animations\A\FNIS_A_List.txt".

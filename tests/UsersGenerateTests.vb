@@ -1,0 +1,156 @@
+Imports System.IO
+Imports System.Windows.Forms
+Imports Xunit
+Imports GenerateFNISforUsers
+
+Public Class UsersGenerateTests
+
+    Const Animations As String = "meshes\actors\character\animations\"
+    Const Behaviors As String = "meshes\actors\character\behaviors\"
+
+    ' A mod's list below folder (character animations by default), with every .hkx it names.
+    Private Shared Sub WriteMod(name As String, lines As String(), Optional folder As String = Animations, Optional listName As String = "")
+        If listName = "" Then listName = "FNIS_" & name & "_List.txt"
+        WriteData(folder & name & "\" & listName, lines)
+        For Each word In String.Join(" ", lines).Split(" "c).Where(Function(w) w.EndsWith(".hkx"))
+            WriteData(folder & name & "\" & word, "hkx")
+        Next
+    End Sub
+
+    Private Shared Sub WriteTwoMods()
+        WriteMod("ModA", {"Version 1.0", "b -a ModAIdle a_idle.hkx", "s ModASeq a_seq1.hkx", "+ ModASeq2 a_seq2.hkx"})
+        WriteMod("ModB", {"Version 2.5", "fu -a ModBChair b_chair1.hkx", "+ ModBChair2 b_chair2.hkx", "+ -a ModBChair3 b_chair3.hkx", "pa -D3.5 ModBPaired b_paired.hkx"})
+    End Sub
+
+    ' Starts the form, clicks the buttons and returns the text box.
+    Private Shared Function Click(ParamArray buttons() As String) As String
+        Using form As New GenerateFNISUsers
+            form.Show()
+            For Each button In buttons
+                CType(form.Controls(button), Button).PerformClick()
+            Next
+            Return form.Controls("TextBox1").Text
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub CharacterModsGiveTheCharacterBehaviorFiles()
+        Reset()
+        WriteTwoMods()
+        Dim box As String = Click("Button1")
+        Assert.Contains("Reading ModA V1.0 ...", box)
+        Assert.Contains("Reading ModB V2.5 ...", box)
+        Assert.Contains(" 7 animations for  2 mods successfully included", box)
+        Dim mt As String = ReadData(Behaviors & "mt_behavior.hkx")
+        Assert.Contains("animation=""Animations\ModA\a_seq2.hkx""", mt)
+        Assert.Contains("event=""ModBChair3"" animation=""Animations\ModB\b_chair3.hkx""", mt)
+        Assert.Contains("event=""ModBPaired"" animation=""Animations\ModB\b_paired.hkx""", ReadData(Behaviors & "0_master.hkx"))
+        Assert.Contains("<hkcstring>Animations\ModA\a_idle.hkx</hkcstring>", ReadData("meshes\actors\character\characters\defaultmale.hkx"))
+    End Sub
+
+    <Fact>
+    Public Sub CreatureModRegeneratesTheCreatureFiles()
+        Reset()
+        WriteMod("WolfMod", {"b WolfIdle wolfidle.hkx", "b WolfEat wolfeat.hkx"}, "meshes\actors\canine\animations\", "FNIS_WolfMod_wolf_List.txt")
+        WriteData("meshes\actors\canine\behaviors\FNIS_WolfMod_wolf_Behavior.hkx", "hkx")
+        Dim box As String = Click("Button1")
+        Assert.Contains("Reading WolfMod", box)
+        Assert.Contains("event=""WolfEat"" animation=""Animations\WolfMod\wolfeat.hkx""", ReadData("meshes\actors\canine\behaviors\wolfbehavior.hkx"))
+        Assert.Contains("<hkcstring>Animations\WolfMod\wolfidle.hkx</hkcstring>", ReadData("meshes\actors\canine\characters\wolf_master.hkx"))
+    End Sub
+
+    <Fact>
+    Public Sub CheckedGenderAndPCEAGiveTheirDefaultFiles()
+        Reset()
+        WriteTwoMods()
+        WriteData(Animations & "female\mt_idle.hkx", "hkx")
+        File.WriteAllLines("MyPatches.txt", {"GENDER", "PCEA"})
+        Dim box As String = Click("Button1")
+        Assert.Contains(" 1 animations found in Animations\female", box)
+        Dim female As String = ReadData("meshes\actors\character\characters female\defaultfemale.hkx")
+        Assert.Contains("<hkcstring>animations\female\mt_idle.hkx</hkcstring>", female)
+        Assert.Contains("<hkcstring>Animations\mt_walkforward.hkx</hkcstring>", female)
+        Assert.True(File.Exists("temporary_logs\PCEAdefaultfemale.xml"))
+    End Sub
+
+    <Fact>
+    Public Sub InstalledPatchFolderAddsItsAnimations()
+        Reset()
+        WriteTwoMods()
+        WriteData(Animations & "FNISPatches\patch_idle.hkx", "hkx")
+        Click("Button1")
+        Assert.Contains("animation=""Animations\FNISPatches\patch_idle.hkx""", ReadData(Behaviors & "mt_behavior.hkx"))
+    End Sub
+
+    <Fact>
+    Public Sub AlternateAnimationSetsAreCountedAndWrittenToThePex()
+        Reset()
+        WriteMod("ModAA", {"Version 1.0", "AAprefix xyz", "AAset mtidle 1", "b ModAAIdle aa_idle.hkx"})
+        WriteData(Animations & "ModAA\xyz0_mt_idle.hkx", "hkx")
+        Click("Button1")
+        Assert.Contains("alternate=""1""", ReadData(Behaviors & "mt_behavior.hkx"))
+        Dim pex As Byte() = File.ReadAllBytes(Path.Combine(DataFolder, "scripts", "FNIS_aa2.pex"))
+        Assert.Equal("xyz", Text.Encoding.ASCII.GetString(pex, 388, 3))
+        Assert.Equal("01", Text.Encoding.ASCII.GetString(pex, 617, 2))
+        Assert.Equal("001", Text.Encoding.ASCII.GetString(pex, 621, 3))
+    End Sub
+
+    <Fact>
+    Public Sub PreCacheGetsTheGenderAndCustomEntries()
+        Reset()
+        WriteTwoMods()
+        WriteData(Animations & "female\mt_idle.hkx", "hkx")
+        File.WriteAllLines("MyPatches.txt", {"GENDER"})
+        ' 1039225057 is the file checksum of "mt_idle".
+        File.AppendAllLines("CustomPreCacheFiles.txt", {"ModA", "1234567", "1039225057", "555", "1", "999"})
+        Dim asdsf As String = WriteData("meshes\animationsetdatasinglefile.txt", "_MTSolo.txt", "V3", "1", "anyline", "0", "0", "1", "1234567", "1039225057", "7891816", "EndOfFirstPart", "V3", "0", "0", "0", "0")
+        Click("Button1")
+        Dim lines As String() = File.ReadAllLines(asdsf)
+        Assert.Equal({"3", "1234567", "1039225057", "7891816", "3729484155", "1039225057", "7891816", "555", "999", "7891816", "EndOfFirstPart"}, lines.Skip(6).Take(11))
+    End Sub
+
+    <Fact>
+    Public Sub RedirectedInstantRunWritesBelowTheRedirectFolderAndKeepsTheOriginals()
+        Reset()
+        WriteTwoMods()
+        Dim original As String = WriteData(Behaviors & "mt_behavior.hkx", "original")
+        Dim redirect As String = Path.Combine(DataFolder, "redirected")
+        Directory.CreateDirectory(redirect)
+        Assert.Equal(0, RunProgram("GenerateFNISforUsers.exe", "RedirectFiles=" & redirect, "InstantExecute=1"))
+        Assert.Equal("original" & vbLf, File.ReadAllText(original))
+        Assert.Contains("Animations\ModB\b_chair1.hkx", File.ReadAllText(Path.Combine(redirect, "meshes/actors/character/behaviors/mt_behavior.hkx")))
+    End Sub
+
+    <Fact>
+    Public Sub FNISiniPSCDKeepsThePSCDSection()
+        Reset()
+        WriteTwoMods()
+        WriteData("FNIS.ini", "' settings", "PSCD=1")
+        Click("Button1")
+        Assert.Contains("id=""PSCD""", ReadData(Behaviors & "mt_behavior.hkx"))
+    End Sub
+
+    <Fact>
+    Public Sub ConsistenceCheckReportsSharedEventsAndMissingFiles()
+        Reset()
+        WriteTwoMods()
+        WriteMod("ModC", {"b ModAIdle c_idle.hkx", "b ModCIdle c_gone.hkx"})
+        File.Delete(Path.Combine(DataFolder, Animations.Replace("\", "/") & "ModC/c_gone.hkx"))
+        Dim box As String = Click("Button1", "Button2")
+        Assert.Contains("Animation event ModAIdle (character) used twice: mods ModA and ModC", box)
+        Assert.Contains("Animation file c_gone.hkx (character) of mod ModC is missing", box)
+        Assert.Contains("Consistence check:  2 problem(s) found.", box)
+    End Sub
+
+    <Theory>
+    <InlineData("b -a", "ERROR(2011): Wrong line in Animation List  2 (")>
+    <InlineData("PatchAnimationFiles.txt", "ERROR(2001): PatchAnimationFiles.txt does not exist")>
+    Public Sub ErrorsAreReported(lineOrMissing As String, message As String)
+        Reset()
+        WriteTwoMods()
+        If File.Exists(lineOrMissing) Then File.Delete(lineOrMissing) Else WriteMod("ModBad", {"Version 1.0", lineOrMissing})
+        Assert.Contains(message, Click("Button1"))
+        Assert.Contains(message, ReadLog())
+    End Sub
+
+End Class
