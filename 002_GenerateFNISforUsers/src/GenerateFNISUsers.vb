@@ -121,7 +121,7 @@ LoadError:
             MyDefaultAE = "IdleForceDefaultState"
             MyAOUnequip = "AnimObjectUnequip"
             For Each ModName As String In Read_Directory(PathToAnimation, "")
-                ListFile = PathToAnimation & ModName & "\" & Replace(FNISBehaviorName, "*_Behavior.hkx", ModName & "_List.txt")
+                ListFile = PathToAnimation & ModName & "\FNIS_" & ModName & "_List.txt"
                 If Not .FileExists(ListFile) Then Continue For
                 AnzMod += 1
                 MyMod(AnzMod) = ModName
