@@ -113,12 +113,17 @@ Public Class UsersGenerateTests
     Public Sub RedirectedInstantRunWritesBelowTheRedirectFolderAndKeepsTheOriginals()
         Reset()
         WriteTwoMods()
-        Dim original As String = WriteData(Behaviors & "mt_behavior.hkx", "original")
+        WriteMod("WolfMod", {"b WolfIdle wolfidle.hkx"}, "meshes\actors\canine\animations\", "FNIS_WolfMod_wolf_List.txt")
+        WriteData("meshes\actors\canine\behaviors\FNIS_WolfMod_wolf_Behavior.hkx", "hkx")
+        Dim originals As String() = {WriteData(Behaviors & "mt_behavior.hkx", "original"), WriteData("meshes\actors\canine\characters\wolf_master.hkx", "original")}
         Dim redirect As String = Path.Combine(DataFolder, "redirected")
         Directory.CreateDirectory(redirect)
-        Assert.Equal(0, RunProgram("GenerateFNISforUsers.exe", "RedirectFiles=" & redirect, "InstantExecute=1"))
-        Assert.Equal("original" & vbLf, File.ReadAllText(original))
+        For Each run In {1, 2}                                          ' the second run replaces the first one's files
+            Assert.Equal(0, RunProgram("GenerateFNISforUsers.exe", "RedirectFiles=" & redirect, "InstantExecute=1"))
+        Next
+        Assert.All(originals, Sub(original) Assert.Equal("original" & vbLf, File.ReadAllText(original)))
         Assert.Contains("Animations\ModB\b_chair1.hkx", File.ReadAllText(Path.Combine(redirect, "meshes/actors/character/behaviors/mt_behavior.hkx")))
+        Assert.Contains("Animations\WolfMod\wolfidle.hkx", File.ReadAllText(Path.Combine(redirect, "meshes/actors/canine/characters/wolf_master.hkx")))
     End Sub
 
     <Fact>

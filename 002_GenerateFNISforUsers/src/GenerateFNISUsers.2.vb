@@ -611,13 +611,13 @@ Partial Public Class GenerateFNISUsers
                             If Not isHandleDefaultFiles Then
                                 Read_AnimsInDefault(3, ArrDefaultF, iArrDefaultF, BehaviorTemplate1 & "animations\", Nothing, Nothing)
                             End If
-                            If .FileExists(DefaultMasterF & DefaultMasterXML.ToUpperInvariant) Then
+                            If .FileExists(DefaultMasterF & DefaultMasterXML.ToUpperInvariant) And Not isFILE_REDIR Then
                                 .DeleteFile(DefaultMasterF & DefaultMasterXML.ToUpperInvariant)
                             End If
                             hkxcmd_Process("temporary_logs\", DefaultXML, "temporary_logs\", DefaultMasterXML, False)
                             .CopyFile("DebugData.txt", "temporary_logs\DebugData.txt", True)
                             If .FileExists(("temporary_logs\" & DefaultMasterXML).ToUpperInvariant) Then
-                                .MoveFile("temporary_logs\" & DefaultMasterXML, OriginalOrRedirectFolder(DefaultMasterF) & DefaultMasterXML)
+                                .MoveFile("temporary_logs\" & DefaultMasterXML, OriginalOrRedirectFolder(DefaultMasterF) & DefaultMasterXML, True)
                             Else
                                 ErrString &= DefaultMasterXML & " "
                             End If
