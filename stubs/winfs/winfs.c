@@ -71,22 +71,13 @@ static const char *map(const char *p, char *out)
 #define ONE(ret, name, params, args) \
 	ret name params { REAL(name); char b[PATH_MAX]; path = map(path, b); return real_##name args; }
 
-int open(const char *path, int flags, ...)
-{
-	REAL(open);
-	char b[PATH_MAX];
-	mode_t mode = 0;
-	if (flags & (O_CREAT | O_TMPFILE)) { va_list ap; va_start(ap, flags); mode = va_arg(ap, mode_t); va_end(ap); }
-	return real_open(map(path, b), flags, mode);
-}
-int open64(const char *path, int flags, ...)
-{
-	REAL(open64);
-	char b[PATH_MAX];
-	mode_t mode = 0;
-	if (flags & (O_CREAT | O_TMPFILE)) { va_list ap; va_start(ap, flags); mode = va_arg(ap, mode_t); va_end(ap); }
-	return real_open64(map(path, b), flags, mode);
-}
+/* open and open64 take a mode only when they create a file. */
+#define OPEN(name) \
+	int name(const char *path, int flags, ...) { REAL(name); char b[PATH_MAX]; mode_t mode = 0; \
+		if (flags & (O_CREAT | O_TMPFILE)) { va_list ap; va_start(ap, flags); mode = va_arg(ap, mode_t); va_end(ap); } \
+		return real_##name(map(path, b), flags, mode); }
+OPEN(open)
+OPEN(open64)
 ONE(FILE *, fopen, (const char *path, const char *m), (path, m))
 ONE(FILE *, fopen64, (const char *path, const char *m), (path, m))
 ONE(int, stat, (const char *path, struct stat *s), (path, s))
