@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Runtime.InteropServices
 Imports System.Windows.Forms
 
 ' The forms run in the test output folder, which is laid out as Data\tools\GenerateFNIS_for_Users
@@ -53,6 +54,22 @@ Module Layout
             Return p.ExitCode
         End Using
     End Function
+
+    <DllImport("__Internal")>
+    Private Function mono_runtime_set_main_args(argc As Integer, <MarshalAs(UnmanagedType.LPArray, ArraySubType:=UnmanagedType.LPStr)> argv As String()) As Integer
+    End Function
+    ReadOnly TestArgs As String() = Environment.GetCommandLineArgs()
+
+    ' Runs action while this process's command line (which Load reads) is the program's with args.
+    Sub WithCommandLine(action As Action, ParamArray args() As String)
+        Dim argv As String() = {TestArgs(0)}.Concat(args).ToArray()
+        mono_runtime_set_main_args(argv.Length, argv)
+        Try
+            action()
+        Finally
+            mono_runtime_set_main_args(TestArgs.Length, TestArgs)
+        End Try
+    End Sub
 
     Function ReadLog() As String
         Return File.ReadAllText("temporary_logs/GenerateFNIS_LogFile.txt")

@@ -19,7 +19,7 @@ Public Class ModdersTests
     End Function
 
     <Fact>
-    Public Sub StartShowsVersionLanguagesAndTextsOfTheEdition()
+    Public Sub StartShowsVersionLanguagesTextsOfTheEditionAndAMissingList()
         Reset()
         Using form As New GenerateFNISModders
             form.Show()
@@ -31,10 +31,14 @@ Public Class ModdersTests
             Assert.StartsWith("Generate FNIS Behavior file for Modders V7.5 (Skyrim 32bit)", Control(form, "TextBox1").Text)
         End Using
         File.Delete("PatchList.txt")
-        Using form As New GenerateFNISModders
-            form.Show()
-            Assert.Equal("GenerateFNISforModders V7.5 (Skyrim SE 64bit)", form.Text)
-        End Using
+        Dim missing As String = Path.Combine(DataFolder, "FNIS_Missing_List.txt")
+        WithCommandLine(Sub()
+                            Using form As New GenerateFNISModders
+                                form.Show()
+                                Assert.Equal("GenerateFNISforModders V7.5 (Skyrim SE 64bit)", form.Text)
+                                Assert.EndsWith("File doesn't exist: " & missing & "<<" & vbCrLf, Control(form, "TextBox1").Text)
+                            End Using
+                        End Sub, missing)
     End Sub
 
     <Fact>

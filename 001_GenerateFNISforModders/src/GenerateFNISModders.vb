@@ -27,6 +27,7 @@ Public Class GenerateFNISModders
         GeneratorName = "GenerateFNISforModders"
         Dim aarg() As String = System.Environment.GetCommandLineArgs()
         Dim aargLen As Integer = aarg.Length
+        Dim MissingFile As String = ""                          ' warned of once the language texts are in place
         ' Accepts the list file plus an optional "warningignore" argument, in any letter case.
         If aargLen >= 2 And aargLen <= 3 Then
             If aargLen = 3 AndAlso LCase(aarg(2)) = "warningignore" Then
@@ -36,7 +37,7 @@ Public Class GenerateFNISModders
             ' A missing file clears CommandLineFile, so Load does not start Main and the tool
             ' waits for the button.
             If Not My.Computer.FileSystem.FileExists((CommandLineFile)) Then
-                WriteWarning("File doesn't exist: " & CommandLineFile)
+                MissingFile = CommandLineFile
                 CommandLineFile = ""
             Else
                 ChDir(Path.GetDirectoryName(CommandLineFile))
@@ -93,6 +94,7 @@ Public Class GenerateFNISModders
         Text = Text & " " & FNISVersionText
         Get_LanguageFiles(LanguageBox)
         TextBox1.Text = Replace(TextBox1.Text, "<v>", FNISVersionText)
+        If MissingFile <> "" Then WriteWarning("File doesn't exist: " & MissingFile)
 
         ' The Else branch above has already set the 32bit name and converter parameters, so only
         ' the number needs correcting.
