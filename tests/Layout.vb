@@ -13,9 +13,10 @@ Module Layout
     ' A fresh Data folder: the data files that ship in the repository and the built hkxcmd.exe.
     Sub Reset()
         Directory.SetCurrentDirectory(ProgramFolder)
-        For Each folder In {Path.Combine(DataFolder, "meshes"), Path.Combine(DataFolder, "scripts"), "languages", "templates", "temporary_logs"}
+        For Each folder In {Path.Combine(DataFolder, "meshes"), Path.Combine(DataFolder, "scripts"), Path.Combine(DataFolder, "redirected"), "languages", "templates", "temporary_logs"}
             If Directory.Exists(folder) Then Directory.Delete(folder, True)
         Next
+        File.Delete(Path.Combine(DataFolder, "FNIS.ini"))
         For Each f In Directory.GetFiles(ProgramFolder, "*.txt")
             File.Delete(f)
         Next

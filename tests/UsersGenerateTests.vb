@@ -127,10 +127,25 @@ Public Class UsersGenerateTests
     End Sub
 
     <Fact>
+    Public Sub TicksCheckTheModsHkxFilesAndRedirectOnlyToAGivenFolder()
+        Reset()
+        WriteTwoMods()
+        File.WriteAllLines("MyPatches.txt", {"HKX_COMPAT", "FILE_REDIR"})           ' no folder given: nothing redirected
+        Assert.Equal(0, RunProgram("GenerateFNISforUsers.exe", "InstantExecute=1"))
+        Assert.Equal(7, ReadLog().Split({"not Skyrim compatible"}, StringSplitOptions.None).Length - 1)
+        Assert.True(File.Exists(Path.Combine(DataFolder, "meshes/actors/character/behaviors/mt_behavior.hkx")))
+        WriteData("FNIS.ini", "RedirectFiles=" & Path.Combine(DataFolder, "redirected"))
+        File.WriteAllLines("MyPatches.txt", {"FILE_REDIR"})
+        Assert.Equal(0, RunProgram("GenerateFNISforUsers.exe", "InstantExecute=1"))
+        Assert.DoesNotContain("not Skyrim compatible", ReadLog())
+        Assert.True(File.Exists(Path.Combine(DataFolder, "redirected/meshes/actors/character/behaviors/mt_behavior.hkx")))
+    End Sub
+
+    <Fact>
     Public Sub FNISiniPSCDKeepsThePSCDSection()
         Reset()
         WriteTwoMods()
-        WriteData("FNIS.ini", "' settings", "PSCD=1")
+        WriteData("FNIS.ini", "' settings", "PSCD=1 ' a comment after the value")
         Click("Button1")
         Assert.Contains("id=""PSCD""", ReadData(Behaviors & "mt_behavior.hkx"))
     End Sub

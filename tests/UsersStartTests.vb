@@ -21,7 +21,7 @@ Public Class UsersStartTests
         Using form As New GenerateFNISUsers
             form.Show()
             Dim list = Patches(form)
-            Assert.Equal(5, list.Items.Count)                       ' PSCD is hidden, SKELETON no patch
+            Assert.Equal(4, list.Items.Count)                       ' PSCD is hidden, SKELETON no patch
             Assert.Equal({"PCEA - Player Exclusive Animations"}, list.CheckedItems.Cast(Of String)())
             Assert.Equal("german", CType(form.Controls("LanguageBox"), ComboBox).SelectedItem)
             Assert.Equal("Aktualisieren", form.Controls("Button1").Text)
@@ -35,7 +35,7 @@ Public Class UsersStartTests
         Using form As New GenerateFNISUsers
             form.Show()
             Patches(form).SetItemChecked(0, True)                   ' GENDER
-            Patches(form).SetItemChecked(4, True)                   ' FILE_REDIR is never stored
+            Patches(form).SetItemChecked(3, True)                   ' FILE_REDIR is never stored
             CType(form.Controls("LanguageBox"), ComboBox).SelectedItem = "german"
             CType(form.Controls("Button4"), Button).PerformClick()
         End Using

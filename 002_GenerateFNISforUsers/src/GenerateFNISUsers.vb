@@ -97,6 +97,11 @@ LoadError:
 
             AnimListFile = ""
             Initialize_Globals()
+            ' The HKX_COMPAT tick checks the hkx files; the FILE_REDIR tick redirects when FNIS.ini or
+            ' the command line gives a folder. RedirectFiles= on the command line redirects without it.
+            Static isCmdLineRedirect As Boolean = isFILE_REDIR
+            isHKX_COMPAT = Get_Patch_ID(HKX_COMPATname) >= 0 AndAlso isPatch(Get_Patch_ID(HKX_COMPATname))
+            isFILE_REDIR = isCmdLineRedirect Or (Get_Patch_ID(FILE_REDIRname) >= 0 AndAlso isPatch(Get_Patch_ID(FILE_REDIRname)) AndAlso INI.FILE_REDIR_Root <> "")
             FNISaa.AAInitialize()
             AEList = New List(Of AEcc)
             AnimFileList = New List(Of AnimFilecc)
@@ -353,7 +358,7 @@ MyErrorHandler:
             ' ignored.
             Line = Trim(Replace(Line, vbTab, ""))
             Dim k As Integer = InStr(Line, "'")
-            If k > 0 Then Line = Strings.Left(Line, k - 1)
+            If k > 0 Then Line = Trim(Strings.Left(Line, k - 1))
             If InStr(Line, "=") > 0 Then GetStartParameter(Line, True)
         Next
 
@@ -376,8 +381,8 @@ MyErrorHandler:
                     If PatchID(i) = "PSCD" Then isPatch(i) = INI.isPSCD
                 Next
             ElseIf LCase(arr(0)) = "redirectfiles" Then
-                ' FILE_REDIR is switched on only from the command line. The ini file only supplies
-                ' the folder.
+                ' The command line switches FILE_REDIR on. The ini file only supplies the folder,
+                ' which the FILE_REDIR tick uses (Main).
                 If Not isIniParam Then
                     isFILE_REDIR = True
                 End If
