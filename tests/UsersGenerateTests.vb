@@ -95,18 +95,26 @@ Public Class UsersGenerateTests
         Assert.Equal("001", Text.Encoding.ASCII.GetString(pex, 621, 3))
     End Sub
 
+    ' A pre-cache file with one entry that a custom entry of ModA refers to; returns its path.
+    Private Shared Function WritePreCache() As String
+        ' 1039225057 is the file checksum of "mt_idle".
+        File.AppendAllLines("CustomPreCacheFiles.txt", {"ModA", "1234567", "1039225057", "555", "1", "999"})
+        Return WriteData("meshes\animationsetdatasinglefile.txt", "_MTSolo.txt", "V3", "1", "anyline", "0", "0", "1", "1234567", "1039225057", "7891816", "EndOfFirstPart", "V3", "0", "0", "0", "0")
+    End Function
+
     <Fact>
-    Public Sub PreCacheGetsTheGenderAndCustomEntries()
+    Public Sub PreCacheGetsTheGenderAndCustomEntriesOnce()
         Reset()
         WriteTwoMods()
         WriteData(Animations & "female\mt_idle.hkx", "hkx")
         File.WriteAllLines("MyPatches.txt", {"GENDER"})
-        ' 1039225057 is the file checksum of "mt_idle".
-        File.AppendAllLines("CustomPreCacheFiles.txt", {"ModA", "1234567", "1039225057", "555", "1", "999"})
-        Dim asdsf As String = WriteData("meshes\animationsetdatasinglefile.txt", "_MTSolo.txt", "V3", "1", "anyline", "0", "0", "1", "1234567", "1039225057", "7891816", "EndOfFirstPart", "V3", "0", "0", "0", "0")
+        Dim asdsf As String = WritePreCache()
         Click("Button1")
         Dim lines As String() = File.ReadAllLines(asdsf)
         Assert.Equal({"3", "1234567", "1039225057", "7891816", "3729484155", "1039225057", "7891816", "555", "999", "7891816", "EndOfFirstPart"}, lines.Skip(6).Take(11))
+        Dim firstRun As Byte() = File.ReadAllBytes(asdsf)
+        Click("Button1")                                                ' the added entries are references too
+        Assert.Equal(firstRun, File.ReadAllBytes(asdsf))
     End Sub
 
     <Fact>
@@ -116,12 +124,15 @@ Public Class UsersGenerateTests
         WriteMod("WolfMod", {"b WolfIdle wolfidle.hkx"}, "meshes\actors\canine\animations\", "FNIS_WolfMod_wolf_List.txt")
         WriteData("meshes\actors\canine\behaviors\FNIS_WolfMod_wolf_Behavior.hkx", "hkx")
         Dim originals As String() = {WriteData(Behaviors & "mt_behavior.hkx", "original"), WriteData("meshes\actors\canine\characters\wolf_master.hkx", "original")}
+        Dim asdsf As String = WritePreCache(), asdsfBytes As Byte() = File.ReadAllBytes(asdsf)
         Dim redirect As String = Path.Combine(DataFolder, "redirected")
         Directory.CreateDirectory(redirect)
         For Each run In {1, 2}                                          ' the second run replaces the first one's files
             Assert.Equal(0, RunProgram("GenerateFNISforUsers.exe", "RedirectFiles=" & redirect, "InstantExecute=1"))
         Next
         Assert.All(originals, Sub(original) Assert.Equal("original" & vbLf, File.ReadAllText(original)))
+        Assert.Equal(asdsfBytes, File.ReadAllBytes(asdsf))
+        Assert.Equal("2", File.ReadAllLines(Path.Combine(redirect, "meshes/animationsetdatasinglefile.txt"))(6))
         Assert.Contains("Animations\ModB\b_chair1.hkx", File.ReadAllText(Path.Combine(redirect, "meshes/actors/character/behaviors/mt_behavior.hkx")))
         Assert.Contains("Animations\WolfMod\wolfidle.hkx", File.ReadAllText(Path.Combine(redirect, "meshes/actors/canine/characters/wolf_master.hkx")))
     End Sub

@@ -79,6 +79,7 @@ Partial Public Class GenerateFNISUsers
 
         OUTSTREAM2 = outFI.Open(FileMode.Create, FileAccess.Write)
         outw2 = New StreamWriter(OUTSTREAM2)
+        outw2.NewLine = vbNewLine       ' Windows line ends under Mono too, as in the added entries' vbNewLine
         Using INSTREAM2 = inFI.Open(FileMode.Open, FileAccess.Read)
             Using inr = New StreamReader(INSTREAM2)
 
@@ -245,6 +246,9 @@ Partial Public Class GenerateFNISUsers
                                 End With
                             Next k
                         Next
+                        ' An entry whose two lines already stand in the block, or were added before, is not added again.
+                        FinalPrecacheFileList = FinalPrecacheFileList.Except(Enumerable.Range(0, nEntries).Select(Function(x) SortArray2(x * 3) & vbNewLine & SortArray2(x * 3 + 1))).ToList()
+                        j = FinalPrecacheFileList.Count
 
                         'Write the new number of pre-cache entries, the original entries and then the added ones
                         '

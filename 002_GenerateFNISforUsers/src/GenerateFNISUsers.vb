@@ -171,7 +171,11 @@ LoadError:
             Anz_fu = 0 : Anz_ofa = 0 : Anz_pa = 0 : Anz_km = 0
 
             Execute_BehavioredObjects()
-            If .FileExists(PathToMeshes & "animationsetdatasinglefile.txt") Then add_ASDSF_precache(PathToMeshes & "animationsetdatasinglefile.txt")
+            If .FileExists(PathToMeshes & "animationsetdatasinglefile.txt") Then
+                ' Redirected, the entries are added to a copy below the redirect folder.
+                If isFILE_REDIR Then .CopyFile(PathToMeshes & "animationsetdatasinglefile.txt", OriginalOrRedirectFolder(PathToMeshes) & "animationsetdatasinglefile.txt", True)
+                add_ASDSF_precache(OriginalOrRedirectFolder(PathToMeshes) & "animationsetdatasinglefile.txt")
+            End If
         End With
         CALcalc(3, "", 0, CALanimPerTypeTotal)
         If TotalWarnings > 0 Then LogOutput(Str(TotalWarnings) & " " & tWarn(8) & ".", True)
