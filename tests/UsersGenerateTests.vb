@@ -45,7 +45,16 @@ Public Class UsersGenerateTests
         Assert.Contains("animation=""Animations\ModA\a_seq2.hkx""", mt)
         Assert.Contains("event=""ModBChair3"" animation=""Animations\ModB\b_chair3.hkx""", mt)
         Assert.Contains("event=""ModBPaired"" animation=""Animations\ModB\b_paired.hkx""", ReadData(Behaviors & "0_master.hkx"))
-        Assert.Contains("<hkcstring>Animations\ModA\a_idle.hkx</hkcstring>", ReadData("meshes\actors\character\characters\defaultmale.hkx"))
+        Dim male As String = ReadData("meshes\actors\character\characters\defaultmale.hkx")
+        Assert.Contains("<hkcstring>Animations\ModA\a_idle.hkx</hkcstring>", male)
+        AssertCountedNames(male)
+        AssertCountedNames(ReadData("meshes\actors\character\characters female\defaultfemale.hkx"))
+    End Sub
+
+    ' The animationNames count equals the names written after it.
+    Private Shared Sub AssertCountedNames(file As String)
+        Dim count As String = Text.RegularExpressions.Regex.Match(file, "numelements=""(\d+)""").Groups(1).Value
+        Assert.Equal((file.Split({"<hkcstring>"}, StringSplitOptions.None).Length - 1).ToString(), count)
     End Sub
 
     <Fact>
@@ -56,7 +65,9 @@ Public Class UsersGenerateTests
         Dim box As String = Click("Button1")
         Assert.Contains("Reading WolfMod", box)
         Assert.Contains("event=""WolfEat"" animation=""Animations\WolfMod\wolfeat.hkx""", ReadData("meshes\actors\canine\behaviors\wolfbehavior.hkx"))
-        Assert.Contains("<hkcstring>Animations\WolfMod\wolfidle.hkx</hkcstring>", ReadData("meshes\actors\canine\characters\wolf_master.hkx"))
+        Dim master As String = ReadData("meshes\actors\canine\characters\wolf_master.hkx")
+        Assert.Contains("<hkcstring>Animations\WolfMod\wolfidle.hkx</hkcstring>", master)
+        AssertCountedNames(master)
     End Sub
 
     <Fact>
