@@ -58,9 +58,18 @@ Public Class ModdersTests
     Public Sub GenerateButtonWritesTheModBehaviorThroughTheConverter()
         Reset()
         Dim list As String = WriteModList()
+        ' An optimized sequence whose last member adds only the object new to it, and a furniture group.
+        File.AppendAllLines(list, {"so -o MyOpt1 myopt1.hkx ObjB ObjC ObjD", "+ -o MyOpt2 myopt2.hkx ObjB", "+ -o MyOpt3 myopt3.hkx ObjB ObjE", "fu -a MyFu1 myfu1.hkx", "+ MyFu2 myfu2.hkx", "+ -a MyFu3 myfu3.hkx"})
+        For Each animation In {"myopt1", "myopt2", "myopt3", "myfu1", "myfu2", "myfu3"}
+            WriteData("meshes\actors\character\animations\MyMod\" & animation & ".hkx", "hkx")
+        Next
         Using form As New GenerateFNISModders
             form.Show()
-            AnswerDialog(Sub() CType(Control(form, "Button1"), Button).PerformClick(), DialogResult.OK, list)
+            For Each run In {1, 2}                                      ' the second run counts as the first
+                AnswerDialog(Sub() CType(Control(form, "Button1"), Button).PerformClick(), DialogResult.OK, list)
+                Assert.Contains("  fu: 3  fuG: 1", ReadLog())
+            Next
+            Assert.Contains(" 7: s MyOpt3 myopt3.hkx options 1B0010 ObjE" & Environment.NewLine, ReadLog())
             Dim behavior As String = ReadData("meshes\actors\character\behaviors\FNIS_MyMod_Behavior.hkx")
             Assert.Contains("event=""MyIdle2"" animation=""Animations\MyMod\myidle2.hkx""", behavior)
             Assert.Contains("objectname=""MyObject""", behavior)

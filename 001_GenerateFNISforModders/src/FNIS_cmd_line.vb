@@ -124,7 +124,7 @@ Partial Public Class FNIScommon
                                 Err.Raise(2029)
                             Else
                                 If keyword = "MD" Then
-                                    If Check_MRD(True, AnzAnim - 1, New String() {words(1), words(2), words(3), words(4)}, iBehavior, "") Then
+                                    If nWords = 5 AndAlso Check_MRD(True, AnzAnim - 1, New String() {words(1), words(2), words(3), words(4)}, iBehavior, "") Then
                                         Continue For
                                     End If
                                 ElseIf keyword = "RD" Then
@@ -338,7 +338,7 @@ Partial Public Class FNIScommon
                             ' A trailing "/1" or "/2" marks the first or second copy and is
                             ' stripped: "Obj/2" becomes "Obj" with isFirst False. Any other
                             ' character after the "/" fails the line.
-                            If Mid(AOName, Len(AOName) - 1, 1) = "/" Then
+                            If Len(AOName) > 1 AndAlso Mid(AOName, Len(AOName) - 1, 1) = "/" Then
                                 If Right(AOName, 1) = "2" Then
                                     isFirst = False
                                 ElseIf Right(AOName, 1) <> "1" Then

@@ -128,7 +128,7 @@ Module FNISaa1
                 LogOutput("Wrong number of Alternate Animation groups (<1, > 10)", True, True)
                 Err.Raise(2011)
             End If
-            If iAAPrefix = 128 Then
+            If iAASet = 128 Then
                 LogOutput("Too many Alternate Animation groups overall (> 128)", True, True)
                 Err.Raise(2011)
             End If
@@ -167,12 +167,12 @@ Module FNISaa1
 
                 Dim fPath As String() = System.IO.Directory.GetFiles("..\..\meshes\actors\character\animations\" & MyMod(AnzMod), AAPrefix(AASet(iAASet).iPrefix) & Format(m, "") & "_*.hkx")
                 ' Every path is wrapped in "\" delimiters so that InStr below matches a whole file
-                ' name only. The paths are lowercased, so animFile matches only in lowercase.
+                ' name only. The paths are lowercased, and so is the name searched for.
                 Dim fLine As String = LCase("\" & Join(fPath, "\") & "\").Replace("/", "\")
                 For i = 0 To AAnAnim(AASet(iAASet).group) - 1
                     Dim animFile As String = AAPrefix(AASet(iAASet).iPrefix) & Format(m, "") & "_" & AAAnim(AAAnimIndex(AASet(iAASet).group) + i)
 
-                    If InStr(fLine, "\" & animFile & "\") > 0 Then
+                    If InStr(fLine, "\" & LCase(animFile) & "\") > 0 Then
                         ' Bit i of defPattern(m) marks animation i of the group as present in
                         ' folder m. A ULong shift count wraps at 64, so a group must hold fewer
                         ' than 64 animations.
@@ -255,7 +255,7 @@ Module FNISaa1
             For i = 0 To iAASet - 1
                 If AASet(i).group = AATrigger.group Then
                     If AASet(i).imod = AnzMod Then
-                        If mAAset > AASet(i).nGroups Then
+                        If mAAset >= AASet(i).nGroups Then
                             Err.Raise(2011)
                         End If
                         nAAsets = AASet(i).nGroups
@@ -404,7 +404,7 @@ Module FNISaa1
                         Order By AASetEntry.group, AASetEntry.iPrefix _
                         Select AASetEntry.iPrefix, AASetEntry.group, AASetEntry.nGroups
             Dim aaseq(AAmaxGroup) As Integer         'count of dir0, 1 ... per animation group
-            For i As Integer = 0 To AAmaxGroup - 1
+            For i As Integer = 0 To AAmaxGroup
                 aaseq(i) = 1
             Next
             Dim aaBhvr As ULong = isAAbehavior

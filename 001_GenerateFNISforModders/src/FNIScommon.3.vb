@@ -355,7 +355,7 @@ Partial Public Class FNIScommon
                 ElseIf Microsoft.VisualBasic.Left(Count1(CountIndex), 4) = "?mra" Then   'return the number of anims for the # MRD_variable
                     key = CInt(Mid(Count1(CountIndex), 5))
                     If key >= 0 And key < UBound(MRD_BO_nAnims) Then
-                        If MRD_BO_nMRD(key) > 0 Then c = 1
+                        If MRD_BO_nAnims(key) > 0 Then c = 1
                     Else
                         EvalExpression = -1
                         Exit Function
@@ -440,7 +440,7 @@ Partial Public Class FNIScommon
                     ' 1, 0, 1, 2 and returns 2.
                     AI2 = 0
                     AI = 0
-                    While AI2 <= AnzAnim
+                    While AI2 < AnzAnim
                         If AnimType(AI2) = "s" Then
                             ' F_option is a bitmask tested against each state's option bits.
                             If (AnimOption(AI2) And F_option) <> 0 Then

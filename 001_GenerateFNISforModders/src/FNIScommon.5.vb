@@ -242,16 +242,16 @@ getout:
                                             If AOList(firstAO(i) + n) = AOList(firstAO(i - 1) + k) Then AO_orig(n) = False
                                         Next
                                     End If
-                                    ' AO_new(0) ends True when any object is not carried on into
-                                    ' the next member, so this member needs ominus. A last member
-                                    ' with "st" keeps its objects.
-                                    AO_new(0) = True              ' compare with the next animation
+                                    ' AO_new(n) is True when object n is not carried on into the
+                                    ' next member. AO_new(0) then ends True when any is, so this
+                                    ' member needs ominus. A last member with "st" keeps its objects.
+                                    AO_new(n) = True              ' compare with the next animation
                                     If i <> lastIdx Then
                                         For k = 0 To nAO(i + 1) - 1
                                             If AOList(firstAO(i) + n) = AOList(firstAO(i + 1) + k) Then AO_new(n) = False
                                         Next
                                     ElseIf Has_Option(AnimOption(i), "st") Then
-                                        AO_new(0) = False
+                                        AO_new(n) = False
                                     End If
                                 Next
                                 For n = 1 To nAO(i) - 1
@@ -263,7 +263,7 @@ getout:
                                 ' A,B and current A,B,C leaves current as C.
                                 If Not notDone Then
                                     k = 0
-                                    For n = 0 To nAO(i)
+                                    For n = 0 To nAO(i) - 1
                                         If AO_orig(n) = True Then
                                             If n > k Then AOList(firstAO(i) + k) = AOList(firstAO(i) + n)
                                             k = k + 1

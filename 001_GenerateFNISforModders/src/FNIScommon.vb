@@ -145,6 +145,7 @@ Partial Public Class FNIScommon
         Anz_b = 0
         Anz_s = 0
         Anz_sG = 0
+        Anz_fu = 0
         Anz_fuG = 0
         Anz_aa = 0
         Anz_ch = 0

@@ -40,7 +40,7 @@ Public Class GenFNISModderForm
 	Private Const DontAskFile = "DontAskAgainForLink.txt"
 	Private Const DontAskText = "This file prevents being asked again, if you want a link on your desktop."
 
-	Private Const hkxConvert = "hkxcmd.exe convert -v:WIN32 * #"
+	Private Const hkxConvert = "hkxcmd.exe convert -v:WIN32 ""*"" ""#"""
 
 	Private BehaviorFile As Object
 	Private LogFile As Object
@@ -89,7 +89,7 @@ Public Class GenFNISModderForm
 			.FilterIndex = 1
 			.InitialDirectory = PathToAnimation
 			.Title = "Select FNIS Animation List of your mod"
-			.ShowDialog()
+			If .ShowDialog() <> DialogResult.OK Then .FileName = ""
 			Animlist = .FileName.ToString
 		End With
 		If Animlist = "" Then Exit Sub
@@ -155,7 +155,7 @@ Public Class GenFNISModderForm
 err_main:
 		WriteError()
 		FinishSub()
-		If My.Computer.FileSystem.FileExists(FName) Then BehaviorFile.close()
+		If My.Computer.FileSystem.FileExists(PathToTempLog & JName) Then BehaviorFile.close()
 
 	End Sub
 

@@ -182,9 +182,9 @@ Public Class GenerateFNISModders
                 .FilterIndex = 1
                 .InitialDirectory = "..\..\meshes\actors\character\animations\"
                 .Title = tMsgm(3)
-                .ShowDialog()
+                If .ShowDialog() <> DialogResult.OK Then .FileName = ""
                 AnimListFile = Replace(.FileName.ToString(), "/", "\")
-                If AnimListFile = "" Then Exit Sub
+                If AnimListFile = "" Then FinishSub() : Exit Sub
             End With
         Else
             AnimListFile = Replace(CommandLineFile, "/", "\")
