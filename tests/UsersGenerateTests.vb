@@ -89,19 +89,23 @@ Public Class UsersGenerateTests
         Reset()
         WriteTwoMods()
         WriteData(Animations & "FNISPatches\patch_idle.hkx", "hkx")
+        WriteData(Animations & "FNISPatches\patch_walk.hkx", "hkx")
+        File.AppendAllLines("PatchAnimationFiles.txt", {"* 1/4 FNISPatches patch_walk.hkx", "MD 1.0 0 0 5", "RD 1.0 90"})
         Click("Button1")
         Assert.Contains("animation=""Animations\FNISPatches\patch_idle.hkx""", ReadData(Behaviors & "mt_behavior.hkx"))
+        Assert.Contains("animation=""Animations\FNISPatches\patch_walk.hkx""", ReadData(Behaviors & "mt_behavior.hkx"))
     End Sub
 
     <Fact>
     Public Sub AlternateAnimationSetsAreCountedAndWrittenToThePex()
         Reset()
-        WriteMod("ModAA", {"Version 1.0", "AAprefix xyz", "AAset mtidle 1", "b ModAAIdle aa_idle.hkx"})
-        WriteData(Animations & "ModAA\xyz0_mt_idle.hkx", "hkx")
+        WriteMod("ModAA", {"Version 1.0", "AAprefix Xyz", "AAset mtidle 1", "b ModAAIdle aa_idle.hkx"})
+        WriteData(Animations & "ModAA\Xyz0_mt_idle.hkx", "hkx")
         Click("Button1")
+        Assert.Contains("AAgroup ModAA mtidle: 0:1/1", ReadLog())
         Assert.Contains("alternate=""1""", ReadData(Behaviors & "mt_behavior.hkx"))
         Dim pex As Byte() = File.ReadAllBytes(Path.Combine(DataFolder, "scripts", "FNIS_aa2.pex"))
-        Assert.Equal("xyz", Text.Encoding.ASCII.GetString(pex, 388, 3))
+        Assert.Equal("Xyz", Text.Encoding.ASCII.GetString(pex, 388, 3))
         Assert.Equal("01", Text.Encoding.ASCII.GetString(pex, 617, 2))
         Assert.Equal("001", Text.Encoding.ASCII.GetString(pex, 621, 3))
     End Sub

@@ -32,17 +32,24 @@ Public Class UsersStartTests
     Public Sub ExitKeepsPatchChoiceAndLanguageForTheNextStart()
         Reset()
         WriteLanguage("german")
+        Dim extras As String() = Enumerable.Range(1, 10).Select(Function(i) "EXTRA" & i).ToArray()
+        Dim list As List(Of String) = File.ReadAllLines("PatchList.txt").ToList()
+        list.InsertRange(list.Count - 1, extras.Select(Function(id) id & "#0##0#Extra " & id))     ' visible ones before the hidden PSCD
+        File.WriteAllLines("PatchList.txt", list)
         Using form As New GenerateFNISUsers
             form.Show()
             Patches(form).SetItemChecked(0, True)                   ' GENDER
             Patches(form).SetItemChecked(3, True)                   ' FILE_REDIR is never stored
+            For i = 4 To 13
+                Patches(form).SetItemChecked(i, True)
+            Next
             CType(form.Controls("LanguageBox"), ComboBox).SelectedItem = "german"
             CType(form.Controls("Button4"), Button).PerformClick()
         End Using
-        Assert.Equal({"Language:german", "GENDER"}, File.ReadAllLines("MyPatches.txt"))
+        Assert.Equal({"Language:german", "GENDER"}.Concat(extras), File.ReadAllLines("MyPatches.txt"))
         Using form As New GenerateFNISUsers
             form.Show()
-            Assert.Equal({"Gender Specific Animations"}, Patches(form).CheckedItems.Cast(Of String)())
+            Assert.Equal({"Gender Specific Animations"}.Concat(extras.Select(Function(id) "Extra " & id)), Patches(form).CheckedItems.Cast(Of String)())
             Assert.Equal("german", CType(form.Controls("LanguageBox"), ComboBox).SelectedItem)
         End Using
     End Sub

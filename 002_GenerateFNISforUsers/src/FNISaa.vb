@@ -185,13 +185,12 @@ Module FNISaa1
                     ' listed, e.g. "abc0_*.hkx" for subgroup 0.
                     Dim sb = Directory.GetFiles("..\..\meshes\actors\character\animations\" & MyMod(AnzMod), AAPrefix(AASet(iAASet).iPrefix) & Format(dir, "") & "_*.hkx")
                     ' Wrapping every path in backslashes lets the InStr below match only a whole
-                    ' file name. The listing is lowercased but the name searched for is not, so
-                    ' names containing capitals are never found.
+                    ' file name. The listing is lowercased, and so is the name searched for.
                     Dim sfiles = LCase("\" & Join(sb, "\") & "\").Replace("/", "\")
 
                     For i = 0 To AAnAnim(AASet(iAASet).group) - 1               ' for all animations in this group
                         Dim filename As String = AAPrefix(AASet(iAASet).iPrefix) & Format(dir, "") & "_" & AAAnim(AAAnimIndex(AASet(iAASet).group) + i)      ' = Axx_0_TurnLeft.hkx
-                        If InStr(sfiles, "\" & filename & "\") > 0 Then
+                        If InStr(sfiles, "\" & LCase(filename) & "\") > 0 Then
                             ' Each animation position in the group gets one bit of a ULong, so a
                             ' group needs at most 64 animations for the bits to stay distinct.
                             DefPat(dir) = DefPat(dir) Or (CULng(1) << i)                         ' set bit for animation & subgroup
@@ -279,7 +278,7 @@ Module FNISaa1
             While i <= iAASet - 1 ' find set index for the group
                 If AASet(i).group = aatrigger.group Then              ' search for group
                     If AASet(i).imod = AnzMod Then
-                        If ityp > AASet(i).nGroups Then Err.Raise(2011)  ' set index too high
+                        If ityp >= AASet(i).nGroups Then Err.Raise(2011)  ' set index too high
                         ngroups = AASet(i).nGroups
                     Else
                         aatrigger.setIndex += AASet(i).nGroups         ' add sets of other mods
@@ -429,7 +428,7 @@ Module FNISaa1
                      Order By AASetEntry.group, AASetEntry.iPrefix
                      Select AASetEntry.iPrefix, group = AASetEntry.group, nGroups = AASetEntry.nGroups
             Dim base(54) As Integer
-            For i = 0 To 53
+            For i = 0 To 54
                 base(i) = 1
             Next
             LogOutput("Creating file FNIS_aa.pex", False, True)

@@ -386,9 +386,7 @@ Partial Public Class FNIScommon
                 ElseIf Left(elem(j), 4) = "?mra" Then
                     v = CInt(Mid(elem(j), 5))
                     If v >= 0 And v < UBound(MRD_BO_nAnims) Then
-                        ' The test reads MRD_BO_nMRD, while the range check uses the bounds of
-                        ' MRD_BO_nAnims.
-                        If MRD_BO_nMRD(v) > 0 Then n = 1
+                        If MRD_BO_nAnims(v) > 0 Then n = 1
                     Else
                         Return -1
                     End If
@@ -463,7 +461,7 @@ Partial Public Class FNIScommon
                 ElseIf elem(j) = "state" Then 'get state block index corresponding with AI
                     v = 0
                     idx = 0
-                    While v <= AnzAnim
+                    While v < AnzAnim
                         If AnimType(v) = "s" Then
                             If AnimOption(v) And F_option Then
                                 'animation is a furniture animation (should be deselected)

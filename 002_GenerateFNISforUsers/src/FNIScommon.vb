@@ -62,7 +62,7 @@ Partial Module FNIScommon1
                     tmpA = Split(AnimFileAA(BlockIndex), Chr(92))
                     ' The last four characters are dropped, i.e. a dot and a three-letter
                     ' extension.
-                    tmp = Left(tmpA(UBound(tmpA)), Len(tmpA(UBound(tmpA))) - 4)
+                    If Len(tmpA(UBound(tmpA))) > 4 Then tmp = Left(tmpA(UBound(tmpA)), Len(tmpA(UBound(tmpA))) - 4)
                     If tmp = "" Then tmp = "ERROR_AAfileNotFound"
                 ElseIf Len(Modifier) > 1 Then
                     If Mid(Modifier, 2, 1) = "X" Then

@@ -484,6 +484,7 @@ Partial Module FNIScommon1
                             If Left(tempstringarray(1), 5) = "-aa?." Then
                                 If FNISaa.isAADataRead Then
                                     tempstring = Mid(tempstringarray(1), 6)
+                                    isAADefined = False
                                     For BlockCount = 0 To FNISaa.iAAGroup - 1
                                         If FNISaa.AAGroup(BlockCount) = tempstring Then
                                             WriteOutputLine = (FNISaa.AASetsPerGroup(BlockCount) > 0)

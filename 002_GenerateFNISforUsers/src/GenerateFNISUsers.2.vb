@@ -80,6 +80,7 @@ Partial Public Class GenerateFNISUsers
         OUTSTREAM2 = outFI.Open(FileMode.Create, FileAccess.Write)
         outw2 = New StreamWriter(OUTSTREAM2)
         outw2.NewLine = vbNewLine       ' Windows line ends under Mono too, as in the added entries' vbNewLine
+        Using outw2
         Using INSTREAM2 = inFI.Open(FileMode.Open, FileAccess.Read)
             Using inr = New StreamReader(INSTREAM2)
 
@@ -317,6 +318,7 @@ Partial Public Class GenerateFNISUsers
                     .MoveFile(outfile2, ASDSF_file)
                 End With
             End Using
+        End Using
         End Using
 
         If DebugOutput > 2 Then

@@ -479,11 +479,11 @@ Partial Public Class GenerateFNISUsers
                 FLINE1 = Strings.Left(FLINE1, npos - 1)
             End If
             FLINE1 = FLINE1.Replace(vbTab, " ")
-            FLINE1 = FLINE1.Replace("  ", " ")
+            FLINE1 = Trim(System.Text.RegularExpressions.Regex.Replace(FLINE1, " +", " "))
             If FLINE1 = "" Or FLINE1 = " " Then
             Else
                 OneLine = Split(FLINE1, " ")
-                If UBound(OneLine) < 3 Then
+                If UBound(OneLine) < 3 And Not (OneLine(0) = "RD" And UBound(OneLine) = 2) Then
                     ErrCode = 1
                     GoTo abort
                 End If
@@ -536,6 +536,7 @@ Partial Public Class GenerateFNISUsers
                     If PatchID = "*" Then ' accept all patches
                         PatchBOValid = True
                     ElseIf Strings.Left(PatchID, 1) = "*" Then  ' * followed by patch id - a test if patch is active or not
+                        PatchBOValid = False
                         For i = 0 To FNIScommon.PatchCount - 1
                             If FNIScommon.PatchID(i) = Mid(PatchID, 2) Then
                                 PatchBOValid = FNIScommon.isPatch(i)

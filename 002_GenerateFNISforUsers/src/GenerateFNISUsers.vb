@@ -325,7 +325,7 @@ MyErrorHandler:
     Sub Store_Patches()
 
         Dim j As Integer
-        Dim MyPatches(10) As String
+        Dim MyPatches(20) As String
         Dim ptr As Integer
         ' The file is deleted first, so when nothing is written, earlier choices are dropped.
         If My.Computer.FileSystem.FileExists("MyPatches.txt") Then My.Computer.FileSystem.DeleteFile("MyPatches.txt")
