@@ -20,9 +20,9 @@ Module Layout
         For Each f In Directory.GetFiles(ProgramFolder, "*.txt")
             File.Delete(f)
         Next
-        CopyFolder(Path.Combine(Repository, "001_GenerateFNISforModders", "data"), ProgramFolder)
-        CopyFolder(Path.Combine(Repository, "002_GenerateFNISforUsers", "data"), ProgramFolder)
-        CopyFolder(Path.Combine(Repository, "002_GenerateFNISforUsers", "meshes"), Path.Combine(DataFolder, "meshes"))
+        CopyFolder(Path.Combine(Repository, "GenerateFNISforModders", "data"), ProgramFolder)
+        CopyFolder(Path.Combine(Repository, "GenerateFNISforUsers", "data"), ProgramFolder)
+        CopyFolder(Path.Combine(Repository, "GenerateFNISforUsers", "meshes"), Path.Combine(DataFolder, "meshes"))
         File.Copy(Path.Combine(Repository, "run", "Data", "tools", "GenerateFNIS_for_Users", "hkxcmd.exe"), "hkxcmd.exe", True)
         Directory.CreateDirectory("temporary_logs")
         Directory.CreateDirectory(Path.Combine(DataFolder, "meshes", "actors", "character", "animations"))
