@@ -1,634 +1,573 @@
+Option Explicit On
+Option Strict Off
+
+Imports System.Windows
 Imports System.IO
 Imports System.ServiceProcess
-Imports System.Text.RegularExpressions
+
 
 Partial Module FNIScommon1
 
-    Partial Public Class FNIScommon
-        Public Shared Function EvalModifier(ByVal Modifier As String, ByVal BlockIndex As Integer, ByVal OuterIndex As Integer, ByVal BlockType As String, ByVal CurrentLine As Integer, ByVal BehaviorType As Integer) As String
 
-            Dim dbgStop As Integer
+    Partial  Class FNIScommon
 
-            If DebugOutput > 3 Then
-                If WriteDebug("EvalModifier", 1, "Modifier: " + Modifier + " Blockindex:" + Str(BlockIndex) + " Outerindex:" + Str(OuterIndex) + " BlockType: " + BlockType, "") Then dbgStop = 0
+        ''' <summary>
+        ''' AEList and AnimFileList are not created here. Initialize_Globals only creates
+        ''' MRD_DataListONE, so these stay Nothing until assigned elsewhere.
+        ''' </summary>
+        Public Shared AEList As List(Of AEcc)
+        Public Shared AnimFileList As List(Of AnimFilecc)
+        Public Shared MRD_DataListONE As List(Of MRD_Data)
+        Public Shared MRD_DataListALL As List(Of MRD_Data)
+        Public Shared MRD_LastAnim As Integer
+        Public Shared MRD_LastTime As Single
+        Public Shared MRD_LastTimeS As String
+        Public Shared MRD_LastIsMD As Boolean
+
+        Public Shared INI As INI_Data
+        Public Shared DebugIndent As Integer = 0
+
+        Public Const MAXANIMALL As Integer = 10000
+        Public Const MAXDEFAULT As Integer = 16000
+        Public Const isXXL As Boolean = False
+
+
+        Public Shared SkyrimEdition As Integer
+        Public Shared DebugOutput As Integer
+        Public Shared DebugDataRead As Boolean
+        Public Const DebugDataFile As String = "..\GenerateFNIS_for_Users\DebugData.txt"
+        Public Shared InputLineDeb As Integer
+        Public Shared OutputLineDeb As Integer
+        Public Shared FromTemplate As Integer
+        Public Shared ToTemplate As Integer
+        Public Shared PreCache As Integer
+        Public Shared TestGeneration As Short
+
+        Public Const MAXANIM As Integer = 2000
+        Public Const MAXMODS As Integer = 200
+        Public Const MAXBLOCKLEN As Integer = 600
+        Public Const MAXPATCHES As Integer = 20
+        Public Const MAXANIMVARS As Integer = 1000
+
+        ''' <summary>
+        ''' These paths are relative to the working directory, which must be the GFUDir folder. From
+        ''' data\tools\GenerateFNIS_for_Users, "..\..\" reaches data, and
+        ''' "..\GenerateFNIS_for_Users\" leads back into the same folder.
+        ''' </summary>
+        Public Const PathToMeshes As String = "..\..\meshes\"
+        Public Const PathToActors As String = "..\..\meshes\actors\"
+        Public Const PathToCharacter As String = "..\..\meshes\actors\character\"
+        Public Const PathToBehavior As String = "..\..\meshes\actors\character\behaviors\"
+        Public Const PathToMale As String = "..\..\meshes\actors\character\characters\"
+        Public Const PathToFemale As String = "..\..\meshes\actors\character\characters female\"
+        Public Const PathToAnimation As String = "..\..\meshes\actors\character\animations\"
+        Public Const PathToSkeletonF As String = "..\..\meshes\actors\character\character assets female\"
+        Public Const PathToSkeletonM As String = "..\..\meshes\actors\character\character assets\"
+        Public Const PathToTemplate As String = "templates\"
+        Public Const PathToTempLog As String = "temporary_logs\"
+        Public Const PathToFNISforUsers As String = "..\GenerateFNIS_for_Users\"
+        Public Const PathToLanguages As String = "..\GenerateFNIS_for_Users\languages\"
+        Public Const PathToScripts As String = "..\..\scripts\"
+
+
+        Public Const GFUDir As String = "\data\tools\GenerateFNIS_for_Users"
+
+        Public Const FNISTemplateFile As String = "templates\FNIS_Behavior_Template.txt"
+        Public Const DefaultMaleTemplateFile As String = "templates\defaultmale_Template.txt"
+        Public Const DefaultFeMaleTemplateFile As String = "templates\defaultfemale_Template.txt"
+        Public Const FNISUserLog As String = "temporary_logs\GenerateFNIS_LogFile.txt"
+        Public Const DummyStartFile As String = "temporary_logs\DummyStart.txt"
+        Public Const FNISListCollect As String = "temporary_logs\FNISListCollect.txt"
+        Public Shared CALfile As StreamWriter
+        Public Shared isCALfileOpen As Boolean
+        Public Shared CALisFNISmod As Boolean
+        Public Shared CALcountPatch As Single
+        Public Shared CALcountAA As Integer
+        Public Shared CALcountEmptyMod As Single
+        Public Shared CALcountSAMod As Integer
+        Public Shared CALcountTotal As Single
+
+        Public Shared CALmagmtAA As Integer
+        Public Shared CALmagcastmtAA As Integer
+        Public Const CALx_magmt As Integer = 16
+        Public Const CALx_magcastmt As Integer = 17
+        ''' <summary>
+        ''' The CALx constants are indexes into CALType and CALCTDc, for example CALxofa = 9 -&gt;
+        ''' "ofa" and CALxxsplus = 15 -&gt; "s+". Inserting or reordering an entry there shifts
+        ''' every index after it.
+        ''' </summary>
+        Public Const CALxb As Integer = 0
+        Public Const CALxs As Integer = 1
+        Public Const CALxso As Integer = 2
+        Public Const CALxofa As Integer = 9
+        Public Const CALxaa As Integer = 10
+        Public Const CALxaa_clip As Integer = 11
+        Public Const CALxxmd As Integer = 12
+        Public Const CALxxav As Integer = 13
+        Public Const CALxxavopt As Integer = 14
+        Public Const CALxxsplus As Integer = 15
+        ''' <summary>
+        ''' A VB array declared with (N) has N + 1 elements, so this one has indexes 0 to 16, which
+        ''' is CALx_magmt.
+        ''' </summary>
+        Public Shared CALanimPerType(CALx_magmt) As Integer
+        Public Shared CALanimPerTypeTotal(CALx_magmt) As Integer
+        ''' <summary>
+        ''' CALType and CALCTDc both hold 16 entries and are read by the same index, so their order
+        ''' must stay in step.
+        ''' </summary>
+        Public Shared CALType() As String = {"b", "s", "so", "fu", "fuo", "ch", "+", "pa", "km", "ofa", "aa", "aaclip", "!md", "av", "av+", "s+"}
+        Public Shared CALCTDc() As Single = {1, 2, 2, 2, 2, 6, 1, 8, 11, 2, 0, 0, 2, 2, 0, 0} 'mult contribution per CTD value
+        Public Shared CALCTDc2() As Single = {9, 5, 3, -31, -32, 9, 2, 10, -1, 11} 'add contribution per CTD value
+
+        Public Const CALMaxAnimsWithoutCTD As Integer = 26162
+
+        Public Const PatchFile As String = "PatchList.txt"
+        Public Const PatchFileSE As String = "PatchListSE.txt"
+        Public Const PatchFileVR As String = "PatchListVR.txt"
+
+
+        Public Const MyPatches As String = "MyPatches.txt"
+
+        Public Const CPCFileName As String = "CustomPreCacheFiles.txt"
+        Public Const FNISBehaviorName As String = "FNIS_*_Behavior.hkx"
+        Public Const DontAskFile As String = "DontAskAgainForLink.txt"
+        Public Const DontAskText As String = "This file prevents being asked again, if you want a link on your desktop."
+        Public Const hkxcmd_Params32 As String = "-v:WIN32"
+        Public Const hkxcmd_Params64 As String = "-v:AMD64"
+        Public Const hkxcmd_ParamsSkel As String = "-v:xml"
+        Public Shared hkxcmd_Params As String
+        Public Const hkxcmdFile As String = "hkxcmd.exe"
+        Public Shared hkxcmdProcess As New Process
+        Public Shared InstallDir As String
+        Public Shared IsSteam As Boolean
+        Public Shared LogFile As StreamWriter
+        Public Shared BehaviorFile As StreamWriter
+
+
+        Public Shared iAnimAEET As Integer
+        Public Shared iAnimAV As Integer
+        Public Shared iSline As Integer
+
+        Public Shared AnimFileAA() As String
+
+        Public Shared AnimListFile As String
+        ''' <summary>
+        ''' Every per-animation array has MAXANIMALL + 1 = 10001 slots, indexed 0 to 10000.
+        ''' </summary>
+        Public Shared AnimType(MAXANIMALL) As String
+        Public Shared AnimOption(MAXANIMALL) As ULong
+        Public Shared AnimBlend(MAXANIMALL) As Integer
+        Public Shared AnimEvent(MAXANIMALL) As String
+        Public Shared AnimBehavior(MAXANIMALL) As Integer
+        Public Shared AnimAE(MAXANIMALL) As Integer
+        Public Shared AnimNumAE(MAXANIMALL) As Integer
+        ''' <summary>
+        ''' Event and variable entries get twice the animation range, 20001 slots, because one
+        ''' animation can own several entries.
+        ''' </summary>
+        Public Shared AnimAEEvent(MAXANIMALL * 2) As Integer
+        Public Shared AnimAETime(MAXANIMALL * 2) As String
+        Public Shared AnimAV(MAXANIMALL) As Integer
+        Public Shared AnimNumAV(MAXANIMALL) As Integer
+        Public Shared AnimAVid(MAXANIMALL * 2) As Integer
+        Public Shared AnimAVinvers(MAXANIMALL * 2) As Boolean
+
+        Public Shared AnimObject(3, 1000) As String
+        Public Shared AnimSfirst(12000) As Integer
+        Public Shared AnimFufirst(4000) As Integer
+        Public Shared AnimChfirst(1000) As Integer
+
+        Public Shared AnimFile(MAXANIMALL) As String
+        Public Shared AnimMod(MAXANIMALL) As Integer
+        Public Shared AnimKoption(MAXANIMALL) As Boolean
+
+
+        Public Shared AnzAnim As Integer
+        Public Shared AnzAnimChar As Integer
+        Public Shared AnzAnimCharLast As Integer
+        Public Shared TotalAnimations As Integer
+        Public Shared AnzMod As Integer
+        Public Shared AnzModChar As Integer
+
+        Public Shared MyMod(MAXMODS) As String
+        Public Shared MyModVers(MAXMODS) As String
+
+        Public Shared Anz_b As Integer
+        Public Shared Anz_s As Integer
+        Public Shared Anz_sG As Integer
+        Public Shared Anz_fu As Integer
+        Public Shared Anz_fuG As Integer
+        Public Shared Anz_ofa As Integer
+        Public Shared Anz_aa As Integer
+        Public Shared Anz_aaLast As Integer
+        Public Shared Anz_pa As Integer
+        Public Shared Anz_km As Integer
+        Public Shared Anz_ch As Integer
+        Public Shared Anz_chG As Integer
+
+
+        Public Shared AE1_b As Integer
+        Public Shared AE1_c As Integer
+        Public Shared AE1_s As Integer
+        Public Shared AE1_sgf As Integer
+        Public Shared AE1_sgl As Integer
+        Public Shared AE1_fu As Integer
+        Public Shared AE1_fuG As Integer
+        Public Shared AE1_ofa As Integer
+        Public Shared AE1_aa As Integer
+        Public Shared AE1_pa As Integer
+        Public Shared AE1_km As Integer
+        Public Shared AE1_chG As Integer
+        Public Shared AE1_trigger As Integer
+
+        Public Shared CurrentTemplate As String
+        Public Shared TemplateLine As Integer
+
+        Public Shared BehaviorTemplate(MAXBLOCKLEN) As String
+        Public Shared CurrentLine As Integer
+        Public Shared BlockStartInTemplate As Integer
+
+        ''' <summary>
+        ''' The text arrays built on this size have 34 entries each, indexes 0 to 33.
+        ''' </summary>
+        Public Const TEXTPERCATEGORY As Integer = 33
+        Public Shared InputLine As Integer
+        Public Shared OutputLine As Integer
+        Public Shared RecIndex As Integer
+        Public Shared ErrString As String
+        Public Shared ErrInt As Integer
+        Public Shared WarningCount As Integer
+        Public Shared TotalWarnings As Integer
+        Public Shared RetCode As Integer
+        Public Shared LogOpen As Boolean
+        Public Shared FullLog As Boolean
+        Public Shared Textbox As System.Windows.Forms.TextBox
+        Public Shared Anz_AO(16) As Integer
+        '' Furniture
+        Public Shared FurnitureID(7000) As Integer
+        '' Patch
+        Public Shared PatchCount As Integer
+        Public Shared Patch_NumElement As Integer
+        Public Shared PatchID(MAXPATCHES) As String
+        Public Shared isPatch(MAXPATCHES) As Boolean
+        Public Shared PatchText(MAXPATCHES) As String
+        Public Shared PatchCheckFile(MAXPATCHES) As String
+        Public Shared PatchFilePath(MAXANIMALL) As String
+        Public Shared iFirstPatchanim As Integer
+        Public Shared iLastPatchanim As Integer
+        Public Shared PatchHidden(MAXPATCHES) As Integer
+        Public Shared PatchReqBehaviors(MAXPATCHES) As UInteger
+        Public Shared bPatchInADSF As Boolean
+        Public Shared bPatchInASDSF As Boolean
+        Public Shared PatchCTDcontribution(MAXPATCHES) As Integer
+
+        '' Skeleton
+        Public Const SkeletonName As String = "SKELETON"
+        Public Const SkeletonDefaultBones As Integer = 99
+
+        Public Shared isSKELETON As Boolean = False
+        Public Shared SkeletonCount As Integer
+        Public Shared SkeletonID(MAXPATCHES) As String
+        Public Shared nBonesSkeleton(MAXPATCHES) As Integer
+        Public Shared currBones As Integer
+        Public Shared PatchSkeletonSize(MAXPATCHES) As Integer
+
+        Public Shared tUIu(TEXTPERCATEGORY) As String
+        Public Shared tUIm(TEXTPERCATEGORY) As String
+        Public Shared tMsgu(TEXTPERCATEGORY) As String
+        Public Shared tMsgm(TEXTPERCATEGORY) As String
+        Public Shared tWarn(TEXTPERCATEGORY) As String
+        Public Shared tErr(TEXTPERCATEGORY) As String
+        Public Shared tPatch(TEXTPERCATEGORY) As String
+
+        '' AnimVars
+        Public Shared AnzAnimVars(16) As Integer
+        ''' <summary>
+        ''' The second dimension is 0 to 16, 17 columns, matching the per-template arrays sized (16)
+        ''' and nTEMPLATE = 16.
+        ''' </summary>
+        Public Shared AnimVarName(MAXANIMVARS, 16) As String
+        Public Shared AnimVarType(MAXANIMVARS, 16) As String
+        Public Shared AnimVarValue(MAXANIMVARS, 16) As String
+
+        Public Const PCEA2Name As String = "PCEA2"
+        Public Const PCEAName As String = "PCEA"
+        Public Shared isPCEA2 As Boolean = False
+        Public Shared isPCEA As Boolean = False
+        Public Shared PCEAdirFound As Boolean
+
+        Public Const REA1Name As String = "FNIS_REA1"  'protected mode
+        Public Const REA2Name As String = "FNIS_REA2"  'unprotected mode
+        Public Shared isREA1 As Boolean = False
+        Public Shared isREA2 As Boolean = False
+        Public Const GENDERname As String = "GENDER"
+        Public Shared isGENDER As Boolean = False
+        Public Const HKX_COMPATname As String = "HKX_COMPAT"
+        Public Shared isHKX_COMPAT As Boolean = False
+        Public Const FILE_REDIRname As String = "FILE_REDIR"
+        Public Shared isFILE_REDIR As Boolean = False
+        Public Shared ArrDefaultF(MAXDEFAULT) As String
+        Public Shared ArrDefaultM(MAXDEFAULT) As String
+        Public Shared iArrDefaultF As Integer
+        Public Shared iArrDefaultM As Integer
+        Public Shared SymAddrVal(30) As Integer
+        Public Shared SymAddr(30) As String
+        Public Shared firstAO(MAXANIMALL) As Integer
+        Public Shared nAO(MAXANIMALL) As Integer
+        Public Shared AOList(MAXANIMALL) As Integer
+        Public Shared AOfirst(MAXANIMALL) As Boolean
+        Public Shared lastLanguage As String
+        Public Shared BlendList(1000) As String
+        Public Shared RecIncrement As Integer
+        Public Shared SymAddrInd As Integer
+        Public Shared nextAO As Integer
+        Public Shared lastBlend As Integer
+        Public Shared IsOptimizedBlock As Integer
+        Public Shared OptimizedIndex(20) As Integer
+        Public Shared OptimizedCount As Integer
+        Public Shared MtBehaviorRI As Integer
+        Public Shared B0_masterRI As Integer
+        Public Shared MtBehaviorAA As Integer
+        Public Shared B0_masterAA As Integer
+        Public Shared FirstSubBlockLine As Integer
+        Public Shared SubBlockMult As Integer
+        Public Shared BO_List(100) As String
+        Public Shared BO_DefaultAnims(100) As Integer
+        Public Const BOFile As String = "..\GenerateFNIS_for_Users\BehavioredObjects.txt"
+        Public Shared MyBO As Integer
+        Public Shared MyBOFolder As String
+        Public Shared MyDefaultAE As String
+        Public Shared MyAOUnequip As String
+        Public Shared No_BO As Integer
+        Public Shared No_BOmods As Integer
+        ''' <summary>
+        ''' Negative values mark files that are not behaviors, 0 marks custom, and positive values
+        ''' mark behavior types. Every value must stay distinct because callers pass them as a
+        ''' context code, as GetOptions does below.
+        ''' </summary>
+        Public Const is_datafile As Integer = -3
+        Public Const is_definition As Integer = -2
+        Public Const is_template As Integer = -1
+        Public Const is_custom As Integer = 0
+        Public Const is_mt_behavior As Integer = 1
+        Public Const is_0_master As Integer = 2
+        Public Const is_default As Integer = 3
+        Public Const is_otherBehavior As Integer = 4
+        Public Const nTEMPLATE As Integer = 16
+        ''' <summary>
+        ''' The option variables are ULong masks taken from GetOptions, so they can be tested
+        ''' against the ULong entries of AnimOption.
+        ''' </summary>
+        Public Shared isAAbehavior As UInteger
+        Public Shared h_option As ULong
+        Public Shared hminus_option As ULong
+        Public Shared hplus_option As ULong
+        Public Shared F_option As ULong
+        Public Shared L_option As ULong
+        Public Shared AV_option As ULong
+        Public Shared k_option As ULong
+        Public Shared o_option As ULong
+        Public Shared ominus_option As ULong
+        Public Shared oplus_option As ULong
+        Public Shared bsa_option As ULong
+        Public Shared ac_option As ULong
+        Public Shared ac0_option As ULong
+        Public Shared ac1_option As ULong
+        Public Shared mdz_option As ULong
+
+        Public Shared AllAEfile As String = "..\GenerateFNIS_for_Users\AnimEvents.txt"
+        Public Shared AllAEread As Boolean = False
+        Public Shared AllAEbehavior(16) As String
+        Public Shared AllAEfirst(16) As Integer
+        Public Shared AllAEnum(16) As Integer
+        Public Shared CustomAEnum(16) As Integer
+        Public Shared CustomAE(16, 1000) As String
+        Public Shared AllAVfile As String = "..\GenerateFNIS_for_Users\AnimVars.txt"
+        Public Shared AllAVread As Boolean = False
+        Public Shared AllAVfirst(16) As Integer
+        Public Shared AllAVnum(16) As Integer
+        Public Shared AllTemplatesFile As String = "..\GenerateFNIS_for_Users\FNIS_Templates.txt"
+        Public Shared AllTemplates(40) As AllTemplatesEntry
+
+        Public Shared AllAE() As String
+        Public Shared AllAV() As String
+        Public Shared nAllTemplates As Integer
+        Public Shared CurrentTemplateType As Integer
+        Public Shared OptionTime As String
+        Public Shared FNIS_for_Users As Boolean
+        Public Shared called_from_Projects As Boolean
+
+        Public Shared crc_tab32(256) As UInteger
+        Public Shared MRD_BO_nAnims(100) As Integer
+        Public Shared MRD_BO_nMRD(100) As Integer
+
+        Public Shared Function ReadAFile(ByVal FileName As String) As String()
+            Dim FileStream As FileStream
+            Dim str2 As List(Of String)
+            Dim reader As StreamReader
+
+            ' ErrString is set before raising error 2001 so the handler can name the missing file.
+            ' Upper-casing does not change the result on a case-insensitive Windows file system.
+            If Not My.Computer.FileSystem.FileExists(FileName.ToUpperInvariant) Then
+                ErrString = FileName
+                Err.Raise(2001)
             End If
 
-            Dim tmp As String
-            Dim tmpA() As String
-            Dim tmpB As String
-            Dim animIndex As Integer
-            Dim aaIndex As Integer
-            Dim i, j As Integer
-            Dim Expr As Boolean
-            Dim opt1 As ULong
-            Dim opt2 As ULong
+            FileStream = New FileStream(FileName, FileMode.Open)
+            ' This StreamReader constructor also detects a byte order mark, so a BOM is not
+            ' returned as part of the first line.
+            reader = New StreamReader(FileStream, System.Text.Encoding.UTF8)
+            str2 = New List(Of String)
+            ' Reads until Peek reports end of stream. An empty file returns an empty array, and
+            ' lines come back without their line terminators.
+            Do While (Not reader.Peek < 0)
 
-            Dim teilArr As Integer
-            Dim anzArr As Integer
-            Dim topSet As Integer
-            Dim nAA As Integer
-            Dim nGroup As Integer
-            Dim AnimInAni As Integer
-            Dim fdh As FNIScommon.MRD_Filter
+                str2.Add(reader.ReadLine)
 
-            tmp = ""
-            If Left(Modifier, 1) = "E" Then
-
-                'event=Ex, event name of block type x
-                tmp = Mid(Modifier, 2)
-                If tmp = "aae" Then
-                    tmp = CustomAE(BehaviorType, BlockIndex)
-                ElseIf tmp = "sg" Then
-                    tmp = AnimEvent(GetAI("sg", BlockIndex))
-                ElseIf tmp = "sgl" Then
-                    teilArr = Get_AnimStats("s", BlockIndex, 0, 2)
-                    anzArr = Get_AnimStats("s", BlockIndex, -1, 1)
-                    ' Adding anzArr - 1 to the first index picks the last of anzArr consecutive
-                    ' animations.
-                    tmp = AnimEvent(GetAI("s", teilArr) + anzArr - 1)
-                Else
-                    tmp = AnimEvent(GetAI(tmp, BlockIndex))
-                End If
-
-                'file=Fx, name of file for block type x
-            ElseIf Left(Modifier, 1) = "F" Then
-                If Modifier = "Faa" Then
-                    If AnimFileAA(BlockIndex) <> "" Then
-                        tmp = AnimFileAA(BlockIndex)
-                    Else
-                        tmp = "ERROR_AAfileNotFound"
-                    End If
-                ElseIf Modifier = "Faa2" Then
-                    tmpA = Split(AnimFileAA(BlockIndex), Chr(92))
-                    ' The last four characters are dropped, i.e. a dot and a three-letter
-                    ' extension.
-                    If Len(tmpA(UBound(tmpA))) > 4 Then tmp = Left(tmpA(UBound(tmpA)), Len(tmpA(UBound(tmpA))) - 4)
-                    If tmp = "" Then tmp = "ERROR_AAfileNotFound"
-                ElseIf Len(Modifier) > 1 Then
-                    If Mid(Modifier, 2, 1) = "X" Then
-                        'file= Fxxx example: "FMc2"
-                        animIndex = GetAI(Mid(Modifier, 3), BlockIndex)
-                        tmp = Left(AnimFile(animIndex), Len(AnimFile(animIndex)) - 4)
-                    Else
-                        'file=Fx-y, x=blocktype, y=index example "-1"
-                        If InStr(Modifier, "-") = Len(Modifier) - 1 Then
-                            animIndex = CInt(Right(Modifier, 1))
-                            Modifier = Left(Modifier, Len(Modifier) - 2)
-                        Else
-                            animIndex = 0
-                        End If
-                        animIndex = GetAI(Mid(Modifier, 2), BlockIndex) - animIndex
-                        tmp = MyMod(AnimMod(animIndex)) + Chr(92) + AnimFile(animIndex)
-                    End If
-                ElseIf Modifier = "F" Then
-                    'file=F = Filepath(incl. mod) der x-ten Datei ohne "-a"), -b", Koptionen, etc.
-                    animIndex = 0
-                    aaIndex = 0
-                    Do While animIndex < AnzAnim
-                        ' Only named, non-Koption files and patch entries are counted, and
-                        ' BlockIndex picks the n-th of them, counting from 0.
-                        If (AnimFile(animIndex) <> "" And Not AnimKoption(animIndex)) Or AnimType(animIndex) = "patch" Then
-                            If aaIndex = BlockIndex Then
-                                If AnimType(animIndex) = "patch" Then
-                                    tmp = PatchFilePath(animIndex) + Chr(92) + AnimFile(animIndex)
-                                Else
-                                    tmp = MyMod(AnimMod(animIndex)) + Chr(92) + AnimFile(animIndex)
-                                End If
-                                ' Setting animIndex to AnzAnim ends the loop once the match is
-                                ' found.
-                                animIndex = AnzAnim
-                            Else
-                                aaIndex = aaIndex + 1
-                            End If
-                        End If
-                        animIndex = animIndex + 1
-                    Loop
-                End If
-            ElseIf Left(Modifier, 1) = "O" Then
-                'object=Ox, name of loadobject for block type x
-                tmp = AnimObject(BehaviorType, BlockIndex)
-            ElseIf Modifier = "M1" Then
-                'path=M1 base path of Behavior (UBound = 0)
-                animIndex = GetAI(BlockType, BlockIndex)
-                tmp = MyMod(AnimMod(animIndex))
-            ElseIf Modifier = "M" Then
-                'path= M105, animation path, x=blocktype, y=No of block
-                If BehaviorType = 0 Then
-                    tmp = MyMod(1)
-                Else
-                    ' Entry 0 of MyMod is the user directory, so blocks start at 1. A non-zero
-                    ' MyBO adds its name as a suffix.
-                    tmp = MyMod(BlockIndex + 1)  'Index 0 = userdirectory
-                    If MyBO <> 0 Then
-                        tmp = tmp + "_" + BO_List(MyBO)
-                    End If
-                End If
-            ElseIf Left(Modifier, 3) = "DAE" Then
-                tmp = MyDefaultAE
-
-            ElseIf Left(Modifier, 3) = "AOU" Then
-                tmp = MyAOUnequip
-
-            ElseIf Left(Modifier, 2) = "av" Then
-                ' Any letter other than n, t or v gives "", which raises 2008.
-                If Mid(Modifier, 3, 1) = "n" Then
-                    tmp = AnimVarName(BlockIndex, BehaviorType)
-                ElseIf Mid(Modifier, 3, 1) = "t" Then
-                    tmp = AnimVarType(BlockIndex, BehaviorType)
-                ElseIf Mid(Modifier, 3, 1) = "v" Then
-                    tmp = AnimVarValue(BlockIndex, BehaviorType)
-                Else
-                    tmp = ""
-                End If
-            ElseIf Modifier = "BOF" Then
-                If MyBO = 0 Then
-                    tmp = "behaviors"
-                Else
-                    tmp = MyBOFolder
-                End If
-
-            ElseIf Modifier = "PAH" Or Modifier = "KMH" Then
-                'return CRC path/file for blocktype AA or KM
-                animIndex = 0
-                aaIndex = 0
-                tmp = ""
-                While animIndex < AnzAnim
-                    ' And binds tighter than Or, so this reads (PAH and type "pa") or (KMH and
-                    ' type "km"); the BlockIndex-th matching animation is the one used.
-                    If Modifier = "PAH" And AnimType(animIndex) = "pa" Or Modifier = "KMH" And AnimType(animIndex) = "km" Then
-                        If aaIndex = BlockIndex Then
-                            ' Two decimal CRC32 values on separate lines: one for the lowercase
-                            ' animations folder of the mod, one for the lowercase file name
-                            ' without its four-character extension.
-                            tmp = CRC32_Calc("meshes\actors\character\animations\" + LCase(MyMod(AnimMod(animIndex)))).ToString("0") + vbNewLine _
-                                + CRC32_Calc(LCase(Left(AnimFile(animIndex), Len(AnimFile(animIndex)) - 4))).ToString("0")
-                            animIndex = AnzAnim
-                        Else
-                            aaIndex = aaIndex + 1
-                        End If
-                    End If
-                    animIndex = animIndex + 1
-                End While
-            ElseIf Modifier = "&TAE" Then
-                'returns trigger event of n-th AnimAE
-                topSet = GetAI(BlockType, OuterIndex)           'index AnimAE
-                animIndex = AnimAEEvent(AnimAE(topSet) + BlockIndex)
-                ' A negative event value v refers to custom event -v-1 and is shifted to
-                ' AE1_trigger plus that index, e.g. v = -3 gives AE1_trigger + 2.
-                If animIndex < 0 Then animIndex = AE1_trigger - animIndex - 1
-                tmp = Str(animIndex)
-
-            ElseIf Modifier = "&TAE1" Then
-                'returns trigger event of n-th AnimAE with increment 1
-                topSet = GetAI(BlockType, OuterIndex)           'index AnimAE
-                tmp = ""
-                AnimInAni = -1
-                For j = 0 To AnimNumAE(topSet) - 1
-                    animIndex = AnimAEEvent(AnimAE(topSet) + j)
-                    If animIndex < 0 Then
-                        tmpB = CustomAE(BehaviorType, 0 - animIndex - 1)
-                    Else
-                        tmpB = AllAE(AllAEfirst(BehaviorType) + animIndex)
-                    End If
-                    ' The counter starts at -1 so that the first counted event is number 0. &TAE1
-                    ' and &TT1 count only events whose names do not start with "2_", while &TAE2
-                    ' and &TT2 count only those that do.
-                    If Left(tmpB, 2) <> "2_" Then AnimInAni = AnimInAni + 1
-                    If AnimInAni = BlockIndex Then
-                        If animIndex < 0 Then animIndex = AE1_trigger - animIndex - 1
-                        tmp = Format(CInt(animIndex), "0")
-                        ' Setting j past the last index ends the For loop after this pass; the
-                        ' same is done in the other trigger loops.
-                        j = AnimNumAE(topSet)
-                    End If
-                Next j
-
-            ElseIf Modifier = "&TAE2" Then
-                'returns trigger event of n-th AnimAE, n belongs to behavior2 (custom) animations
-                topSet = GetAI(BlockType, OuterIndex)           'index AnimAE
-                tmp = ""
-                AnimInAni = -1
-                For j = 0 To AnimNumAE(topSet) - 1
-                    animIndex = AnimAEEvent(AnimAE(topSet) + j)
-                    If animIndex < 0 Then
-                        tmpB = CustomAE(BehaviorType, 0 - animIndex - 1)
-                    Else
-                        tmpB = AllAE(AllAEfirst(BehaviorType) + animIndex)
-                    End If
-                    If Left(tmpB, 2) = "2_" Then AnimInAni = AnimInAni + 1
-                    If AnimInAni = BlockIndex Then
-                        If animIndex < 0 Then animIndex = AE1_trigger - animIndex - 1
-                        tmp = Format(CInt(animIndex), "0")
-                        j = AnimNumAE(topSet)
-                    End If
-                Next j
-
-            ElseIf Modifier = "&TT" Then
-                'returns time of trigger event of n-th AnimAE
-                topSet = GetAI(BlockType, OuterIndex)           'index AnimAE
-                tmp = AnimAETime(AnimAE(topSet) + BlockIndex)
-
-            ElseIf Modifier = "&TT1" Then
-                'returns trigger time of n-th AnimAE with increment 1
-                topSet = GetAI(BlockType, OuterIndex)           'index AnimAE
-                tmp = ""
-                AnimInAni = -1
-                For j = 0 To AnimNumAE(topSet) - 1
-                    animIndex = AnimAEEvent(AnimAE(topSet) + j)
-                    If animIndex < 0 Then
-                        tmpB = CustomAE(BehaviorType, 0 - animIndex - 1)
-                    Else
-                        tmpB = AllAE(AllAEfirst(BehaviorType) + animIndex)
-                    End If
-                    If Left(tmpB, 2) <> "2_" Then AnimInAni = AnimInAni + 1
-                    If AnimInAni = BlockIndex Then
-                        tmp = AnimAETime(AnimAE(topSet) + j)
-                        j = AnimNumAE(topSet)
-                    End If
-                Next j
-
-            ElseIf Modifier = "&TT2" Then
-                'returns trigger time of n-th custom AnimAE
-                topSet = GetAI(BlockType, OuterIndex)           'index AnimAE
-                tmp = ""
-                AnimInAni = -1
-                For j = 0 To AnimNumAE(topSet) - 1
-                    animIndex = AnimAEEvent(AnimAE(topSet) + j)
-                    If animIndex < 0 Then
-                        tmpB = CustomAE(BehaviorType, 0 - animIndex - 1)
-                    Else
-                        tmpB = AllAE(AllAEfirst(BehaviorType) + animIndex)
-                    End If
-                    If Left(tmpB, 2) = "2_" Then AnimInAni = AnimInAni + 1
-                    If AnimInAni = BlockIndex Then
-                        tmp = AnimAETime(AnimAE(topSet) + j)
-                        j = AnimNumAE(topSet)
-                    End If
-                Next j
-
-            ElseIf Modifier = "&TT-" Then
-                topSet = GetAI(BlockType, OuterIndex)           'index AnimAE
-                ' A trigger time written with a leading "-" gives "true".
-                If Left(AnimAETime(AnimAE(topSet) + BlockIndex), 1) = "-" Then
-                    tmp = "true"
-                Else
-                    tmp = "false"
-                End If
-            ElseIf Left(Modifier, 4) = "AVia" Then
-                topSet = GetAI(BlockType, BlockIndex)
-                j = CInt(Mid(Modifier, 5))
-                ' The result is "true" only when the block has at least j variables and the
-                ' inverse flag at offset j is set.
-                If AnimNumAV(topSet) >= j And AnimAVinvers(AnimAV(topSet) + j) Then
-                    tmp = "true"
-                Else
-                    tmp = "false"
-                End If
-
-            ElseIf Left(Modifier, 3) = "MRD" Then
-                fdh = New FNIScommon.MRD_Filter(fdh)
-                tmpA = Split(Mid(Modifier, 4), ".")
-                fdh.BO_index = CInt(tmpA(0))
-                tmp = ""
-                ' The modifier must be exactly "MRD<index>.<mode>"; any other shape leaves tmp ""
-                ' and raises 2008.
-                If UBound(tmpA) <> 1 Then
-                ElseIf MRD_BO_nAnims(fdh.BO_index) = 0 Then
-                    ' A single space rather than "" marks a behavior object with no animations, so
-                    ' the empty check at the end does not raise.
-                    tmp = " "
-                ElseIf tmpA(1) = "1" Then
-                    'selectedDefaultOnly
-                    Dim MRDSDO As List(Of FNIScommon.MRD_Data)
-                    MRDSDO = MRD_DataListALL.FindAll(AddressOf fdh.match)
-                    ' A count mismatch only produces a warning, and the entries found are still
-                    ' written.
-                    If MRDSDO.Count <> MRD_BO_nAnims(fdh.BO_index) Then WriteWarning("INCONSISTENT MR Data for " + BO_List(fdh.BO_index) _
-                                + ": should" + Str(MRD_BO_nAnims(fdh.BO_index)) + " is" + Str(MRDSDO.Count))
-
-                    For Each das As MRD_Data In MRDSDO
-                        If tmp <> "" Then tmp = tmp + vbNewLine
-                        ' Every record after the first is preceded by an extra blank line. Each
-                        ' record holds the clip name, currAnim and the fixed values 1, 0, 0, 0.
-                        tmp = tmp + vbNewLine + das.clipGenName + vbNewLine _
-                            + Format(das.currAnim) + vbNewLine + "1" + vbNewLine + "0" + vbNewLine + "0" + vbNewLine + "0"
-                    Next
-
-                Else
-                    Dim MRDSA As List(Of FNIScommon.MRD_Data)
-                    Dim old_currAnim As Integer = -1
-                    Dim tmpMDL As String = ""
-                    Dim tmpMDA As String = ""
-                    Dim tmpDOS As String = ""
-                    Dim MDL_anz As Integer
-                    Dim MDA_anz As Integer
-                    tmp = ""
-                    MRDSA = MRD_DataListALL.FindAll(AddressOf fdh.matchND)
-                    ' Entries are grouped by currAnim as they come in list order (FindAll keeps
-                    ' the order), so entries of one animation must be adjacent. A group is written
-                    ' when the next currAnim appears, and the last group is written after the
-                    ' loop.
-                    For Each das As MRD_Data In MRDSA
-                        If das.currAnim <> old_currAnim Then
-                            If tmpMDL <> "" Then
-                                tmp = tmp + vbNewLine _
-                                + Format(old_currAnim) + vbNewLine + tmpDOS _
-                                + vbNewLine _
-                                + Format(MDL_anz) & tmpMDL & vbNewLine + Format(MDA_anz) & tmpMDA & vbNewLine
-
-                                tmpMDL = ""
-                                tmpMDA = ""
-                                MDL_anz = 0
-                                MDA_anz = 0
-                            End If
-                            old_currAnim = das.currAnim
-                        End If
-                        If das.isMD Then
-                            tmpDOS = das.params(0)
-                            tmpMDL = tmpMDL + vbNewLine + Join(das.params, " ")
-                            MDL_anz = MDL_anz + 1
-                        Else
-                            tmpMDA = tmpMDA + vbNewLine + Join(das.params, " ")
-                            MDA_anz = MDA_anz + 1
-                        End If
-                    Next
-                    tmp = tmp + vbNewLine _
-                                + Format(old_currAnim) + vbNewLine + tmpDOS _
-                                + vbNewLine _
-                                + Format(MDL_anz) & tmpMDL & vbNewLine + Format(MDA_anz) & tmpMDA
-                End If
-            ElseIf Left(Modifier, 4) = "&aaT" Then
-                ' This marker text is returned only when the group exists but no trigger entry
-                ' matched.
-                tmp = "XXX>" + Modifier + "<XXX"
-                tmpA = Split(Modifier, ".")
-                Dim tmpWhat As String = tmpA(0)
-                Dim tmpGroup As String = tmpA(1)
-                Dim tmpAnim As Integer = CInt(tmpA(2))
-                For i = 0 To FNISaa.iAAGroup - 1
-                    If FNISaa.AAGroup(i) = tmpGroup Then
-                        Expr = True
-                        aaIndex = i
-                        i = FNISaa.iAAGroup
-                    End If
-                Next i
-
-                If Expr = False Then
-                    tmp = ""
-                Else
-                    Dim AAcounter As Integer = -1
-                    For i = 0 To UBound(FNISaa.AATriggerArray)
-                        If FNISaa.AATriggerArray(i).iAnim = tmpAnim And FNISaa.AATriggerArray(i).group = aaIndex Then
-                            ' Only entries with setIndex > 0 are counted, and OuterIndex selects
-                            ' the n-th of them, counting from 0.
-                            If FNISaa.AATriggerArray(i).setIndex > 0 Then
-                                AAcounter = AAcounter + 1
-                                If OuterIndex = AAcounter Then
-                                    ' This call must come before CurrentTriggers and
-                                    ' CurrentnTriggers are read.
-                                    FNISaa.GetTemplateSpecificTriggerdefs(i)
-                                    ' Triggers are stored as event/time pairs, so entry n has its
-                                    ' event at 2n and its time at 2n+1, e.g. n = 1 uses parts 2
-                                    ' and 3.
-                                    tmpA = Split(FNISaa.AATriggerArray(i).CurrentTriggers, "/")
-                                    ' "xxx" is returned when BlockIndex is past the entry's
-                                    ' trigger count.
-                                    If FNISaa.AATriggerArray(i).CurrentnTriggers <= BlockIndex Then
-                                        tmp = "xxx"
-                                    ElseIf tmpWhat = "&aaTt" Then
-                                        tmp = tmpA(BlockIndex * 2 + 1)
-                                    ElseIf tmpWhat = "&aaTe" Then
-                                        tmp = tmpA(BlockIndex * 2)
-                                    ElseIf tmpWhat = "&aaTt-" Then
-                                        If Left(tmpA(BlockIndex * 2 + 1), 1) = "-" Then
-                                            tmp = "true"
-                                        Else
-                                            tmp = "false"
-                                        End If
-                                    End If
-                                    ' Setting i to 9999 ends the loop as long as the trigger array
-                                    ' has fewer than 9999 entries.
-                                    i = 9999
-                                End If
-                            End If
-                        End If
-                    Next i
-                End If
-            ElseIf Left(Modifier, 4) = "aap." Then
-                tmpA = Split(Modifier, ".")
-                Dim tmpGroup As String = tmpA(1)
-                Dim tmpAA As Integer = CInt(tmpA(2))
-                Expr = False
-                For i = 0 To FNISaa.iAAGroup - 1
-                    If FNISaa.AAGroup(i) = tmpGroup Then
-                        Expr = True
-                        tmp = "animations\"
-                        ' BlockIndex 0 gives the group's own path, or the fourth dot part when the
-                        ' group has no path.
-                        If BlockIndex = 0 Then
-                            If FNISaa.AAPath(FNISaa.AAAnimIndex(i)) <> "" Then
-                                tmp = tmp + FNISaa.AAPath(FNISaa.AAAnimIndex(i)) + "\"
-                            ElseIf UBound(tmpA) = 3 Then
-                                tmp = tmp + tmpA(3) + "\"
-                            End If
-                        Else
-                            ' BlockIndex 1 and up is a 0-based position across all sets of the
-                            ' group in set order. Each set not containing it subtracts its
-                            ' nGroups, e.g. sets of 3 and 4 with BlockIndex 5 land at position 1
-                            ' of the second set.
-                            Dim nAAset As Integer = BlockIndex - 1
-                            For topSet = 0 To FNISaa.iAASet - 1
-                                If FNISaa.AASet(topSet).group = i Then
-                                    If nAAset < FNISaa.AASet(topSet).nGroups Then
-                                        ' tmpAA selects a bit of the set's 64-bit pattern. The
-                                        ' shift count is masked to six bits, so values above 63
-                                        ' wrap around.
-                                        If (FNISaa.AASet(topSet).defPattern(nAAset) And (1L << tmpAA)) <> 0L Then
-                                            ' This path ends with "_" rather than "\".
-                                            tmp = tmp + MyMod(FNISaa.AASet(topSet).imod) + "\" + FNISaa.AAPrefix(FNISaa.AASet(topSet).iPrefix) + CStr(nAAset) + "_"
-                                            Dim ssnMI As Integer = FNISaa.AASet(topSet).imod
-                                            Dim dumMod As Integer = FNISaa.AASet(topSet).imod - 1
-                                            ' A found entry is logged from level 3 and a missing
-                                            ' one from level 2.
-                                            If DebugOutput > 2 Then
-                                                LogOutput(" AA found. mod: " + MyMod(FNISaa.AASet(topSet).imod) + "/" + FNISaa.AAPrefix(FNISaa.AASet(topSet).iPrefix) _
-                                                    + " index: " + Format(nAAset) + " pattern: " + Hex(FNISaa.AASet(topSet).defPattern(nAAset)), False, True)
-                                            End If
-                                        Else
-                                            If UBound(tmpA) = 3 Then
-                                                tmp = tmp + tmpA(3) + "\"
-                                            End If
-                                            If DebugOutput > 1 Then
-                                                LogOutput(" AA not found. mod: " + MyMod(FNISaa.AASet(topSet).imod) + "/" + FNISaa.AAPrefix(FNISaa.AASet(topSet).iPrefix) _
-                                                    + " index: " + Format(nAAset) + " pattern: " + Hex(FNISaa.AASet(topSet).defPattern(nAAset)), False, True)
-                                            End If
-                                        End If
-                                        topSet = FNISaa.iAASet + 1
-                                    Else
-                                        nAAset = nAAset - FNISaa.AASet(topSet).nGroups
-                                    End If
-                                End If
-                            Next
-                        End If
-                        i = FNISaa.iAAGroup + 1
-                    End If
-                Next
-                ' An unknown group is only logged here. tmp stays "" and raises 2008 at the end.
-                If Expr = False Then
-                    LogOutput("AA group not found (-aap): " + tmpGroup, True, True)
-                End If
-            ElseIf Left(Modifier, 1) = "-" Then
-                ' Full form: the parts split on "/" must number 1 + 3k. Each number/increment pair
-                ' becomes number + increment * BlockIndex and the text between pairs is kept, e.g.
-                ' "-a/10/2/b" with BlockIndex 2 gives "-a14b".
-                If InStr(Modifier, "/") > 0 Then
-                    'full format "-numberA[/incrementA/numberB/incrementB/numberC/incrementC]"
-                    tmpA = Split(Modifier, "/")
-                    If UBound(tmpA) Mod 3 <> 0 Then
-                        ErrInt = CurrentLine
-                        ErrString = CurrentTemplate
-                        Err.Raise(2008)
-                    End If
-                    For i = 1 To UBound(tmpA) Step 3
-                        nAA = EvalExpression(tmpA(i), BlockIndex, OuterIndex, BlockType, BehaviorType)
-                        nGroup = EvalExpression(tmpA(i + 1), BlockIndex, OuterIndex, BlockType, BehaviorType)
-                        tmpA(i) = Format(nAA + nGroup * BlockIndex, "0")
-                        tmpA(i + 1) = ""
-                    Next
-                    Modifier = Join(tmpA, "")
-                End If
-                'partial format "-number[/increment]" processing:
-                If BlockType <> "" Then
-                    ' Without a block type, options default to 1 so that condition evaluation
-                    ' still runs.
-                    opt2 = (AnimOption(GetAI(BlockType, BlockIndex)))
-                Else
-                    opt2 = 1
-                End If
-                ' An odd number of "|"-separated parts is invalid and yields "", which raises 2008
-                ' below. One part means no alternatives; otherwise parts alternate condition|value
-                ' and end with a default.
-                tmpA = Split(Mid(Modifier, 2), "|")
-                If UBound(tmpA) Mod 2 = 1 Then
-                    tmp = ""
-                ElseIf UBound(tmpA) = 0 Then
-                    'no alternative
-                    opt1 = GetOptions(tmpA(0), CurrentTemplate, -1)
-                    tmp = tmpA(UBound(tmpA))
-                    If UBound(tmpA) = 0 Then
-                        ' With no alternatives, the result is the block's blend entry only when
-                        ' both the named option and the block's options contain B (or D);
-                        ' otherwise "" raises 2008.
-                        If Has_Option(opt1, "B") And Has_Option(opt2, "B") Then
-                            tmp = BlendList(AnimBlend(GetAI(BlockType, BlockIndex)))
-                        ElseIf Has_Option(opt1, "D") And Has_Option(opt2, "D") Then
-                            tmp = BlendList(AnimBlend(GetAI(BlockType, BlockIndex)))
-                        Else
-                            tmp = ""
-                        End If
-                    End If
-                Else
-                    Expr = False
-                    ' With no block options (opt2 = 0) no condition is tested and the default
-                    ' value is used.
-                    If opt2 > 0 Then
-                        'with alternative, evaluate conditions:
-                        For i = 0 To UBound(tmpA) - 2 Step 2
-                            ' Short or comma-containing conditions are option lists and match only
-                            ' when all their option bits are set in the block's options. Anything
-                            ' else is an expression, which matches when it is positive. The first
-                            ' match wins.
-                            If Len(tmpA(i)) < 4 Or InStr(tmpA(i), ",") > 0 Then
-                                opt1 = GetOptions(tmpA(i), CurrentTemplate, -1)
-                                If opt1 = (opt1 And opt2) Then
-                                    tmp = tmpA(i + 1)
-                                    i = UBound(tmpA) + 1
-                                    Expr = True
-                                End If
-                            Else
-                                Dim ee As Integer = EvalExpression(tmpA(i), BlockIndex, OuterIndex, BlockType, BehaviorType)
-                                If ee > 0 Then
-                                    tmp = tmpA(i + 1)
-                                    i = UBound(tmpA) + 1
-                                    Expr = True
-                                End If
-                            End If
-                        Next i
-                    End If
-                    If Expr = False Then tmp = tmpA(UBound(tmpA))
-                    ' Only a value with exactly one %...% pair has that part replaced by its
-                    ' evaluated number.
-                    If InStr(tmp, "%") > 0 Then
-                        tmpA = Split(tmp, "%")
-                        If UBound(tmpA) = 2 Then
-                            tmpA(1) = Format(EvalExpression(tmpA(1), BlockIndex, OuterIndex, BlockType, BehaviorType), "0")
-                            tmp = Join(tmpA, "")
-                        End If
-                    End If
-                End If
-            ElseIf InStr(Modifier, "/") > 0 Then
-                'format "number[/increment]
-                tmpA = Split(Modifier, "/")
-                nAA = EvalExpression(tmpA(0), BlockIndex, OuterIndex, BlockType, BehaviorType)
-                If tmpA(1) = "" Then
-                    nGroup = RecIncrement
-                Else
-                    nGroup = EvalExpression(tmpA(1), BlockIndex, OuterIndex, BlockType, BehaviorType)
-                End If
-                If nAA >= 0 And nGroup >= 0 Then
-                    tmp = Format(nAA + BlockIndex * nGroup, "0")
-                Else
-                    ErrInt = CurrentLine
-                    ErrString = CurrentTemplate
-                    Err.Raise(2007)
-                End If
-            Else
-                ' "x:name:value" stores the evaluated value under the name and returns it. An
-                ' existing name is updated, and a new name is added only while SymAddr has room.
-                ' When the table is full the value is still returned but not stored.
-                tmpA = Split(Modifier, ":")
-                If UBound(tmpA) = 2 Then
-                    'AAaddress definition & call, format:  "aaA:adrName: <value>" --> definition of AA address under address name ADR 
-                    tmp = tmpA(2)
-                    nAA = EvalExpression(tmp, BlockIndex, OuterIndex, BlockType, BehaviorType)
-                    nGroup = -1
-                    For i = 0 To SymAddrInd - 1
-                        If SymAddr(i) = tmpA(1) Then nGroup = i
-                    Next
-                    If nGroup < 0 And SymAddrInd <= UBound(SymAddr) Then
-                        SymAddr(SymAddrInd) = tmpA(1)
-                        nGroup = SymAddrInd
-                        SymAddrInd = SymAddrInd + 1
-                    End If
-                    If nGroup >= 0 Then SymAddrVal(nGroup) = nAA
-                    tmp = Format(nAA, "0")
-                Else
-                    If Modifier = "BT" Then
-                        tmp = BlendList(BlockIndex)
-                    Else
-                        tmp = Format(EvalExpression(Modifier, BlockIndex, OuterIndex, BlockType, BehaviorType), "0")
-                    End If
-                End If
-            End If
-
-            ' An empty or "-1" result is always an error, so every branch that leaves tmp empty
-            ' raises 2008 here with the current line and template.
-            If tmp = "" Or tmp = "-1" Then
-                ErrInt = CurrentLine
-                ErrString = CurrentTemplate
-                Err.Raise(2008)
-            End If
-
-            If DebugOutput > 3 Then
-                If WriteDebug("EvalModifier", 0, "Return: " + tmp, "") Then
-                    Dim ssnStop As Integer = 0
-                End If
-            End If
-
-            Return (tmp)
+            Loop
+            FileStream.Close()
+            reader.Close()
+            Return str2.ToArray()
 
         End Function
 
+
+        ''' <summary>
+        ''' This resets the per-run state so a second generation in the same process does not
+        ''' inherit earlier counts, cleared arrays or the MRD list.
+        ''' </summary>
+        Public Shared Sub Initialize_Globals()
+
+            AnzAnim = 0
+            AnzMod = 0
+            Anz_b = 0
+            Anz_s = 0
+            Anz_sG = 0
+            Anz_fuG = 0
+            Anz_aa = 0
+            Anz_ch = 0
+            Anz_chG = 0
+            nextAO = 0
+            ' The blend list restarts with a single entry at index 0, and lastBlend points at that
+            ' entry.
+            BlendList(0) = "0.6"
+            lastBlend = 0
+            WarningCount = 0
+            BehaviorFile = Nothing
+            MyBO = 0
+            iAnimAEET = 0
+            iAnimAV = 0
+            InputLine = 0
+            OutputLine = 0
+            bPatchInADSF = False
+            bPatchInASDSF = False
+            ' Array.Clear keeps each array's length and resets numbers to 0 and strings to
+            ' Nothing.
+            Array.Clear(Anz_AO, 0, Anz_AO.Length)
+            Array.Clear(nAO, 0, nAO.Length)
+            Array.Clear(CustomAEnum, 0, CustomAEnum.Length)
+            Array.Clear(PatchFilePath, 0, PatchFilePath.Length)
+            Array.Clear(AnimFile, 0, AnimFile.Length)
+            MRD_DataListONE = New List(Of MRD_Data)
+
+            ' The CRC table is filled once per run before any checksum can be computed from
+            ' crc_tab32.
+            CRC32_Tab_Init()
+            ' CreateNoWindow only takes effect when UseShellExecute is False. With shell execution
+            ' off, the relative ".\hkxcmd.exe" is resolved against the current working directory.
+            hkxcmdProcess.StartInfo.UseShellExecute = False
+            hkxcmdProcess.StartInfo.FileName = ".\" & hkxcmdFile
+            hkxcmdProcess.StartInfo.CreateNoWindow = True
+            ' Each mask is looked up with AnimListFile as it stands at this moment, in the
+            ' is_definition context. AnimListFile therefore has to hold its intended value before
+            ' this sub runs.
+            h_option = GetOptions("h", AnimListFile, is_definition)
+            hminus_option = GetOptions("h-", AnimListFile, is_definition)
+            hplus_option = GetOptions("h+", AnimListFile, is_definition)
+            F_option = GetOptions("F", AnimListFile, is_definition)
+            L_option = GetOptions("L", AnimListFile, is_definition)
+            AV_option = GetOptions("AV", AnimListFile, is_definition)
+            k_option = GetOptions("k", AnimListFile, is_definition)
+            o_option = GetOptions("o", AnimListFile, is_definition)
+            ominus_option = GetOptions("o-", AnimListFile, is_definition)
+            oplus_option = GetOptions("o+", AnimListFile, is_definition)
+            bsa_option = GetOptions("bsa", AnimListFile, is_definition)
+            ac_option = GetOptions("ac", AnimListFile, is_definition)
+            ac0_option = GetOptions("ac0", AnimListFile, is_definition)
+            ac1_option = GetOptions("ac1", AnimListFile, is_definition)
+            mdz_option = GetOptions("mdz", AnimListFile, is_definition)
+
+        End Sub
+
+
+        Public Shared Sub WriteAFile(ByVal FileName As String, ByRef StringArray() As String, ByVal Elements As Integer)
+
+            Dim ctr As Integer
+            ' This StreamWriter constructor overwrites an existing file rather than appending.
+            Using outputFile As New StreamWriter(FileName)
+                ' Only the first Elements entries are written. Zero gives an empty file. A value
+                ' above the array length fails with an index error after earlier lines were
+                ' written.
+                For ctr = 0 To Elements - 1
+
+                    outputFile.WriteLine(StringArray(ctr))
+
+                Next
+                outputFile.Close()
+            End Using
+        End Sub
+
+        Public Shared Function Combined_BOlist() As List(Of String)
+            Dim BOnames() As String
+            Dim BOname As String
+            Dim str() As String
+            Dim combinedlist As List(Of String)
+            Dim fileEntries As List(Of String)
+
+            ' The list file name is the last path segment of BOFile. Changing BOFile also changes
+            ' which custom files the prefix test accepts.
+            str = Split(BOFile, "\")
+
+            BOname = str(UBound(str))
+
+            ' The standard list must exist: a missing file raises error 2001 here before any
+            ' custom list is read.
+            BOnames = ReadAFile(BOFile)
+            combinedlist  = BOnames.ToList
+
+            'add custom BO-lists
+            fileEntries = Read_Directory(PathToFNISforUsers, ".txt")
+
+            For Each filename As String In fileEntries
+
+                ' BOname is "BehavioredObjects.txt" (21 characters), so this compares the first 18
+                ' characters of each name, lowercased, with "behavioredobjects_".
+                ' "BehavioredObjects_Mine.txt" matches. The standard file gives
+                ' "behavioredobjects." and does not match, so it is never added twice.
+                If (LCase(Left(filename, Len(BOname) - 3)) = LCase(Left(BOname, Len(BOname) - 4)) & "_") Then
+
+                    ' The name is joined to PathToFNISforUsers, so the match works on bare file
+                    ' names. Custom entries are appended after the standard ones and are not
+                    ' deduplicated.
+                    combinedlist.AddRange(ReadAFile(PathToFNISforUsers & filename).ToList)
+                End If
+            Next
+
+            Return combinedlist
+        End Function
+
+        ' Returns folder (below Data, "..\..\<path>\") or, with redirection on, the same path
+        ' below the redirect folder, created if missing. A leading ">" marks a redirect folder that
+        ' did not exist when it was set.
+        Public Shared Function OriginalOrRedirectFolder(ByVal folder As String) As String
+            If Not isFILE_REDIR Then Return folder
+            Dim target As String = INI.FILE_REDIR_Root.TrimStart(">"c) & "\" & Mid(folder, 7)
+            If Not My.Computer.FileSystem.DirectoryExists(target) Then My.Computer.FileSystem.CreateDirectory(target)
+            Return target
+        End Function
+
     End Class
+
 
 End Module
