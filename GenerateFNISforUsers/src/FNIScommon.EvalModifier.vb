@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.ServiceProcess
 Imports System.Text.RegularExpressions
 
 Partial Module FNIScommon1

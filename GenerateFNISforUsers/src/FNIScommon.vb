@@ -3,7 +3,6 @@ Option Strict Off
 
 Imports System.Windows
 Imports System.IO
-Imports System.ServiceProcess
 
 
 Partial Module FNIScommon1

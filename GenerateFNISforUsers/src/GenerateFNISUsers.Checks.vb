@@ -1,8 +1,6 @@
 Imports System.IO
 Imports System.Environment
 Imports System.Text
-Imports FNIScommon1.FNIScommon
-Imports FNISaa1
 
 Partial Public Class GenerateFNISUsers
     Inherits System.Windows.Forms.Form

@@ -2,7 +2,6 @@ Imports System.Runtime.InteropServices
 Imports System.IO
 Imports Microsoft.VisualBasic.FileIO
 Imports System.Security.AccessControl
-Imports FNIScommon1
 
 Partial Public Class GenerateFNISUsers
     Inherits System.Windows.Forms.Form

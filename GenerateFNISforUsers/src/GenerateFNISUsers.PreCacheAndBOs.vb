@@ -1,6 +1,4 @@
 Imports System.IO
-Imports FNIScommon1
-Imports FNISaa1
 
 Partial Public Class GenerateFNISUsers
     Inherits System.Windows.Forms.Form

@@ -1,11 +1,8 @@
-Imports System.ServiceProcess
 Imports System.IO
 Imports Microsoft.Win32
 Imports System.Security.Permissions
 Imports System.Security.AccessControl
 Imports System.Runtime.InteropServices
-Imports FNIScommon1
-Imports FNISGUI
 
 Partial Public Class GenerateFNISUsers
     Inherits System.Windows.Forms.Form
