@@ -411,10 +411,9 @@ Module FNISaa1
             LogOutput("Creating file FNIS_aa.pex", False, True)
             Dim aapex() As Byte = System.IO.File.ReadAllBytes("templates\FNIS_aa2_TEMPLATE.pex")
             ' The prefix count is written as two ASCII digits, which the 30-prefix cap keeps in
-            ' range. For example, 12 becomes "1","2". MaxPCEA2Dir is used here only as the base
-            ' 10.
-            aapex(617) = CByte(Asc("0") + iAAPrefix \ MaxPCEA2Dir)    'max 2 digits
-            aapex(618) = CByte(Asc("0") + iAAPrefix Mod MaxPCEA2Dir)
+            ' range. For example, 12 becomes "1","2".
+            aapex(617) = CByte(Asc("0") + iAAPrefix \ 10)    'max 2 digits
+            aapex(618) = CByte(Asc("0") + iAAPrefix Mod 10)
             For i As Integer = 0 To iAAPrefix - 1      'write names of the User Animation Folders
                 For k As Integer = 0 To 2
                     Dim dd As Integer = Asc(Mid(AAPrefix(i), k + 1, 1))
@@ -428,12 +427,12 @@ Module FNISaa1
                 ' Each sorted set fills an 8-byte slot from byte 786 with three two-digit decimal
                 ' numbers: prefix index, group, and starting folder sequence. Bytes 6 and 7 keep
                 ' the template content.
-                aapex(786 + j * 8 + 0) = CByte(Asc("0") + AASetEntry.iPrefix \ MaxPCEA2Dir)
-                aapex(786 + j * 8 + 1) = CByte(Asc("0") + AASetEntry.iPrefix Mod MaxPCEA2Dir)
-                aapex(786 + j * 8 + 2) = CByte(Asc("0") + AASetEntry.group \ MaxPCEA2Dir)
-                aapex(786 + j * 8 + 3) = CByte(Asc("0") + AASetEntry.group Mod MaxPCEA2Dir)
-                aapex(786 + j * 8 + 4) = CByte(Asc("0") + aaseq(AASetEntry.group) \ MaxPCEA2Dir)
-                aapex(786 + j * 8 + 5) = CByte(Asc("0") + aaseq(AASetEntry.group) Mod MaxPCEA2Dir)
+                aapex(786 + j * 8 + 0) = CByte(Asc("0") + AASetEntry.iPrefix \ 10)
+                aapex(786 + j * 8 + 1) = CByte(Asc("0") + AASetEntry.iPrefix Mod 10)
+                aapex(786 + j * 8 + 2) = CByte(Asc("0") + AASetEntry.group \ 10)
+                aapex(786 + j * 8 + 3) = CByte(Asc("0") + AASetEntry.group Mod 10)
+                aapex(786 + j * 8 + 4) = CByte(Asc("0") + aaseq(AASetEntry.group) \ 10)
+                aapex(786 + j * 8 + 5) = CByte(Asc("0") + aaseq(AASetEntry.group) Mod 10)
                 ' Sets are ordered by group, then prefix, so aaseq gives each set its first folder
                 ' number within the group. For example, two sets in group 5 with nGroups 3 and 2
                 ' start at 1 and 4.
@@ -442,16 +441,16 @@ Module FNISaa1
             Next
             ' The set count is written as three digits: hundreds, tens and units.
             aapex(621) = CByte(Asc("0") + iAASet \ 100)
-            aapex(622) = CByte(Asc("0") + (iAASet Mod 100) \ MaxPCEA2Dir)
-            aapex(623) = CByte(Asc("0") + iAASet Mod MaxPCEA2Dir)
+            aapex(622) = CByte(Asc("0") + (iAASet Mod 100) \ 10)
+            aapex(623) = CByte(Asc("0") + iAASet Mod 10)
             ' Each checksum is reduced mod 500000, so their sum stays below 1,000,000 and always
             ' fits the six ASCII digits written at bytes 626..631. For example, 123456 becomes
             ' "1","2","3","4","5","6", with the last digit at 631.
             Dim crcString As Integer = (CRC32_Calc(aapex, 786, 786 + j * 8 - 3)) Mod 500000
             crcString += (CRC32_Calc(aapex, 388, 388 + iAAPrefix * 5 - 3)) Mod 500000
             For i = 0 To 5
-                aapex(631 - i) = CByte(Asc("0") + crcString Mod MaxPCEA2Dir)
-                crcString = crcString \ MaxPCEA2Dir
+                aapex(631 - i) = CByte(Asc("0") + crcString Mod 10)
+                crcString = crcString \ 10
             Next
             System.IO.File.WriteAllBytes("..\..\scripts\FNIS_aa2.pex", aapex)
         End Sub
@@ -473,7 +472,7 @@ Module FNISaa1
                 Dim sline() As String = Split(line, " ")
                 ' Every tenth word gets a line break and a six-space indent. This applies only to
                 ' lines over 100 characters.
-                For iline As Integer = MaxPCEA2Dir To UBound(sline) - 1 Step MaxPCEA2Dir
+                For iline As Integer = 10 To UBound(sline) - 1 Step 10
                     sline(iline) &= vbCrLf & "      "
                 Next iline
                 SplitLines = Join(sline, " ")
@@ -531,8 +530,8 @@ Module FNISaa1
             Dim crcString As Integer = (CRC32_Calc(apex, 231, 448)) Mod 500000  'string buffer for PCEA folder names 10 * 22 bytes = 220 + \0
             crcString += (CRC32_Calc(apex, 496, 1035)) Mod 500000         'string buffer for 10 Patterns of 54
             For i = 0 To 5
-                apex(478 - i) = CByte(Asc("0") + crcString Mod MaxPCEA2Dir)
-                crcString = crcString \ MaxPCEA2Dir
+                apex(478 - i) = CByte(Asc("0") + crcString Mod 10)
+                crcString = crcString \ 10
             Next
             System.IO.File.WriteAllBytes("..\..\scripts\FNIS_PCEA2.pex", apex)
         End Sub

@@ -654,10 +654,10 @@ getout:
                 If Left(System.Text.Encoding.ASCII.GetString(buf), 5) = "<?xml" Then Exit Function
                 If buf(0) = 30 Then Exit Function
                 '
-                If SkyrimEdition = 1 And buf(nTEMPLATE) <> 4 Or SkyrimEdition >= 2 And buf(nTEMPLATE) <> 8 Then
-                    ' Only the part of the path from position MAXPATCHES on is shown in the
+                If SkyrimEdition = 1 And buf(16) <> 4 Or SkyrimEdition >= 2 And buf(16) <> 8 Then
+                    ' Only the part of the path from position 20 on is shown in the
                     ' warning.
-                    Dim xx As String = Mid(hkx_filename, MAXPATCHES)
+                    Dim xx As String = Mid(hkx_filename, 20)
                     Dim SEstring As String = ""
                     If SkyrimEdition = 2 Then SEstring = " SE"
                     If SkyrimEdition = 3 Then SEstring = " VR"
@@ -745,10 +745,9 @@ getout:
                         If .FileExists(dir & foundFile.Name) Then
                             Finfo = .GetFileInfo(dir & foundFile.Name)
                             lenStr = Format(Finfo.Length, " #,#0.")
-                            ' Sizes are right-aligned to nTEMPLATE characters. The padding comes
-                            ' from a 16-space literal, so at most 16 spaces are added.
-                            If Len(lenStr) < nTEMPLATE Then
-                                lenStr = Left("                ", nTEMPLATE - Len(lenStr)) & lenStr
+                            ' Sizes are right-aligned to 16 characters.
+                            If Len(lenStr) < 16 Then
+                                lenStr = Left("                ", 16 - Len(lenStr)) & lenStr
                             End If
                             LogOutput(" " & Finfo.LastWriteTime & lenStr & "   " & foundFile.Name, False)
                         End If

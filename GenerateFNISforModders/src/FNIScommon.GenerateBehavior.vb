@@ -301,7 +301,7 @@ Partial Module FNIScommon1
                                         ' nothing is written, and the "$B" line itself is never
                                         ' written.
                                         For j As Integer = 0 To currBones - SkeletonDefaultBones - 1
-                                            If j Mod nTEMPLATE = 0 Then S = vbTab & vbTab & vbTab & vbTab
+                                            If j Mod 16 = 0 Then S = vbTab & vbTab & vbTab & vbTab
                                             If Microsoft.VisualBasic.Mid(TReaderLine, 3, 1) = "0" Then
                                                 S += " 0.000000"
                                             ElseIf Microsoft.VisualBasic.Mid(TReaderLine, 3, 1) = "1" Then
@@ -309,7 +309,7 @@ Partial Module FNIScommon1
                                             ElseIf Microsoft.VisualBasic.Mid(TReaderLine, 3, 1) = "n" Then
                                                 S += " " & (j + SkeletonDefaultBones).ToString("d")
                                             End If
-                                            If j = currBones - SkeletonDefaultBones - 1 Or j Mod nTEMPLATE = 15 Then
+                                            If j = currBones - SkeletonDefaultBones - 1 Or j Mod 16 = 15 Then
                                                 If IsNothing(OutArray) Then
                                                     BehaviorFile.WriteLine(S)
                                                 Else
@@ -620,7 +620,7 @@ LineRead:
                         End If
                         OutputLine = OutputLine + 1
                         If DebugOutput >= 3 Then
-                            WriteDebug("", SkeletonDefaultBones, OutLine, "")
+                            WriteDebug("", 99, OutLine, "")
                         End If
                     End If
 

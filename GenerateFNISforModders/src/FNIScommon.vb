@@ -93,7 +93,7 @@ Partial Public Class FNIScommon
     Public Const BOFile As String = "..\GenerateFNIS_for_Users\BehavioredObjects.txt"
     Public Shared MyBO As Integer, MyBOFolder As String, MyDefaultAE As String, MyAOUnequip As String, No_BO As Integer, No_BOmods As Integer, ArrDefaultF(MAXDEFAULT) As String, ArrDefaultM(MAXDEFAULT) As String
     Public Shared firstAO(MAXANIMALL) As Integer, nAO(MAXANIMALL) As Integer, AOList(MAXANIMALL) As Integer, AOfirst(MAXANIMALL) As Boolean, BlendList(1000) As String
-    Public Shared OptimizedIndex(MAXPATCHES) As Integer
+    Public Shared OptimizedIndex(20) As Integer
     ''' <summary>
     ''' Negative codes mark non-behavior sources, 0 marks custom content, and 1 through 4 mark
     ''' behavior template kinds. nTEMPLATE is the highest template index that per-template arrays

@@ -30,8 +30,7 @@ Module FNISaa1
         Public Const AAmaxAnim As Integer = 545
         Public Const sPCEA2MainFolder As String = "..\..\meshes\actors\character\animations\FNIS_PCEA2\"
         ''' <summary>
-        ''' This limits both the subgroups per set and the folder slots, and it also serves as the
-        ''' base 10 for digits written into the scripts.
+        ''' This limits both the subgroups per set and the folder slots.
         ''' </summary>
         Public Const MaxPCEA2Dir As Integer = 10
         Public Const PCEA2_Overview As String = "..\..\meshes\actors\character\animations\FNIS_PCEA2\PCEA2_Overview.txt"
@@ -435,8 +434,8 @@ Module FNISaa1
             Dim outBytes() As Byte = File.ReadAllBytes("templates\FNIS_aa2_TEMPLATE.pex")
             ' Counts are stored as ASCII decimal digits, tens then units, so 23 prefixes become
             ' "2" and "3". Two digits hold at most 99.
-            outBytes(617) = CByte(48 + iAAPrefix \ MaxPCEA2Dir)
-            outBytes(618) = CByte(48 + iAAPrefix Mod MaxPCEA2Dir)
+            outBytes(617) = CByte(48 + iAAPrefix \ 10)
+            outBytes(618) = CByte(48 + iAAPrefix Mod 10)
             For i = 0 To iAAPrefix - 1
                 If DebugOutput > 1 Then LogOutput("AA Prefix" & Str(i) & ": " & AAPrefix(i), False, True)
                 For x = 0 To 2
@@ -452,12 +451,12 @@ Module FNISaa1
                 If DebugOutput > 1 Then LogOutput("AA Prefix entry" & Str(t.iPrefix) & " Group" & Str(t.group) & " Base" & Str(base(t.group)), False, True)
                 ' Each ordered set takes an 8-byte slot holding three two-digit numbers: prefix
                 ' index, group index, and the set's first number within its group.
-                outBytes(786 + ifirst * 8 + 0) = CByte(48 + t.iPrefix \ MaxPCEA2Dir)
-                outBytes(786 + ifirst * 8 + 1) = CByte(48 + t.iPrefix Mod MaxPCEA2Dir)
-                outBytes(786 + ifirst * 8 + 2) = CByte(48 + t.group \ MaxPCEA2Dir)
-                outBytes(786 + ifirst * 8 + 3) = CByte(48 + t.group Mod MaxPCEA2Dir)
-                outBytes(786 + ifirst * 8 + 4) = CByte(48 + base(t.group) \ MaxPCEA2Dir)
-                outBytes(786 + ifirst * 8 + 5) = CByte(48 + base(t.group) Mod MaxPCEA2Dir)
+                outBytes(786 + ifirst * 8 + 0) = CByte(48 + t.iPrefix \ 10)
+                outBytes(786 + ifirst * 8 + 1) = CByte(48 + t.iPrefix Mod 10)
+                outBytes(786 + ifirst * 8 + 2) = CByte(48 + t.group \ 10)
+                outBytes(786 + ifirst * 8 + 3) = CByte(48 + t.group Mod 10)
+                outBytes(786 + ifirst * 8 + 4) = CByte(48 + base(t.group) \ 10)
+                outBytes(786 + ifirst * 8 + 5) = CByte(48 + base(t.group) Mod 10)
                 ' Sets of one group are numbered from 1 in prefix order. A group used by prefix 0
                 ' with 2 sets and prefix 4 with 3 sets gets bases 1 and 3.
                 base(t.group) += t.nGroups
@@ -465,8 +464,8 @@ Module FNISaa1
             Next
             ' The set count needs three digits because it can reach 128.
             outBytes(621) = CByte(48 + iAASet \ 100)
-            outBytes(622) = CByte(48 + (iAASet Mod 100) \ MaxPCEA2Dir)
-            outBytes(623) = CByte(48 + iAASet Mod MaxPCEA2Dir)
+            outBytes(622) = CByte(48 + (iAASet Mod 100) \ 10)
+            outBytes(623) = CByte(48 + iAASet Mod 10)
             ' Each checksum covers exactly the bytes written above: the entry table from 786 to
             ' the sixth digit of the last entry, and the prefix table from 388 to the third letter
             ' of the last prefix. Each part is taken Mod 500000, so the sum stays below 1000000
@@ -475,8 +474,8 @@ Module FNISaa1
             For i = 0 To 5
                 ' Digits are written right to left with the least significant at 631, so 123456
                 ' fills bytes 626 to 631 with "123456".
-                outBytes(631 - i) = CByte(48 + crc Mod MaxPCEA2Dir)
-                crc \= MaxPCEA2Dir
+                outBytes(631 - i) = CByte(48 + crc Mod 10)
+                crc \= 10
             Next
             File.WriteAllBytes(OriginalOrRedirectFolder("..\..\scripts\") & "FNIS_aa2.pex", outBytes)
         End Sub
@@ -485,7 +484,7 @@ Module FNISaa1
                 Dim pcd() As String = Split(line, " ")
                 ' The first line keeps tokens 0 to 10, and each later line holds ten tokens. No
                 ' break follows the final token.
-                For i = MaxPCEA2Dir To UBound(pcd) - 1 Step MaxPCEA2Dir
+                For i = 10 To UBound(pcd) - 1 Step 10
                     pcd(i) &= vbCrLf & "      "
                 Next
                 Return Join(pcd, " ")
@@ -538,8 +537,8 @@ Module FNISaa1
             Dim crc As Integer = CRC32_Calc(outBytes, 231, 231 + 9 * 22 + 20 - 1) Mod 500000 + CRC32_Calc(outBytes, 496, 496 + 540 - 1) Mod 500000
             For i = 0 To 5
                 ' Six digits are written, with the least significant at 478.
-                outBytes(478 - i) = CByte(48 + crc Mod MaxPCEA2Dir)
-                crc \= MaxPCEA2Dir
+                outBytes(478 - i) = CByte(48 + crc Mod 10)
+                crc \= 10
             Next
             File.WriteAllBytes(OriginalOrRedirectFolder("..\..\scripts\") & "FNIS_PCEA2.pex", outBytes)
         End Sub

@@ -63,7 +63,7 @@ Partial Module FNIScommon1
                 ' Type 0 numbers its groups upward from 11. c shares b's start, and sgl reserves
                 ' Anz_sG numbers after sgf. For example, Anz_b=5, Anz_s=3 and Anz_sG=2 give s=16,
                 ' sgf=19, sgl=21 and trigger=23.
-                AE1_b = CALxaa_clip
+                AE1_b = 11
                 AE1_c = AE1_b
                 AE1_s = AE1_b + Anz_b
                 AE1_sgf = AE1_s + Anz_s
@@ -96,9 +96,9 @@ Partial Module FNIScommon1
                 iOut = 0
             End If
 
-            ' Record indexes start at MAXANIMVARS and are advanced by each top-level block
+            ' Record indexes start at 1000 and are advanced by each top-level block
             ' repetition.
-            RecIndex = MAXANIMVARS
+            RecIndex = 1000
             SymAddrInd = 0
             TemplateLine = 0
             OutputLine = 0
@@ -124,7 +124,7 @@ Partial Module FNIScommon1
                             If Check_Template_Entry(TemplateFileName, NextLine, BehaviorFileLength) <> -2 Then Continue While
                         End If
                         '
-                        If Left$(NextLine, CALxxav) = "<!-- COMMENT:" Then Continue While
+                        If Left$(NextLine, 13) = "<!-- COMMENT:" Then Continue While
                         WriteOutputLine = False
                         If Left$(NextLine, 8) = "<!-- $*$" Then
                             ' "$*$" closes a main section. Outside a section it only sets
@@ -307,7 +307,7 @@ Partial Module FNIScommon1
                                         ' 15 is the last position in a group of 16, so a full line
                                         ' is written there. The final partial line is written at
                                         ' the last bone.
-                                        If BehaviorIndex = currBones - SkeletonDefaultBones - 1 Or BehaviorIndex Mod 16 = CALxxsplus Then
+                                        If BehaviorIndex = currBones - SkeletonDefaultBones - 1 Or BehaviorIndex Mod 16 = 15 Then
                                             If IsNothing(OutArray) Then
                                                 BehaviorFile.WriteLine(strbones)
                                             Else
@@ -355,14 +355,14 @@ Partial Module FNIScommon1
                                     InBlockBreast = True
                                     BehaviorIndex = InStr(NextLine, "numelements=")
                                     If BehaviorIndex > 0 Then
-                                        tempstringarray = Split(Mid(NextLine, BehaviorIndex + CALxxav), """")
+                                        tempstringarray = Split(Mid(NextLine, BehaviorIndex + 13), """")
                                         InnerLoopEndLine = CInt(Val(tempstringarray(0)))
                                         ' With p the position of "numelements=", the old number
                                         ' starts at p + 13, just after the opening quote. Left
                                         ' keeps the text up to and including that quote. For
                                         ' example, numelements="5" with 3 pending becomes
                                         ' numelements="8".
-                                        NextLine = Left(NextLine, BehaviorIndex + CALxxmd) & (InnerLoopEndLine + Patch_NumElement).ToString & Mid(NextLine, BehaviorIndex + CALxxav + Len(tempstringarray(0)))
+                                        NextLine = Left(NextLine, BehaviorIndex + 12) & (InnerLoopEndLine + Patch_NumElement).ToString & Mid(NextLine, BehaviorIndex + 13 + Len(tempstringarray(0)))
                                         InBlockBreast = False
                                         Patch_NumElement = 0
                                     End If
@@ -596,7 +596,7 @@ Partial Module FNIScommon1
 
                         'print this line if debug level 3 is specified
                         If (DebugOutput >= 3) Then
-                            WriteDebug("", SkeletonDefaultBones, tempstring, "")
+                            WriteDebug("", 99, tempstring, "")
                         End If
                     End If ' end limit block printing
                 Next Innerindex

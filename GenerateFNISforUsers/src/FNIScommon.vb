@@ -106,11 +106,10 @@ Partial Module FNIScommon1
         Public Const CALxxavopt As Integer = 14
         Public Const CALxxsplus As Integer = 15
         ''' <summary>
-        ''' A VB array declared with (N) has N + 1 elements, so this one has indexes 0 to 16, which
-        ''' is CALx_magmt.
+        ''' A VB array declared with (N) has N + 1 elements, so this one has indexes 0 to 16.
         ''' </summary>
-        Public Shared CALanimPerType(CALx_magmt) As Integer
-        Public Shared CALanimPerTypeTotal(CALx_magmt) As Integer
+        Public Shared CALanimPerType(16) As Integer
+        Public Shared CALanimPerTypeTotal(16) As Integer
         ''' <summary>
         ''' CALType and CALCTDc both hold 16 entries and are read by the same index, so their order
         ''' must stay in step.
