@@ -509,7 +509,7 @@ Partial Module FNIScommon1
                     If (UBound(x) Mod 2) = 1 Then 'ungerade Anzahl Argumente
                         Rin = ""
                     ElseIf UBound(x) = 0 Then ' blending für MT und Dx
-                        BoundBlockIndex = GetOptions(x(0), CurrentTemplate, -1)
+                        BoundBlockIndex = GetOptions(x(0), CurrentTemplate, is_template)
                         Rin = x(UBound(x))
                         If UBound(x) = 0 Then
                             ' A blend is emitted only if the template and the anim both allow B,
@@ -534,7 +534,7 @@ Partial Module FNIScommon1
                                 ' option list. Anything else is a numeric expression that matches
                                 ' when greater than 0.
                                 If Microsoft.VisualBasic.Len(x(i)) < 4 Or InStr(x(i), ",") > 0 Then
-                                    BoundBlockIndex = GetOptions(x(i), CurrentTemplate, -1) ' BoundBlockIndex 
+                                    BoundBlockIndex = GetOptions(x(i), CurrentTemplate, is_template) ' BoundBlockIndex 
                                     ' The condition matches when all of its option bits are set in
                                     ' nTarget. For example, 0101 And 0111 = 0101 matches, while
                                     ' 1001 And 0111 does not.

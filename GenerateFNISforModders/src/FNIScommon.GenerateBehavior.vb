@@ -524,7 +524,7 @@ LineRead:
                                     processThisBlock = True
                                 End If
                             Else
-                                Dim currentOption As ULong = GetOptions(Mid(Teil(1), 2), CurrentTemplate, -1)
+                                Dim currentOption As ULong = GetOptions(Mid(Teil(1), 2), CurrentTemplate, is_template)
                                 Dim Options As ULong = AnimOption(GetAI(Blocktype, i))
                                 ' This matches when every bit of the marker's option is set in
                                 ' this repetition's AnimOption entry. Example: option 0101 matches

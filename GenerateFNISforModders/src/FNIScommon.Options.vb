@@ -79,7 +79,7 @@ Partial Module FNIScommon1
             Dim sAllOption As String = "9.8765"
             If DebugOutput > 3 Then WriteDebug("GetOptions", 1, "Optionstring: " & OptionString & " Currentline:" & Str(CurrentLine), "")
             Dim AllOption() As String
-            If Filetype = -1 Or Filetype = -2 Then
+            If Filetype = is_template Or Filetype = is_definition Then
                 ' Templates and the FNIS list use all 22 names. Other lists know only the first
                 ' 15, so F, L, h+ and the rest fail there. Bit positions 0 to 14 are the same
                 ' either way.
@@ -87,7 +87,7 @@ Partial Module FNIScommon1
             Else
                 AllOption = Options
             End If
-            If Filetype = -2 Then
+            If Filetype = is_definition Then
                 For i As Integer = 0 To UBound(AllOption)    'the parameter for behavior lists
                     If OptionString = AllOption(i) Then
                         ' Each option's flag is 2 ^ its index in the combined list. "F" sits at
@@ -107,14 +107,14 @@ Partial Module FNIScommon1
                 ' In list files it is parsed and then reduced to "T" so it matches the plain T
                 ' option. In templates it must match literally.
                 If c = "T" And cOptions(iop) <> "Tn" Then
-                    If Filetype <> -1 Then
+                    If Filetype <> is_template Then
                         nAI = ReadTriggerOption(Mid(cOptions(iop), 2), sAllOption, Filetype)
                         cOptions(iop) = "T"
                     End If
                 End If
 
                 If Left(cOptions(iop), 2) = "AV" And Len(cOptions(iop)) > 2 Then
-                    If Filetype <> -1 Then
+                    If Filetype <> is_template Then
                         nAI = nAI And ReadAnimVarOption(Mid(cOptions(iop), 3), AnzAnim, Filetype, (iSline + 1))
                         cOptions(iop) = "AV"
                     End If
@@ -126,7 +126,7 @@ Partial Module FNIScommon1
                     If cOptions(iop) = AllOption(iop2) Or (c = "B" And AllOption(iop2) = "B") Or (c = "D" And AllOption(iop2) = "D") Then
                         ntrue = True
                         AllOptions = AllOptions Or CULng(2 ^ iop2)
-                        If Filetype <> -1 Then
+                        If Filetype <> is_template Then
                             If AllOption(iop2) = "B" Or AllOption(iop2) = "D" Then
                                 OptionTime = Mid(cOptions(iop), 2)
                                 ' D's time becomes the duration handed to later trigger options
@@ -143,14 +143,14 @@ Partial Module FNIScommon1
                     End If
                 Next
                 If Not (ntrue And nAI) Then
-                    If Filetype <> -1 Then
+                    If Filetype <> is_template Then
                         ErrString = Str(CurrentLine + 1) & " (" & CurFile & "): " & " " & cOptions(iop)
                     Else
                         ErrString = Str(CurrentLine) & " (" & CurFile & "): " & " " & cOptions(iop)
                     End If
                     ' Templates report error 2015 with the line as is. List files report 2010 with
                     ' the line shifted by one.
-                    If Filetype = -1 Then
+                    If Filetype = is_template Then
                         Err.Raise(2015)
                     Else
                         Err.Raise(2010)
@@ -285,7 +285,7 @@ Partial Module FNIScommon1
             If DebugOutput > 3 Then WriteDebug("Has_Option", 1, "AnimOption: " & Str(AnimOption) & " CheckOption: " & CheckOption, "")
             ' CheckOption is parsed as a template option, so T and AV are not parsed. An unknown
             ' name raises 2015 instead of returning False.
-            Dim OptFind As Boolean = (AnimOption And GetOptions(CheckOption, AnimListFile, -1)) <> 0
+            Dim OptFind As Boolean = (AnimOption And GetOptions(CheckOption, AnimListFile, is_template)) <> 0
             If DebugOutput > 3 Then WriteDebug("Has_Option", 0, "    Return: " & Str(OptFind), "")
             Return OptFind
         End Function

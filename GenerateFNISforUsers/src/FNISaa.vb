@@ -10,16 +10,16 @@ Module FNISaa1
             Dim ctime As DateTime
             Dim iPCEA2Folder As Integer
         End Structure
-        Public Shared AAAnim(545) As String
-        Public Shared AAAnimCrc32(545) As UInteger
-        Public Shared AAPath(545) As String
-        Public Shared AAAnimToGroup(545) As Integer     ' animation to group lookup
-        Public Shared AAAnimLocationsPerFile(545) As Integer
-        Public Shared AAAnimLocationsInGroup(54) As Integer
-        Public Shared AAGroup(54) As String
-        Public Shared AAGroupBehaviors(54) As UInteger
-        Public Shared AAnAnim(54) As Integer
-        Public Shared AAAnimIndex(54) As Integer
+        Public Shared AAAnim(AAmaxAnim) As String
+        Public Shared AAAnimCrc32(AAmaxAnim) As UInteger
+        Public Shared AAPath(AAmaxAnim) As String
+        Public Shared AAAnimToGroup(AAmaxAnim) As Integer     ' animation to group lookup
+        Public Shared AAAnimLocationsPerFile(AAmaxAnim) As Integer
+        Public Shared AAAnimLocationsInGroup(AAmaxGroup) As Integer
+        Public Shared AAGroup(AAmaxGroup) As String
+        Public Shared AAGroupBehaviors(AAmaxGroup) As UInteger
+        Public Shared AAnAnim(AAmaxGroup) As Integer
+        Public Shared AAAnimIndex(AAmaxGroup) As Integer
         Public Structure AAcrcInfo
             Dim FileName As String
             Dim crc32 As UInteger
@@ -39,7 +39,7 @@ Module FNISaa1
         Public Shared iAAGroup As Integer
         Public Shared iAAAnim As Integer
         Public Shared AATotalAnimCount As Integer
-        Public Shared AASetsPerGroup(54) As Integer
+        Public Shared AASetsPerGroup(AAmaxGroup) As Integer
         Public Shared isAADataRead As Boolean
         ''' <summary>
         ''' Resets counters and usage tables for a new run. The group and animation tables are not
@@ -64,7 +64,7 @@ Module FNISaa1
             AATriggerList = New List(Of AATriggerDef)
             AAcrcList = New List(Of AAcrcInfo)
         End Sub
-        Public Shared AAGroupIsUsed(54) As Boolean
+        Public Shared AAGroupIsUsed(AAmaxGroup) As Boolean
         Public Shared AABehaviorIsUsed(18) As Boolean
         ' definitions (sorted in groups after read-in)
         Public Shared AACurrentPrefixID As Integer
@@ -161,9 +161,9 @@ Module FNISaa1
                     AASet(iAASet).nAnims = 0
                     AASetsPerGroup(x) += ngroups                  ' sum of all sets for an event
                     AAGroupIsUsed(x) = True
-                    CALanimPerType(11) += ngroups * AAAnimLocationsInGroup(x)
-                    If x = 16 Then CALmagmtAA = CALmagmtAA + ngroups
-                    If x = 17 Then CALmagcastmtAA = CALmagcastmtAA + ngroups
+                    CALanimPerType(CALxaa_clip) += ngroups * AAAnimLocationsInGroup(x)
+                    If x = CALx_magmt Then CALmagmtAA = CALmagmtAA + ngroups
+                    If x = CALx_magcastmt Then CALmagcastmtAA = CALmagcastmtAA + ngroups
                     x = iAAGroup                                    ' group found, loop can be terminated
                 End If
             Next
@@ -426,8 +426,8 @@ Module FNISaa1
             Dim qq = From AASetEntry In asets
                      Order By AASetEntry.group, AASetEntry.iPrefix
                      Select AASetEntry.iPrefix, group = AASetEntry.group, nGroups = AASetEntry.nGroups
-            Dim base(54) As Integer
-            For i = 0 To 54
+            Dim base(AAmaxGroup) As Integer
+            For i = 0 To AAmaxGroup
                 base(i) = 1
             Next
             LogOutput("Creating file FNIS_aa.pex", False, True)
@@ -503,8 +503,8 @@ Module FNISaa1
             Dim qq = From AASetEntry In asets
                      Order By AASetEntry.group, AASetEntry.iPrefix
                      Select AASetEntry.iPrefix, group = AASetEntry.group, nGroups = AASetEntry.nGroups
-            Dim base(54) As Integer
-            For i = 0 To 53
+            Dim base(AAmaxGroup) As Integer
+            For i = 0 To AAmaxGroup - 1
                 base(i) = 1
             Next
             LogOutput("Creating file FNIS_PCEA2.pex", False, True)

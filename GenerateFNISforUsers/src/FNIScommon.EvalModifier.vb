@@ -512,7 +512,7 @@ Partial Module FNIScommon1
                     tmp = ""
                 ElseIf UBound(tmpA) = 0 Then
                     'no alternative
-                    opt1 = GetOptions(tmpA(0), CurrentTemplate, -1)
+                    opt1 = GetOptions(tmpA(0), CurrentTemplate, is_template)
                     tmp = tmpA(UBound(tmpA))
                     If UBound(tmpA) = 0 Then
                         ' With no alternatives, the result is the block's blend entry only when
@@ -538,7 +538,7 @@ Partial Module FNIScommon1
                             ' else is an expression, which matches when it is positive. The first
                             ' match wins.
                             If Len(tmpA(i)) < 4 Or InStr(tmpA(i), ",") > 0 Then
-                                opt1 = GetOptions(tmpA(i), CurrentTemplate, -1)
+                                opt1 = GetOptions(tmpA(i), CurrentTemplate, is_template)
                                 If opt1 = (opt1 And opt2) Then
                                     tmp = tmpA(i + 1)
                                     i = UBound(tmpA) + 1

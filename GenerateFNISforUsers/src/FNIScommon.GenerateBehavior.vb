@@ -503,7 +503,7 @@ Partial Module FNIScommon1
                                     LastInner = True
                                 End If
                             Else
-                                AINow = GetOptions(Mid(tempstringarray(1), 2), CurrentTemplate, -1)
+                                AINow = GetOptions(Mid(tempstringarray(1), 2), CurrentTemplate, is_template)
                                 AI = AnimOption(GetAI(Blocktype, BlockIndex))
                                 ' The line is kept only if every bit named by the condition is
                                 ' also set in the animation's options. For example, AINow=0101 and

@@ -19,14 +19,14 @@ Partial Module FNIScommon1
             End If
             ' Both lists together give 22 options, bits 0 to 21. Reordering either list shifts
             ' every flag value already stored in AnimOption.
-            If Filetype = -1 Or Filetype = -2 Then             'FNIS.txt/FNISdefault
+            If Filetype = is_template Or Filetype = is_definition Then             'FNIS.txt/FNISdefault
                 OptList = Split(Join(OptionList, "/") & "/" & Join(OptionList2, "/"), "/")       'all FNIS.txt options (old+new)
             Else                                 'default.txt (old ones only)
                 OptList = OptionList
             End If
 
 
-            If Filetype = -2 Then        'defaultFNIS.txt
+            If Filetype = is_definition Then        'defaultFNIS.txt
                 For OptionIndex = 0 To UBound(OptList)              'Loop through Options to find 
                     If OptionString = OptList(OptionIndex) Then
                         ' The bit is the option's position in the combined list, so "a" is 1, "F"
@@ -50,12 +50,12 @@ Partial Module FNIScommon1
                     TempVal = Left(Optionsplit(i), 1)       'leftmost character
                     ' With Filetype -1, trigger and AV suffixes are not parsed, so "T..." or
                     ' "AV..." with a suffix matches nothing and raises 2015.
-                    If TempVal = "T" And Optionsplit(i) <> "Tn" And Filetype <> -1 Then     'read Animation event timings
+                    If TempVal = "T" And Optionsplit(i) <> "Tn" And Filetype <> is_template Then     'read Animation event timings
                         OKAnimVar = ReadTriggerOption(Mid(Optionsplit(i), 2), TempDuration, Filetype)    'Read possible triggers 7.2
                         Optionsplit(i) = "T"
                     End If
 
-                    If Left(Optionsplit(i), 2) = "AV" And Len(Optionsplit(i)) > 2 And Filetype <> -1 Then   'read Animation Variables
+                    If Left(Optionsplit(i), 2) = "AV" And Len(Optionsplit(i)) > 2 And Filetype <> is_template Then   'read Animation Variables
                         OKAnimVar = OKAnimVar And ReadAnimVarOption(Mid(Optionsplit(i), 3), AnzAnim, Filetype, iSline + 1)    'Read possible animation variables
                         Optionsplit(i) = "AV"
                     End If
@@ -67,7 +67,7 @@ Partial Module FNIScommon1
                         If Optionsplit(i) = OptList(i1) Or (TempVal = "B" And OptList(i1) = "B") Or (TempVal = "D" And OptList(i1) = "D") Then         'Found it
                             OKOption = True
                             Optionvalue = Optionvalue Or CULng(2 ^ i1)        'add value
-                            If Filetype <> -1 Then
+                            If Filetype <> is_template Then
                                 If OptList(i1) = "B" Or OptList(i1) = "D" Then        'new 5.0 timing structure
                                     OptionTime = Mid(Optionsplit(i), 2)             'if B option, then save Duration for sunsequent AV's and check that it is OK
                                     If OptList(i1) = "D" Then    'set duration for v4-5 if D
@@ -86,7 +86,7 @@ Partial Module FNIScommon1
                         End If
                     Next
                     If OKOption = False Or OKAnimVar = False Then           'no need to check rest of options-pointless
-                        If Filetype <> -1 Then
+                        If Filetype <> is_template Then
                             ErrString = Str(CurrentLine + 1) & " (" & CurFile & "):  " & Optionsplit(i)
                         Else         'FNISregexlist
                             ErrString = Str(CurrentLine) & " (" & CurFile & "):  " & Optionsplit(i)
@@ -94,7 +94,7 @@ Partial Module FNIScommon1
                         ' Err.Raise leaves the function, so only the first bad option of a line is
                         ' reported. The regex list reports CurrentLine as is, the others one
                         ' higher.
-                        If Filetype = -1 Then Err.Raise(2015) Else Err.Raise(2010)
+                        If Filetype = is_template Then Err.Raise(2015) Else Err.Raise(2010)
                     End If
                 Next
                 If DebugOutput > 3 Then
@@ -254,7 +254,7 @@ Partial Module FNIScommon1
             ' Filetype -1 uses the full list and skips time and suffix parsing. An unknown
             ' CheckOption raises 2015, and several comma-separated options return True if any one
             ' is set.
-            Has_Option = (AnimOption And GetOptions(CheckOption, AnimListFile, -1)) <> 0
+            Has_Option = (AnimOption And GetOptions(CheckOption, AnimListFile, is_template)) <> 0
             If DebugOutput > 3 Then
                 If WriteDebug("Has_Option", 0, "    Return: " & Str(Has_Option), "") Then Stop
             End If

@@ -376,15 +376,15 @@ Partial Module FNIScommon1
 
         Public Shared AllAEfile As String = "..\GenerateFNIS_for_Users\AnimEvents.txt"
         Public Shared AllAEread As Boolean = False
-        Public Shared AllAEbehavior(16) As String
-        Public Shared AllAEfirst(16) As Integer
-        Public Shared AllAEnum(16) As Integer
-        Public Shared CustomAEnum(16) As Integer
-        Public Shared CustomAE(16, 1000) As String
+        Public Shared AllAEbehavior(nTEMPLATE) As String
+        Public Shared AllAEfirst(nTEMPLATE) As Integer
+        Public Shared AllAEnum(nTEMPLATE) As Integer
+        Public Shared CustomAEnum(nTEMPLATE) As Integer
+        Public Shared CustomAE(nTEMPLATE, 1000) As String
         Public Shared AllAVfile As String = "..\GenerateFNIS_for_Users\AnimVars.txt"
         Public Shared AllAVread As Boolean = False
-        Public Shared AllAVfirst(16) As Integer
-        Public Shared AllAVnum(16) As Integer
+        Public Shared AllAVfirst(nTEMPLATE) As Integer
+        Public Shared AllAVnum(nTEMPLATE) As Integer
         Public Shared AllTemplatesFile As String = "..\GenerateFNIS_for_Users\FNIS_Templates.txt"
         Public Shared AllTemplates(40) As AllTemplatesEntry
 

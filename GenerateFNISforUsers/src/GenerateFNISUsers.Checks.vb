@@ -77,12 +77,12 @@ Partial Public Class GenerateFNISUsers
         ' line and returns "".
         If type = 1 Then
             ' For example, n = 2616 gives "(CTD:10.0%)", and n = 0 gives an empty string.
-            If n = 0 Then Return "" Else Return "(CTD:" & Format(CSng(100 * n / 26162), "F1") & "%)"
+            If n = 0 Then Return "" Else Return "(CTD:" & Format(CSng(100 * n / CALMaxAnimsWithoutCTD), "F1") & "%)"
         ElseIf type = 2 Then
             s = "'Mod:" & ModName
             ' This is the AA count added since the previous call. It must be taken before
             ' CALcountAA is overwritten on the next line.
-            CALanimPerType(10) = Anz_aa - CALcountAA
+            CALanimPerType(CALxaa) = Anz_aa - CALcountAA
             If Not CALisFNISmod Then
                 CALcountEmptyMod += 1
             End If
@@ -91,8 +91,8 @@ Partial Public Class GenerateFNISUsers
             ' nAAclipsWastedLast.
             local_AAclipsWasted -= FNISaa.nAAclipsWastedLast
             If local_AAclipsWasted > 0 Then sOptimize = vbCrLf & "        NOTE: " & ModName & " has at least one AASet definition without any animation files provided"
-            If AnimPerType(14) > 0 Then sOptimize &= vbCrLf & "        NOTE: " & ModName & " has at least one identical -AV defined in both 's' and '+' line"
-            If AnimPerType(1) + AnimPerType(2) > 0 Then CALcountSAMod += 1
+            If AnimPerType(CALxxavopt) > 0 Then sOptimize &= vbCrLf & "        NOTE: " & ModName & " has at least one identical -AV defined in both 's' and '+' line"
+            If AnimPerType(CALxs) + AnimPerType(CALxso) > 0 Then CALcountSAMod += 1
             If INI.isLoadCTDCalculation = True Then
                 Dim fileName As String = "..\..\meshes\actors\character\behaviors\" & Replace("FNIS_*_Behavior.hkx", "*", ModName)
                 Dim fileBytes() As Byte = My.Computer.FileSystem.ReadAllBytes(fileName)
@@ -117,9 +117,9 @@ Partial Public Class GenerateFNISUsers
                         End If
                     End If
                 Next
-                ' This check runs only when CALanimPerType(12) is positive and equals the sum of
+                ' This check runs only when CALanimPerType(CALxxmd) is positive and equals the sum of
                 ' types 0 to 2. Zeroing it below drops that type from the later load numbers.
-                If CALanimPerType(12) > 0 And CALanimPerType(0) + CALanimPerType(1) + CALanimPerType(2) = CALanimPerType(12) Then
+                If CALanimPerType(CALxxmd) > 0 And CALanimPerType(CALxb) + CALanimPerType(CALxs) + CALanimPerType(CALxso) = CALanimPerType(CALxxmd) Then
                     Dim bzBSIsActiveModifier As Byte() = System.Text.Encoding.ASCII.GetBytes("BSIsActiveModifier")
                     Dim foundBsiam As Boolean = False
                     ' Only the first 2001 bytes are searched. The "- 20" keeps i + j (j up to 17)
@@ -144,7 +144,7 @@ Partial Public Class GenerateFNISUsers
                     Next
                     If foundBsiam = False Then
                         sOptimize = vbCrLf & "        NOTE: " & ModName & " uses outdated behavior file (may invalidate CTD Load calculation)"
-                        CALanimPerType(12) = 0
+                        CALanimPerType(CALxxmd) = 0
                     End If
                 End If
             End If
@@ -164,15 +164,15 @@ Partial Public Class GenerateFNISUsers
             If i <= 10 Then countPatch += CALanimPerType(i)
         Next
 
-        CountToCompare = CALCTDc(12) * AnimPerType(12)
-        CountToCompare += CALCTDc2(6) * AnimPerType(14)
+        CountToCompare = CALCTDc(CALxxmd) * AnimPerType(CALxxmd)
+        CountToCompare += CALCTDc2(6) * AnimPerType(CALxxavopt)
         CountToCompare += local_AAclipsWasted
         LogOutput(s, False, True)
         If INI.isLoadCTDCalculation = True Then CALfile.WriteLine(s)
 
         If type = 2 Then
             If INI.isLoadCTDCalculation = True Then
-                Dim nBsFiles = CALanimPerType(0) + CALanimPerType(1) + CALanimPerType(2) + CALanimPerType(15)
+                Dim nBsFiles = CALanimPerType(CALxb) + CALanimPerType(CALxs) + CALanimPerType(CALxso) + CALanimPerType(CALxxsplus)
                 ' A mismatch between the files FNIS expects and the .hkx names found in the file
                 ' produces a warning, not an abort.
                 If countGroupChar <> nBsFiles Then
@@ -180,7 +180,7 @@ Partial Public Class GenerateFNISUsers
                     WriteWarning(Replace(Replace(Replace(tWarn(24), "<1>", MyMod(AnzMod)), "<2>", Format(nBsFiles)), "<3>", Format(countGroupChar)))
                 End If
             End If
-            countTotal += CALanimPerType(11) ' include total FACEs
+            countTotal += CALanimPerType(CALxaa_clip) ' include total FACEs
             countTotal += CALCTDc2(1)        ' 1 character in character.txt
             ' This is applied only when the mod has animations. For example, 1000 becomes 1200.
             If n > 0 Then countTotal = 1.2F * countTotal ' for now a 20% increase
@@ -193,7 +193,7 @@ Partial Public Class GenerateFNISUsers
             If Anz_aa > Anz_aaLast Then s = "(" & Format(Anz_aa - Anz_aaLast) & ")"
             Anz_aaLast = Anz_aa
             If INI.isLoadCTDCalculation = True Then
-                Return vbTab & "ChAnims:" & Format(AnzAnimChar - AnzAnimCharLast) & s & vbTab & " CTD:" & Format(100.0F * countTotal / 26162, "F1") & "%" & vbTab & " pOpt:" & Format(100.0F * CountToCompare / 26162, "F1") & "%" & sOptimize
+                Return vbTab & "ChAnims:" & Format(AnzAnimChar - AnzAnimCharLast) & s & vbTab & " CTD:" & Format(100.0F * countTotal / CALMaxAnimsWithoutCTD, "F1") & "%" & vbTab & " pOpt:" & Format(100.0F * CountToCompare / CALMaxAnimsWithoutCTD, "F1") & "%" & sOptimize
             Else : Return ""
             End If
         ElseIf type = 3 Then
@@ -205,7 +205,7 @@ Partial Public Class GenerateFNISUsers
             countTotal += CALCTDc2(8) * CALcountSAMod
             countTotal += CALcountEmptyMod * CALCTDc2(2)
             If Anz_ch > 0 Then countTotal += CALCTDc2(7)
-            If CALanimPerTypeTotal(9) > 0 Then countTotal += CALCTDc2(9)
+            If CALanimPerTypeTotal(CALxofa) > 0 Then countTotal += CALCTDc2(9)
             If INI.isLoadCTDCalculation = True Then CALfile.WriteLine(s)
             Dim countActorSelectors As Integer
             Dim countAASetsAnimLoc As Integer
@@ -224,16 +224,16 @@ Partial Public Class GenerateFNISUsers
             s = " patch:" & Format(CALcountPatch) & " Fmods:" & Format(AnzModChar - CALcountEmptyMod) & " Emods:" & Format(CALcountEmptyMod) & " SAfiles:" & Format(CALcountSAMod) & " selectors:" & Format(countActorSelectors) & " magmt:" & Format(CALmagmtAA) & " magcastmt:" & Format(CALmagcastmtAA)
             LogOutput(s, False, True)
             If INI.isLoadCTDCalculation = True Then CALfile.WriteLine(s)
-            Dim CTD_Possible_new = CInt(26162)
+            Dim CTD_Possible_new = CALMaxAnimsWithoutCTD
             ' Scales the limit by characters per load unit. For example, 26162 * 5000 / 13081
             ' gives 10000. With no load, the value stays at 26162.
             If countTotal > 0 Then CTD_Possible_new = CTD_Possible_new * AnzAnimChar / countTotal
             s = ""
             If Anz_aa > 0 Then s = "(" & Format(Anz_aa) & ")"
-            s = "ChAnims:" & Str(AnzAnimChar) & s & "  CTD:" & Format(100.0F * countTotal / 26162, "F1") & "%  pOpt:" & Format(100.0F * CountToCompare / 26162, "F1") & "%  max:" & Str(CTD_Possible_new) & "  LC:" & Str(countTotal) & " (max. 26162)"
+            s = "ChAnims:" & Str(AnzAnimChar) & s & "  CTD:" & Format(100.0F * countTotal / CALMaxAnimsWithoutCTD, "F1") & "%  pOpt:" & Format(100.0F * CountToCompare / CALMaxAnimsWithoutCTD, "F1") & "%  max:" & Str(CTD_Possible_new) & "  LC:" & Str(countTotal) & " (max. 26162)"
             ' The summary is shown on screen when the calculation is enabled or the load exceeds
             ' 99%. For example, 25901 / 26162 is about 0.990, so it is shown.
-            If INI.isLoadCTDCalculation Or (countTotal / 26162.0F) > 0.99 Then
+            If INI.isLoadCTDCalculation Or (countTotal / CALMaxAnimsWithoutCTD) > 0.99 Then
                 LogOutput(s, True, True)
             Else
                 LogOutput(s, False, True)
