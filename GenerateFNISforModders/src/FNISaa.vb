@@ -446,11 +446,11 @@ Module FNISaa1
             ' Each checksum is reduced mod 500000, so their sum stays below 1,000,000 and always
             ' fits the six ASCII digits written at bytes 626..631. For example, 123456 becomes
             ' "1","2","3","4","5","6", with the last digit at 631.
-            Dim crcString As Integer = (CRC32_Calc(aapex, 786, 786 + j * 8 - 3)) Mod 500000
-            crcString += (CRC32_Calc(aapex, 388, 388 + iAAPrefix * 5 - 3)) Mod 500000
+            Dim crc As Integer = (CRC32_Calc(aapex, 786, 786 + j * 8 - 3)) Mod 500000
+            crc += (CRC32_Calc(aapex, 388, 388 + iAAPrefix * 5 - 3)) Mod 500000
             For i = 0 To 5
-                aapex(631 - i) = CByte(Asc("0") + crcString Mod 10)
-                crcString = crcString \ 10
+                aapex(631 - i) = CByte(Asc("0") + crc Mod 10)
+                crc = crc \ 10
             Next
             System.IO.File.WriteAllBytes("..\..\scripts\FNIS_aa2.pex", aapex)
         End Sub
@@ -527,11 +527,11 @@ Module FNISaa1
             ' Folder names take 10 slots of 22 bytes from byte 231, and bit patterns take 540
             ' bytes (10 × 54) from byte 496. The two checksums cover those regions and are written
             ' as six digits ending at byte 478.
-            Dim crcString As Integer = (CRC32_Calc(apex, 231, 448)) Mod 500000  'string buffer for PCEA folder names 10 * 22 bytes = 220 + \0
-            crcString += (CRC32_Calc(apex, 496, 1035)) Mod 500000         'string buffer for 10 Patterns of 54
+            Dim crc As Integer = (CRC32_Calc(apex, 231, 448)) Mod 500000  'string buffer for PCEA folder names 10 * 22 bytes = 220 + \0
+            crc += (CRC32_Calc(apex, 496, 1035)) Mod 500000         'string buffer for 10 Patterns of 54
             For i = 0 To 5
-                apex(478 - i) = CByte(Asc("0") + crcString Mod 10)
-                crcString = crcString \ 10
+                apex(478 - i) = CByte(Asc("0") + crc Mod 10)
+                crc = crc \ 10
             Next
             System.IO.File.WriteAllBytes("..\..\scripts\FNIS_PCEA2.pex", apex)
         End Sub

@@ -20,7 +20,7 @@ Partial Module FNIScommon1
             Dim x() As String
             Dim aaTrig, aaGroup As String
             Dim aaAnim As Integer
-            Dim nTarget, BoundBlockIndex As UInt64
+            Dim nTarget, currentOption As UInt64
             Dim ibo As Integer
             Dim fNr As Boolean
             Dim RecFiltered As Integer
@@ -509,14 +509,14 @@ Partial Module FNIScommon1
                     If (UBound(x) Mod 2) = 1 Then 'ungerade Anzahl Argumente
                         Rin = ""
                     ElseIf UBound(x) = 0 Then ' blending für MT und Dx
-                        BoundBlockIndex = GetOptions(x(0), CurrentTemplate, is_template)
+                        currentOption = GetOptions(x(0), CurrentTemplate, is_template)
                         Rin = x(UBound(x))
                         If UBound(x) = 0 Then
                             ' A blend is emitted only if the template and the anim both allow B,
                             ' or both allow D.
-                            If (Has_Option(BoundBlockIndex, "B")) And (Has_Option(nTarget, "B")) Then
+                            If (Has_Option(currentOption, "B")) And (Has_Option(nTarget, "B")) Then
                                 Rin = BlendList(AnimBlend(GetAI(BlockType, BlockIndex)))
-                            ElseIf Has_Option(BoundBlockIndex, "D") And Has_Option(nTarget, "D") Then
+                            ElseIf Has_Option(currentOption, "D") And Has_Option(nTarget, "D") Then
                                 Rin = BlendList(AnimBlend(GetAI(BlockType, BlockIndex)))
                             Else
                                 Rin = ""
@@ -524,7 +524,7 @@ Partial Module FNIScommon1
                         End If
                     Else
                         ' nTarget: keine Option wird gar nicht erst ausgewertet
-                        'BoundBlockIndex&: erlaubte Optionen  als bit codiert
+                        'currentOption&: erlaubte Optionen  als bit codiert
                         fNr = False
                         ' With nTarget 0 no condition is tested and the default (last element) is
                         ' used.
@@ -534,11 +534,11 @@ Partial Module FNIScommon1
                                 ' option list. Anything else is a numeric expression that matches
                                 ' when greater than 0.
                                 If Microsoft.VisualBasic.Len(x(i)) < 4 Or InStr(x(i), ",") > 0 Then
-                                    BoundBlockIndex = GetOptions(x(i), CurrentTemplate, is_template) ' BoundBlockIndex 
+                                    currentOption = GetOptions(x(i), CurrentTemplate, is_template)
                                     ' The condition matches when all of its option bits are set in
                                     ' nTarget. For example, 0101 And 0111 = 0101 matches, while
                                     ' 1001 And 0111 does not.
-                                    If BoundBlockIndex = (BoundBlockIndex And nTarget) Then
+                                    If currentOption = (currentOption And nTarget) Then
                                         Rin = x(i + 1)
                                         i = UBound(x) + 1
                                         fNr = True
@@ -569,16 +569,15 @@ Partial Module FNIScommon1
                     x = Split(Modifier, "/")
                     n1 = EvalExpression(x(0), BlockIndex, OuterIndex, BlockType, BehaviorType)
                     If x(1) = "" Then
-                        ' index_MRDelta is reused here as the increment. An empty increment takes
-                        ' RecIncrement.
-                        index_MRDelta = RecIncrement
+                        ' An empty increment takes RecIncrement.
+                        n2 = RecIncrement
                     Else
-                        index_MRDelta = EvalExpression(x(1), BlockIndex, OuterIndex, BlockType, BehaviorType)
+                        n2 = EvalExpression(x(1), BlockIndex, OuterIndex, BlockType, BehaviorType)
                     End If
                     ' A negative start or increment raises 2007. For example, "10/5" with
                     ' BlockIndex 2 gives 20.
-                    If n1 >= 0 And index_MRDelta >= 0 Then
-                        Rin = Format(n1 + BlockIndex * index_MRDelta, "0")
+                    If n1 >= 0 And n2 >= 0 Then
+                        Rin = Format(n1 + BlockIndex * n2, "0")
                     Else
                         ErrInt = CurrentLine
                         ErrString = CurrentTemplate

@@ -131,7 +131,7 @@ Public Class GenerateFNISModders
         On Error GoTo MyErrorHandler
 
         Dim LogFileName, BehaviorFileName, MyBehaviorfile, XMLFileName, XMLTemplate, cBnam, cBFolder, MyMDefaultAE, cBOFolder, MFile As String
-        Dim MyXMLAO, ff(), bB9 As String
+        Dim MyXMLAO, ff(), BOline As String
         Dim _FNIS As Microsoft.VisualBasic.MyServices.FileSystemProxy
 
         Initialize_Globals()
@@ -251,9 +251,9 @@ Public Class GenerateFNISModders
             ' Lines starting with ' are skipped. Fields are split on ";". Field 0 is the folder
             ' name, lowercased and without spaces, and field 8 is its index in BO_List. A line
             ' matches only if it has at least 10 fields.
-            For Each bB9 In Combined_BOlist()
-                If Microsoft.VisualBasic.Left(bB9, 1) <> "'" Then
-                    ff = Split(bB9, ";")
+            For Each BOline In Combined_BOlist()
+                If Microsoft.VisualBasic.Left(BOline, 1) <> "'" Then
+                    ff = Split(BOline, ";")
                     ff(0) = LCase(Replace(ff(0), " ", ""))
                     BO_List(ff(8)) = ff(0)
                     If cBFolder = ff(0) AndAlso UBound(ff) >= 9 Then

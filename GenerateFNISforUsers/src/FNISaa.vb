@@ -250,9 +250,9 @@ Module FNISaa1
 
             ' The same five-character head is stripped as in the crc list, so "abc2_turnleft.hkx"
             ' is looked up as "turnleft.hkx".
-            Dim ianim As UInteger = CRC32_Calc(Mid(LCase(pcd(1)), 6))
+            Dim crcAnim As UInteger = CRC32_Calc(Mid(LCase(pcd(1)), 6))
             For i = 0 To iAAAnim - 1                        ' find animation in AnimArray
-                If ianim = AAAnimCrc32(i) Then
+                If crcAnim = AAAnimCrc32(i) Then
                     aatrigger.iAnim = i
                     i = iAAAnim + 1                         ' terminate loop
                 End If

@@ -25,10 +25,10 @@ Partial Module FNIScommon1
             Dim teilArr As Integer
             Dim anzArr As Integer
             Dim topSet As Integer
-            Dim nAA As Integer
-            Dim nGroup As Integer
+            Dim n1 As Integer
+            Dim n2 As Integer
             Dim AnimInAni As Integer
-            Dim fdh As FNIScommon.MRD_Filter
+            Dim MRD_BOfilter As FNIScommon.MRD_Filter
 
             tmp = ""
             If Left(Modifier, 1) = "E" Then
@@ -285,25 +285,25 @@ Partial Module FNIScommon1
                 End If
 
             ElseIf Left(Modifier, 3) = "MRD" Then
-                fdh = New FNIScommon.MRD_Filter(fdh)
+                MRD_BOfilter = New FNIScommon.MRD_Filter(MRD_BOfilter)
                 tmpA = Split(Mid(Modifier, 4), ".")
-                fdh.BO_index = CInt(tmpA(0))
+                MRD_BOfilter.BO_index = CInt(tmpA(0))
                 tmp = ""
                 ' The modifier must be exactly "MRD<index>.<mode>"; any other shape leaves tmp ""
                 ' and raises 2008.
                 If UBound(tmpA) <> 1 Then
-                ElseIf MRD_BO_nAnims(fdh.BO_index) = 0 Then
+                ElseIf MRD_BO_nAnims(MRD_BOfilter.BO_index) = 0 Then
                     ' A single space rather than "" marks a behavior object with no animations, so
                     ' the empty check at the end does not raise.
                     tmp = " "
                 ElseIf tmpA(1) = "1" Then
                     'selectedDefaultOnly
                     Dim MRDSDO As List(Of FNIScommon.MRD_Data)
-                    MRDSDO = MRD_DataListALL.FindAll(AddressOf fdh.match)
+                    MRDSDO = MRD_DataListALL.FindAll(AddressOf MRD_BOfilter.match)
                     ' A count mismatch only produces a warning, and the entries found are still
                     ' written.
-                    If MRDSDO.Count <> MRD_BO_nAnims(fdh.BO_index) Then WriteWarning("INCONSISTENT MR Data for " + BO_List(fdh.BO_index) _
-                                + ": should" + Str(MRD_BO_nAnims(fdh.BO_index)) + " is" + Str(MRDSDO.Count))
+                    If MRDSDO.Count <> MRD_BO_nAnims(MRD_BOfilter.BO_index) Then WriteWarning("INCONSISTENT MR Data for " + BO_List(MRD_BOfilter.BO_index) _
+                                + ": should" + Str(MRD_BO_nAnims(MRD_BOfilter.BO_index)) + " is" + Str(MRDSDO.Count))
 
                     For Each das As MRD_Data In MRDSDO
                         If tmp <> "" Then tmp = tmp + vbNewLine
@@ -322,7 +322,7 @@ Partial Module FNIScommon1
                     Dim MDL_anz As Integer
                     Dim MDA_anz As Integer
                     tmp = ""
-                    MRDSA = MRD_DataListALL.FindAll(AddressOf fdh.matchND)
+                    MRDSA = MRD_DataListALL.FindAll(AddressOf MRD_BOfilter.matchND)
                     ' Entries are grouped by currAnim as they come in list order (FindAll keeps
                     ' the order), so entries of one animation must be adjacent. A group is written
                     ' when the next currAnim appears, and the last group is written after the
@@ -489,9 +489,9 @@ Partial Module FNIScommon1
                         Err.Raise(2008)
                     End If
                     For i = 1 To UBound(tmpA) Step 3
-                        nAA = EvalExpression(tmpA(i), BlockIndex, OuterIndex, BlockType, BehaviorType)
-                        nGroup = EvalExpression(tmpA(i + 1), BlockIndex, OuterIndex, BlockType, BehaviorType)
-                        tmpA(i) = Format(nAA + nGroup * BlockIndex, "0")
+                        n1 = EvalExpression(tmpA(i), BlockIndex, OuterIndex, BlockType, BehaviorType)
+                        n2 = EvalExpression(tmpA(i + 1), BlockIndex, OuterIndex, BlockType, BehaviorType)
+                        tmpA(i) = Format(n1 + n2 * BlockIndex, "0")
                         tmpA(i + 1) = ""
                     Next
                     Modifier = Join(tmpA, "")
@@ -568,14 +568,14 @@ Partial Module FNIScommon1
             ElseIf InStr(Modifier, "/") > 0 Then
                 'format "number[/increment]
                 tmpA = Split(Modifier, "/")
-                nAA = EvalExpression(tmpA(0), BlockIndex, OuterIndex, BlockType, BehaviorType)
+                n1 = EvalExpression(tmpA(0), BlockIndex, OuterIndex, BlockType, BehaviorType)
                 If tmpA(1) = "" Then
-                    nGroup = RecIncrement
+                    n2 = RecIncrement
                 Else
-                    nGroup = EvalExpression(tmpA(1), BlockIndex, OuterIndex, BlockType, BehaviorType)
+                    n2 = EvalExpression(tmpA(1), BlockIndex, OuterIndex, BlockType, BehaviorType)
                 End If
-                If nAA >= 0 And nGroup >= 0 Then
-                    tmp = Format(nAA + BlockIndex * nGroup, "0")
+                If n1 >= 0 And n2 >= 0 Then
+                    tmp = Format(n1 + BlockIndex * n2, "0")
                 Else
                     ErrInt = CurrentLine
                     ErrString = CurrentTemplate
@@ -589,18 +589,18 @@ Partial Module FNIScommon1
                 If UBound(tmpA) = 2 Then
                     'AAaddress definition & call, format:  "aaA:adrName: <value>" --> definition of AA address under address name ADR 
                     tmp = tmpA(2)
-                    nAA = EvalExpression(tmp, BlockIndex, OuterIndex, BlockType, BehaviorType)
-                    nGroup = -1
+                    n1 = EvalExpression(tmp, BlockIndex, OuterIndex, BlockType, BehaviorType)
+                    n2 = -1
                     For i = 0 To SymAddrInd - 1
-                        If SymAddr(i) = tmpA(1) Then nGroup = i
+                        If SymAddr(i) = tmpA(1) Then n2 = i
                     Next
-                    If nGroup < 0 And SymAddrInd <= UBound(SymAddr) Then
+                    If n2 < 0 And SymAddrInd <= UBound(SymAddr) Then
                         SymAddr(SymAddrInd) = tmpA(1)
-                        nGroup = SymAddrInd
+                        n2 = SymAddrInd
                         SymAddrInd = SymAddrInd + 1
                     End If
-                    If nGroup >= 0 Then SymAddrVal(nGroup) = nAA
-                    tmp = Format(nAA, "0")
+                    If n2 >= 0 Then SymAddrVal(n2) = n1
+                    tmp = Format(n1, "0")
                 Else
                     If Modifier = "BT" Then
                         tmp = BlendList(BlockIndex)

@@ -34,16 +34,16 @@ Partial Module FNIScommon1
             Dim tempstring2 As String
             Dim tempstringarray() As String
             Dim BehaviorTemplateIndex As Integer
-            Dim BehaviorIndex As Integer
+            Dim i As Integer
             Dim InBlock As Boolean
             Dim Multiplier As Integer
-            Dim InnerLoopEndLine As Integer
+            Dim numArg As Integer
             Dim WriteOutputLine As Boolean
             Dim strbones As String
             Dim badtag As Boolean
             Dim InBlockMain As Boolean
             Dim SubBlockMain As Boolean
-            Dim InBlockBreast As Boolean
+            Dim noNumElem As Boolean
 
             Dim BehaviorFileInfo As System.IO.FileInfo
             Dim BehaviorFileLength As Long
@@ -164,15 +164,15 @@ Partial Module FNIScommon1
                                 ElseIf tempstring = "FNIS_AA" Then
                                     InBlockMain = (TestGeneration <> 0)
                                 Else
-                                    For BehaviorIndex = 0 To PatchCount - 1
-                                        If tempstring = PatchID(BehaviorIndex) Then
+                                    For i = 0 To PatchCount - 1
+                                        If tempstring = PatchID(i) Then
                                             ' Lines for a known patch are kept only while that
                                             ' patch is active. An unknown name leaves the section
                                             ' dropped. The loop stops at the first match.
-                                            InBlockMain = Not (isPatch(BehaviorIndex))
-                                            BehaviorIndex = PatchCount
+                                            InBlockMain = Not (isPatch(i))
+                                            i = PatchCount
                                         End If
-                                    Next BehaviorIndex
+                                    Next i
                                 End If
                             End If
                         End If
@@ -293,8 +293,8 @@ Partial Module FNIScommon1
                             If SubBlockMain And Left$(NextLine, 2) = "$B" Then  'skeleton bone lines
                                 If TestGeneration = 0 Then
                                     strbones = ""
-                                    For BehaviorIndex = 0 To currBones - SkeletonDefaultBones - 1
-                                        If BehaviorIndex Mod 16 = 0 Then strbones = vbTab & vbTab & vbTab & vbTab
+                                    For i = 0 To currBones - SkeletonDefaultBones - 1
+                                        If i Mod 16 = 0 Then strbones = vbTab & vbTab & vbTab & vbTab
                                         If Mid$(NextLine, 3, 1) = "0" Then
                                             strbones = strbones & " 0.000000"
                                         ElseIf Mid$(NextLine, 3, 1) = "1" Then
@@ -302,12 +302,12 @@ Partial Module FNIScommon1
                                         ElseIf Mid$(NextLine, 3, 1) = "n" Then
                                             ' "n" writes the bone index itself, counting from 99
                                             ' upward.
-                                            strbones = strbones & " " & (BehaviorIndex + SkeletonDefaultBones).ToString("d")
+                                            strbones = strbones & " " & (i + SkeletonDefaultBones).ToString("d")
                                         End If
                                         ' 15 is the last position in a group of 16, so a full line
                                         ' is written there. The final partial line is written at
                                         ' the last bone.
-                                        If BehaviorIndex = currBones - SkeletonDefaultBones - 1 Or BehaviorIndex Mod 16 = 15 Then
+                                        If i = currBones - SkeletonDefaultBones - 1 Or i Mod 16 = 15 Then
                                             If IsNothing(OutArray) Then
                                                 BehaviorFile.WriteLine(strbones)
                                             Else
@@ -316,7 +316,7 @@ Partial Module FNIScommon1
                                             End If
                                             OutputLine = OutputLine + 1
                                         End If
-                                    Next BehaviorIndex
+                                    Next i
 
                                 End If
                             ElseIf Left$(NextLine, 7) = "<!-- $#" Then
@@ -332,43 +332,43 @@ Partial Module FNIScommon1
                                 ' tempstringarray(1):  ="
                                 ' tempstringarray(2):  value in ""
                                 tempstring = Replace(tempstringarray(2), "$", "")
-                                InnerLoopEndLine = CInt(Val(tempstring))
+                                numArg = CInt(Val(tempstring))
                                 ' Names starting with "_" always add their count, except when
                                 ' TestGeneration = 2. Other names add only during normal
                                 ' generation, and only if they are FNIS_AA or an active patch.
                                 If Left(tempstringarray(0), 1) = "_" And TestGeneration <> 2 Then
-                                    Patch_NumElement += InnerLoopEndLine
+                                    Patch_NumElement += numArg
                                 ElseIf TestGeneration = 0 Then
                                     If Left(tempstringarray(0), 7) = "FNIS_AA" Then
                                         Patch_NumElement += EvalExpression(tempstring, 0, 0, tempstring2, BehaviorType)
                                     Else
-                                        For BehaviorIndex = 0 To PatchCount - 1
-                                            If tempstringarray(0) = PatchID(BehaviorIndex) Then
-                                                If (isPatch(BehaviorIndex)) Then Patch_NumElement += InnerLoopEndLine
-                                                BehaviorIndex = PatchCount
+                                        For i = 0 To PatchCount - 1
+                                            If tempstringarray(0) = PatchID(i) Then
+                                                If (isPatch(i)) Then Patch_NumElement += numArg
+                                                i = PatchCount
                                             End If
-                                        Next BehaviorIndex
+                                        Next i
                                     End If
                                 End If
                             Else
                                 If Patch_NumElement > 0 Then
-                                    InBlockBreast = True
-                                    BehaviorIndex = InStr(NextLine, "numelements=")
-                                    If BehaviorIndex > 0 Then
-                                        tempstringarray = Split(Mid(NextLine, BehaviorIndex + 13), """")
-                                        InnerLoopEndLine = CInt(Val(tempstringarray(0)))
+                                    noNumElem = True
+                                    i = InStr(NextLine, "numelements=")
+                                    If i > 0 Then
+                                        tempstringarray = Split(Mid(NextLine, i + 13), """")
+                                        numArg = CInt(Val(tempstringarray(0)))
                                         ' With p the position of "numelements=", the old number
                                         ' starts at p + 13, just after the opening quote. Left
                                         ' keeps the text up to and including that quote. For
                                         ' example, numelements="5" with 3 pending becomes
                                         ' numelements="8".
-                                        NextLine = Left(NextLine, BehaviorIndex + 12) & (InnerLoopEndLine + Patch_NumElement).ToString & Mid(NextLine, BehaviorIndex + 13 + Len(tempstringarray(0)))
-                                        InBlockBreast = False
+                                        NextLine = Left(NextLine, i + 12) & (numArg + Patch_NumElement).ToString & Mid(NextLine, i + 13 + Len(tempstringarray(0)))
+                                        noNumElem = False
                                         Patch_NumElement = 0
                                     End If
                                     ' Counts gathered from $# lines must be used by the next
                                     ' written line, which must carry numelements=.
-                                    If InBlockBreast Then
+                                    If noNumElem Then
                                         ErrString = Str$(TemplateLine) & " (" & TemplateFileName & ")"
                                         Err.Raise(2016)
                                     End If
@@ -407,8 +407,8 @@ Partial Module FNIScommon1
             Dim tempstring As String
             Dim tempstringarray() As String
             Dim BlockCount As Integer
-            Dim AI As ULong
-            Dim AINow As ULong
+            Dim Options As ULong
+            Dim currentOption As ULong
             Dim WriteOutputLine As Boolean
             Dim InBlock As Boolean
             Dim WriteSubBlock As Boolean
@@ -503,13 +503,13 @@ Partial Module FNIScommon1
                                     LastInner = True
                                 End If
                             Else
-                                AINow = GetOptions(Mid(tempstringarray(1), 2), CurrentTemplate, is_template)
-                                AI = AnimOption(GetAI(Blocktype, BlockIndex))
+                                currentOption = GetOptions(Mid(tempstringarray(1), 2), CurrentTemplate, is_template)
+                                Options = AnimOption(GetAI(Blocktype, BlockIndex))
                                 ' The line is kept only if every bit named by the condition is
-                                ' also set in the animation's options. For example, AINow=0101 and
-                                ' AI=0111 match, but AI=0110 does not. A condition with no bits
+                                ' also set in the animation's options. For example, currentOption=0101 and
+                                ' Options=0111 match, but Options=0110 does not. A condition with no bits
                                 ' always matches.
-                                WriteOutputLine = (AINow = (AINow And AI))
+                                WriteOutputLine = (currentOption = (currentOption And Options))
                                 LastInner = Not WriteOutputLine
                             End If
                         End If

@@ -402,7 +402,7 @@ Partial Module FNIScommon1
 
         Public Shared Function ReadAFile(ByVal FileName As String) As String()
             Dim FileStream As FileStream
-            Dim str2 As List(Of String)
+            Dim lines As List(Of String)
             Dim reader As StreamReader
 
             ' ErrString is set before raising error 2001 so the handler can name the missing file.
@@ -416,17 +416,17 @@ Partial Module FNIScommon1
             ' This StreamReader constructor also detects a byte order mark, so a BOM is not
             ' returned as part of the first line.
             reader = New StreamReader(FileStream, System.Text.Encoding.UTF8)
-            str2 = New List(Of String)
+            lines = New List(Of String)
             ' Reads until Peek reports end of stream. An empty file returns an empty array, and
             ' lines come back without their line terminators.
             Do While (Not reader.Peek < 0)
 
-                str2.Add(reader.ReadLine)
+                lines.Add(reader.ReadLine)
 
             Loop
             FileStream.Close()
             reader.Close()
-            Return str2.ToArray()
+            Return lines.ToArray()
 
         End Function
 
@@ -519,15 +519,15 @@ Partial Module FNIScommon1
         Public Shared Function Combined_BOlist() As List(Of String)
             Dim BOnames() As String
             Dim BOname As String
-            Dim str() As String
+            Dim pathParts() As String
             Dim combinedlist As List(Of String)
             Dim fileEntries As List(Of String)
 
             ' The list file name is the last path segment of BOFile. Changing BOFile also changes
             ' which custom files the prefix test accepts.
-            str = Split(BOFile, "\")
+            pathParts = Split(BOFile, "\")
 
-            BOname = str(UBound(str))
+            BOname = pathParts(UBound(pathParts))
 
             ' The standard list must exist: a missing file raises error 2001 here before any
             ' custom list is read.
