@@ -114,7 +114,7 @@ Module FNISaa1
         End Sub
         '-----------------------------------------------------------
         Public Shared Sub ExecAASet(Group As String, Number As String, ErrString2 As String)
-            Dim count, defstring As String
+            Dim defstring As String
             Dim nGroup As Integer
             Dim found As Boolean
             Dim gCount As Integer = Anz_aa
@@ -161,8 +161,6 @@ Module FNISaa1
             ' stops before the last one.
             Dim groupBitPattern(nGroup) As ULong
             For m = 0 To nGroup - 1
-                count = "..\..\meshes\actors\character\animations\" & MyMod(AnzMod) & " " _
-                        & AAPrefix(AASet(iAASet).iPrefix) & Format(m, "") & "_*.hkx"
                 Dim path_crc As UInt32 = CRC32_Calc("meshes\actors\character\animations\" & LCase(MyMod(AnzMod)))
 
                 Dim fPath As String() = System.IO.Directory.GetFiles("..\..\meshes\actors\character\animations\" & MyMod(AnzMod), AAPrefix(AASet(iAASet).iPrefix) & Format(m, "") & "_*.hkx")
@@ -416,7 +414,6 @@ Module FNISaa1
             aapex(618) = CByte(Asc("0") + iAAPrefix Mod 10)
             For i As Integer = 0 To iAAPrefix - 1      'write names of the User Animation Folders
                 For k As Integer = 0 To 2
-                    Dim dd As Integer = Asc(Mid(AAPrefix(i), k + 1, 1))
                     ' Prefix i occupies a 5-byte slot starting at 388 + i*5, and only its three
                     ' characters are written. For example, prefix 2 fills bytes 398..400.
                     aapex(388 + i * 5 + k) = CByte(Asc(Mid(AAPrefix(i), k + 1, 1)))

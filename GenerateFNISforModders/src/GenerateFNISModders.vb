@@ -36,7 +36,7 @@ Public Class GenerateFNISModders
             CommandLineFile = aarg(1)
             ' A missing file clears CommandLineFile, so Load does not start Main and the tool
             ' waits for the button.
-            If Not My.Computer.FileSystem.FileExists((CommandLineFile)) Then
+            If Not My.Computer.FileSystem.FileExists(CommandLineFile) Then
                 MissingFile = CommandLineFile
                 CommandLineFile = ""
             Else
@@ -338,7 +338,7 @@ Public Class GenerateFNISModders
 MyErrorHandler:
         WriteError()
         FinishSub()
-        If My.Computer.FileSystem.FileExists((BehaviorFileName)) Then
+        If My.Computer.FileSystem.FileExists(BehaviorFileName) Then
             BehaviorFile.Close()
         End If
         If CommandLineFile <> "" Then Environment.Exit(RetCode)

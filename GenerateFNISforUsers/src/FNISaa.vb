@@ -243,7 +243,6 @@ Module FNISaa1
             Dim pcd() As String
             pcd = Split(line, "/")            ' 0-"AAT", 1- animation (e.g. _1hm_ListenStart.hkx), 2.. trigger/time pairs
             Dim aatrigger As New AATriggerDef
-            aatrigger = New AATriggerDef
             Dim i As Integer
             Dim ityp As Integer
             Dim ngroups As Integer
@@ -439,7 +438,6 @@ Module FNISaa1
             For i = 0 To iAAPrefix - 1
                 If DebugOutput > 1 Then LogOutput("AA Prefix" & Str(i) & ": " & AAPrefix(i), False, True)
                 For x = 0 To 2
-                    Dim y As Integer = Asc(Mid(AAPrefix(i), x + 1, 1))
                     ' Prefix slots are 5 bytes apart, and only the three prefix letters are
                     ' overwritten.
                     outBytes(388 + i * 5 + x) = CByte(Asc(Mid(AAPrefix(i), x + 1, 1)))

@@ -58,7 +58,7 @@ Partial Module FNIScommon1
                         tmp = "ERROR_AAfileNotFound"
                     End If
                 ElseIf Modifier = "Faa2" Then
-                    tmpA = Split(AnimFileAA(BlockIndex), Chr(92))
+                    tmpA = Split(AnimFileAA(BlockIndex), "\")
                     ' The last four characters are dropped, i.e. a dot and a three-letter
                     ' extension.
                     If Len(tmpA(UBound(tmpA))) > 4 Then tmp = Left(tmpA(UBound(tmpA)), Len(tmpA(UBound(tmpA))) - 4)
@@ -77,7 +77,7 @@ Partial Module FNIScommon1
                             animIndex = 0
                         End If
                         animIndex = GetAI(Mid(Modifier, 2), BlockIndex) - animIndex
-                        tmp = MyMod(AnimMod(animIndex)) + Chr(92) + AnimFile(animIndex)
+                        tmp = MyMod(AnimMod(animIndex)) + "\" + AnimFile(animIndex)
                     End If
                 ElseIf Modifier = "F" Then
                     'file=F = Filepath(incl. mod) der x-ten Datei ohne "-a"), -b", Koptionen, etc.
@@ -89,9 +89,9 @@ Partial Module FNIScommon1
                         If (AnimFile(animIndex) <> "" And Not AnimKoption(animIndex)) Or AnimType(animIndex) = "patch" Then
                             If aaIndex = BlockIndex Then
                                 If AnimType(animIndex) = "patch" Then
-                                    tmp = PatchFilePath(animIndex) + Chr(92) + AnimFile(animIndex)
+                                    tmp = PatchFilePath(animIndex) + "\" + AnimFile(animIndex)
                                 Else
-                                    tmp = MyMod(AnimMod(animIndex)) + Chr(92) + AnimFile(animIndex)
+                                    tmp = MyMod(AnimMod(animIndex)) + "\" + AnimFile(animIndex)
                                 End If
                                 ' Setting animIndex to AnzAnim ends the loop once the match is
                                 ' found.
@@ -195,7 +195,7 @@ Partial Module FNIScommon1
                     If Left(tmpB, 2) <> "2_" Then AnimInAni = AnimInAni + 1
                     If AnimInAni = BlockIndex Then
                         If animIndex < 0 Then animIndex = AE1_trigger - animIndex - 1
-                        tmp = Format(CInt(animIndex), "0")
+                        tmp = Format(animIndex, "0")
                         ' Setting j past the last index ends the For loop after this pass; the
                         ' same is done in the other trigger loops.
                         j = AnimNumAE(topSet)
@@ -217,7 +217,7 @@ Partial Module FNIScommon1
                     If Left(tmpB, 2) = "2_" Then AnimInAni = AnimInAni + 1
                     If AnimInAni = BlockIndex Then
                         If animIndex < 0 Then animIndex = AE1_trigger - animIndex - 1
-                        tmp = Format(CInt(animIndex), "0")
+                        tmp = Format(animIndex, "0")
                         j = AnimNumAE(topSet)
                     End If
                 Next j
@@ -445,8 +445,6 @@ Partial Module FNIScommon1
                                         If (FNISaa.AASet(topSet).defPattern(nAAset) And (1L << tmpAA)) <> 0L Then
                                             ' This path ends with "_" rather than "\".
                                             tmp = tmp + MyMod(FNISaa.AASet(topSet).imod) + "\" + FNISaa.AAPrefix(FNISaa.AASet(topSet).iPrefix) + CStr(nAAset) + "_"
-                                            Dim ssnMI As Integer = FNISaa.AASet(topSet).imod
-                                            Dim dumMod As Integer = FNISaa.AASet(topSet).imod - 1
                                             ' A found entry is logged from level 3 and a missing
                                             ' one from level 2.
                                             If DebugOutput > 2 Then

@@ -209,7 +209,7 @@ Partial Public Class GenerateFNISUsers
             If INI.isLoadCTDCalculation = True Then CALfile.WriteLine(s)
             Dim countActorSelectors As Integer
             Dim countAASetsAnimLoc As Integer
-            For ind As Integer = 0 To CInt(FNISaa.AAGroupIsUsed.Length - 1)
+            For ind As Integer = 0 To FNISaa.AAGroupIsUsed.Length - 1
                 If FNISaa.AAGroupIsUsed(ind) Then
                     countActorSelectors += FNISaa.AAAnimLocationsInGroup(ind)
                     countAASetsAnimLoc += FNISaa.AASetsPerGroup(ind) * FNISaa.AAAnimLocationsInGroup(ind)
