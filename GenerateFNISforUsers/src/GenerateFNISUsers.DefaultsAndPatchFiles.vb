@@ -161,14 +161,14 @@ Partial Public Class GenerateFNISUsers
         'action=10,11: FNIS_REA2 files (female/male)
         '   action 4 - 11 will put the new animation paths into the default lines and write the file <Outfile>
 
-        Dim DefaultArray2(16000) As String
+        Dim DefaultArray2(MAXDEFAULT) As String
         ' DefaultArray2 limits NoElem to 16001 lines. found() tracks matched folder files by their
         ' position in AnimFiles, up to 2001 files.
-        Dim Fum As String
+        Dim defaultLine As String
         Dim i As Integer, iD As Integer, FoundDef As Integer, InStr1 As Integer, InStr2 As Integer, InStr3 As Integer
         FoundDef = 0
         Dim arr() As String, ShortFile As String, crc As UInteger, ok As Boolean
-        Dim ziv As String
+        Dim patchName As String
         Dim AnimFiles As New List(Of String)
         Dim found(2000) As Boolean
         Dim ii As Integer
@@ -177,7 +177,7 @@ Partial Public Class GenerateFNISUsers
             nGenderFiles(action) = 0
         End If
 
-        ziv = ""
+        patchName = ""
         If action >= 4 And action <= 11 Then
             ' for gender: in BBP_GUN also the gender files may have two animations in one file
 
@@ -249,13 +249,13 @@ Partial Public Class GenerateFNISUsers
             Next AnimFile
 
             If action = 4 Or action = 5 Then
-                ziv = "GENDER"
+                patchName = GENDERname
             ElseIf action = 6 Or action = 7 Then
-                ziv = "PCEA"
+                patchName = PCEAName
             ElseIf action = 8 Or action = 9 Then
-                ziv = "FNIS_REA1"
+                patchName = REA1Name
             ElseIf action = 10 Or action = 11 Then
-                ziv = "FNIS_REA2"
+                patchName = REA2Name
             End If
         End If
 
@@ -276,14 +276,14 @@ Partial Public Class GenerateFNISUsers
         ' The default list ends at the FNIS start marker or at the closing hkparam. iD numbers the
         ' defaults from 0 in this order.
         Do While InStr(DefaultArray(i), "<!-- Start FNIS") = 0 And InStr(DefaultArray(i), "</hkparam>") <= 0 And i < NoElem
-            Fum = DefaultArray(i)
-            InStr1 = InStr(Fum, "<!--")
-            InStr2 = InStr(Fum, "<hkcstring>")
-            InStr3 = InStr(Fum, "</hkcstring>")
+            defaultLine = DefaultArray(i)
+            InStr1 = InStr(defaultLine, "<!--")
+            InStr2 = InStr(defaultLine, "<hkcstring>")
+            InStr3 = InStr(defaultLine, "</hkcstring>")
             ' A filename counts only if the tag isn't at column 1 and any comment starts after the
             ' closing tag.
             If InStr2 > 1 And InStr3 > InStr2 And (InStr1 = 0 Or InStr1 > InStr3) Then   ' the filename is found between <hkcstring> and </hkcstring>
-                ShortFile = CStr(Mid(Fum, InStr2 + 11, InStr3 - InStr2 - 11))   ' skip <hkcstring>   (11)
+                ShortFile = CStr(Mid(defaultLine, InStr2 + 11, InStr3 - InStr2 - 11))   ' skip <hkcstring>   (11)
                 arr = Split(ShortFile, "\")
                 ShortFile = arr(UBound(arr))
 
@@ -314,14 +314,14 @@ Partial Public Class GenerateFNISUsers
                             ' <hkcstring>Animations\walk.hkx</hkcstring>" with PathToAnimsShort
                             ' "female" becomes "
                             ' <hkcstring>animations\female\walk.hkx</hkcstring>".
-                            Fum = Strings.Left(Fum, InStr2 + 10) & "animations\" & PathToAnimsShort & "\" & ShortFile & Mid(Fum, InStr3)   'put the path in before gender/pcea/...files
+                            defaultLine = Strings.Left(defaultLine, InStr2 + 10) & "animations\" & PathToAnimsShort & "\" & ShortFile & Mid(defaultLine, InStr3)   'put the path in before gender/pcea/...files
                             If action < 6 Then 'remember the exchanged file name - gender and pacea files have a couple of anim files
-                                DefaultArray(i) = Fum
+                                DefaultArray(i) = defaultLine
                             Else
-                                DefaultArray2(i) = Fum
+                                DefaultArray2(i) = defaultLine
                             End If
                             If FNIScommon.DebugOutput > 1 Then
-                                FNIScommon.LogOutput(ziv & " file: Animations\" & PathToAnimsShort & "\" & ShortFile, False, True)
+                                FNIScommon.LogOutput(patchName & " file: Animations\" & PathToAnimsShort & "\" & ShortFile, False, True)
                             End If
                             FoundDef = FoundDef + 1
                             found(ii) = True
@@ -368,39 +368,37 @@ Partial Public Class GenerateFNISUsers
         If action = 1 Or action = 3 Then
             If FNIScommon.MRD_DataListONE.Count > 0 Then
                 Dim Currmodname(22000) As String
-                Dim XX As Boolean, J As Integer, Ix As UInteger, CLX As UInteger
-                For Each HH In FNIScommon.MRD_DataListONE
+                Dim keepBlock As Boolean, animID As Integer
+                For Each MRD_rec In FNIScommon.MRD_DataListONE
                     ' Only a block's first entry looks up its animation. The following entries
-                    ' reuse XX and J, so MRD_DataListONE must list each block's first entry before
+                    ' reuse keepBlock and animID, so MRD_DataListONE must list each block's first entry before
                     ' the rest of that block.
-                    If HH.firstOfBlock Then
-                        XX = True
-                        Ix = HH.anim_crc32
-                        For Each HHH In FNIScommon.AnimFileList
-                            If FNIScommon.MyBO = HHH.actor Then
-                                CLX = HHH.animfile_crc
-                                If Ix = CLX Then
-                                    J = HHH.animfile_ID
+                    If MRD_rec.firstOfBlock Then
+                        keepBlock = True
+                        For Each fileEntry In FNIScommon.AnimFileList
+                            If FNIScommon.MyBO = fileEntry.actor Then
+                                If MRD_rec.anim_crc32 = fileEntry.animfile_crc Then
+                                    animID = fileEntry.animfile_ID
                                     ' An ID below BO_DefaultAnims, or one that already has motion
                                     ' data, gets a warning, and its whole block is dropped.
-                                    If (HHH.animfile_ID < FNIScommon.BO_DefaultAnims(FNIScommon.MyBO)) Or (Currmodname(J) <> "") Then
+                                    If (fileEntry.animfile_ID < FNIScommon.BO_DefaultAnims(FNIScommon.MyBO)) Or (Currmodname(animID) <> "") Then
                                         'special situation - 2nd animation in a file - haven't seen so far but allow for it
-                                        FNIScommon.LogOutput("WARNING: Motion Data (MD/RD) multiply defined for " & HHH.animfile & ". Mods " & HHH.modname & " and " & FNIScommon.MyMod(HH.modId), True, True)
-                                        XX = False
+                                        FNIScommon.LogOutput("WARNING: Motion Data (MD/RD) multiply defined for " & fileEntry.animfile & ". Mods " & fileEntry.modname & " and " & FNIScommon.MyMod(MRD_rec.modId), True, True)
+                                        keepBlock = False
                                     End If
                                     ' Indexed by animfile_ID, so IDs must stay below 22001.
-                                    Currmodname(J) = HHH.modname
+                                    Currmodname(animID) = fileEntry.modname
                                 End If
                             End If
-                        Next HHH
-                        If XX Then
+                        Next fileEntry
+                        If keepBlock Then
                             FNIScommon.MRD_BO_nAnims(FNIScommon.MyBO) += 1
                         End If
                     End If
 
-                    If XX Then
-                        HH.currAnim = J
-                        FNIScommon.MRD_DataListALL.Add(HH)
+                    If keepBlock Then
+                        MRD_rec.currAnim = animID
+                        FNIScommon.MRD_DataListALL.Add(MRD_rec)
                         FNIScommon.MRD_BO_nMRD(FNIScommon.MyBO) += 1
                     End If
                 Next  'MRD data list
@@ -417,20 +415,20 @@ Partial Public Class GenerateFNISUsers
         ElseIf action >= 6 And action <= 11 Then
             nGenderFiles(action) = FoundDef
             FNIScommon.LogOutput(Str(FoundDef) & " " & FNIScommon.tMsgu(16) & " Animations\" & PathToAnimsShort, True, True)
-            Dim z1 As Integer
-            z1 = 0
+            Dim nNotFound As Integer
+            nNotFound = 0
             ii = 0
             For Each ShortFile In AnimFiles
                 ' Folder files with no matching default line are listed and counted for the
                 ' warning. They are not written into the output file.
                 If found(ii) = False Then
-                    FNIScommon.LogOutput(Replace(FNIScommon.tMsgu(14), "<1>", ziv) & ": Animations\" & PathToAnimsShort & "\" & ShortFile, False, True)
-                    z1 = z1 + 1
+                    FNIScommon.LogOutput(Replace(FNIScommon.tMsgu(14), "<1>", patchName) & ": Animations\" & PathToAnimsShort & "\" & ShortFile, False, True)
+                    nNotFound = nNotFound + 1
                 End If
                 ii = ii + 1
             Next
-            If z1 > 0 Then
-                FNIScommon.WriteWarning(Str(z1) & " " & Replace(FNIScommon.tWarn(9), "<1>", PathToAnimsShort))
+            If nNotFound > 0 Then
+                FNIScommon.WriteWarning(Str(nNotFound) & " " & Replace(FNIScommon.tWarn(9), "<1>", PathToAnimsShort))
             End If
             FNIScommon.WriteAFile(Outfile, DefaultArray2, NoElem)   ' write the PCEA/gender file
         End If

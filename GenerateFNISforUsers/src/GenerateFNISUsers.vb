@@ -521,7 +521,7 @@ MyErrorHandler:
     Sub GetSkeletonBones(ByVal Skel As String, ByRef nBones As Integer, ByRef SkelName As String)
 
         Dim xDump As String()
-        nBones = 99
+        nBones = SkeletonDefaultBones
         SkelName = "Default"
         Dim i As Integer
         With My.Computer.FileSystem
@@ -546,21 +546,21 @@ MyErrorHandler:
                 Next
             End If
             If SkelName = "Unknown" Then
-                Dim XDir As String = "temporary_logs\Skeleton.xml"
+                Dim XFile As String = "temporary_logs\Skeleton.xml"
                 If SkyrimEdition = 1 Then
                     ' Removes the old XML so a failed conversion cannot leave a previous
                     ' skeleton's count to be read.
-                    If .FileExists(XDir) Then .DeleteFile(XDir)
+                    If .FileExists(XFile) Then .DeleteFile(XFile)
                     .CopyFile(Skel, "temporary_logs\skeleton.hkx")
                     hkxcmd_Process("temporary_logs\", "skeleton.hkx", "temporary_logs\", "skeleton.xml", True)
                 Else
                     ' For other editions the XML is expected next to the skeleton, with ".hkx"
                     ' swapped for ".xml".
-                    XDir = Strings.Left(Skel, Skel.Length - 4) & ".xml"
+                    XFile = Strings.Left(Skel, Skel.Length - 4) & ".xml"
                 End If
-                If .FileExists(XDir) Then
+                If .FileExists(XFile) Then
                     Dim xDump2 As String()
-                    xDump = ReadAFile(XDir)
+                    xDump = ReadAFile(XFile)
                     i = 0
                     nBones = 0
                     While i <= UBound(xDump)
@@ -580,7 +580,7 @@ MyErrorHandler:
                 Dim maxSkeletonBones As Integer = 0
                 For i = 0 To SkeletonCount - 1
                     ' A count of 99 or 0 never names a skeleton. Only nBones is set then.
-                    If (Not nBones = 99) And nBones <> 0 And nBones = nBonesSkeleton(i) Then
+                    If (Not nBones = SkeletonDefaultBones) And nBones <> 0 And nBones = nBonesSkeleton(i) Then
                         SkelName = SkeletonID(i)
                     End If
                     If maxSkeletonBones < nBonesSkeleton(i) Then maxSkeletonBones = nBonesSkeleton(i)
