@@ -348,13 +348,13 @@ MyErrorHandler:
 
     Sub Read_FNISini()
 
-        Const exeDir As String = "..\..\FNIS.ini"
-        Dim bDir As String() = {}
+        Const iniFile As String = "..\..\FNIS.ini"
+        Dim iniLines As String() = {}
 
         INI.isLoadCTDCalculation = False
-        If My.Computer.FileSystem.FileExists(exeDir.ToUpperInvariant) Then bDir = ReadAFile(exeDir.ToUpperInvariant)
+        If My.Computer.FileSystem.FileExists(iniFile.ToUpperInvariant) Then iniLines = ReadAFile(iniFile.ToUpperInvariant)
 
-        For Each Line As String In bDir
+        For Each Line As String In iniLines
             ' Tabs are removed and text after an apostrophe is dropped. Lines without '=' are
             ' ignored.
             Line = Trim(Replace(Line, vbTab, ""))
