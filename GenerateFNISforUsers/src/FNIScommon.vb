@@ -282,8 +282,8 @@ Partial Module FNIScommon1
         '' AnimVars
         Public Shared AnzAnimVars(16) As Integer
         ''' <summary>
-        ''' The second dimension is 0 to 16, 17 columns, matching the per-template arrays sized (16)
-        ''' and nTEMPLATE = 16.
+        ''' The second dimension is 0 to 16, 17 columns, matching the per-template arrays sized
+        ''' nTEMPLATE = 16.
         ''' </summary>
         Public Shared AnimVarName(MAXANIMVARS, 16) As String
         Public Shared AnimVarType(MAXANIMVARS, 16) As String
